@@ -37,7 +37,7 @@ Public Class SEBFactImp
     End Property
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask() As String Implements SAFPluginNET.ISAFImportExportNET.ImportFileMask
         Get
-            ISAFImportExportNET_ImportFileMask = SStr(UIStrings.safStrings.str_None, "", "")
+            ISAFImportExportNET_ImportFileMask = SStr(UIStrings.safStrings.strFileMask, "", "")
         End Get
     End Property
 
@@ -224,11 +224,11 @@ Public Class SEBFactImp
             ' Doc_PDF.
             arow = RootNode.SelectSingleNode("Paym_Rows")
             If arow Is Nothing Then
-                MESSAGES = MESSAGES & SStr(UIStrings.safStrings.str_NoCorrectRows, PaymDocNr, PaymDate) & vbNewLine
+                MESSAGES = MESSAGES & SStr(UIStrings.safStrings.str_AdvanceSectionDontExist, PaymDocNr, PaymDate) & vbNewLine
                 GoTo NextDoc
             End If
             If arow.ChildNodes.Count = 0 Then
-                MESSAGES = MESSAGES & SStr(UIStrings.safStrings.str_NoCorrectRows, PaymDocNr, PaymDate) & vbNewLine
+                MESSAGES = MESSAGES & SStr(UIStrings.safStrings.str_AdvanceSectionDontExist, PaymDocNr, PaymDate) & vbNewLine
                 GoTo NextDoc
             End If
 

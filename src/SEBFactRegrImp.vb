@@ -25,7 +25,7 @@ Public Class SEBFactRegrImp
 
   Private ReadOnly Property ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
     Get
-      ImportFileMask = SStr(safStrings.str_FactImpFile2, "", "")
+      ImportFileMask = SStr(safStrings.strFileMask, "", "")
     End Get
   End Property
 
@@ -230,12 +230,12 @@ Public Class SEBFactRegrImp
       ' A Doc_PDF without payment rows is written to the error text and skipped, and the import
       ' continues with the next Doc_PDF.
       If RowsCol Is Nothing Then
-        strImpErrMes = strImpErrMes & SStr(safStrings.str_ErrBadInvoice, SourceDocNo, InvDate) & vbNewLine
+        strImpErrMes = strImpErrMes & SStr(safStrings.str_AdvanceSectionDontExist, SourceDocNo, InvDate) & vbNewLine
         GoTo PaymNotFound
       End If
 
       If RowsCol.ChildNodes.Count = 0 Then
-        strImpErrMes = strImpErrMes & SStr(safStrings.str_ErrBadInvoice, SourceDocNo, InvDate) & vbNewLine
+        strImpErrMes = strImpErrMes & SStr(safStrings.str_AdvanceSectionDontExist, SourceDocNo, InvDate) & vbNewLine
         GoTo PaymNotFound
       End If
 

@@ -32,7 +32,7 @@ Public Class SEBResImp
 
     Private ReadOnly Property ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            ImportFileMask = SStr(safStrings.str_XMLMask, "", "")
+            ImportFileMask = SStr(safStrings.strYResFileMask, "", "")
         End Get
     End Property
 
@@ -284,12 +284,12 @@ Public Class SEBResImp
             ' A payment with no Rest_Rows, or an empty one, is reported and skipped before the
             ' dialog is shown.
             If tRowsNode Is Nothing Then
-                tErr1 = tErr1 & SStr(safStrings.str_ErrNoRowsInParsed, tPaymName, tPaymDate) & vbNewLine
+                tErr1 = tErr1 & SStr(safStrings.str_ReserveSectionDontExist, tPaymName, tPaymDate) & vbNewLine
                 GoTo L2
             End If
 
             If tRowsNode.ChildNodes.Count = 0 Then
-                tErr1 = tErr1 & SStr(safStrings.str_ErrNoRowsInParsed, tPaymName, tPaymDate) & vbNewLine
+                tErr1 = tErr1 & SStr(safStrings.str_ReserveSectionDontExist, tPaymName, tPaymDate) & vbNewLine
                 GoTo L2
             End If
 

@@ -30,7 +30,7 @@ Public Class SampoFactRegrImp
     End Property
     Private ReadOnly Property ImportFileMask() As String Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ImportFileMask
         Get
-            ImportFileMask = SStr(str_ImportFileFactoringReg_VB, "*.", "")
+            ImportFileMask = SStr(strSampoFactFileMask, "*.", "")
         End Get
     End Property
     Private Property Properties() As Mellaria.SAF.SAFParamsTypeLib.ISAFParams Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.Properties
@@ -42,7 +42,7 @@ Public Class SampoFactRegrImp
         End Set
     End Property
     Private Sub Class_Initialize_Renamed()
-        mProperties = CreateParams()
+        mProperties = VB6Helper.CreateParams()
         ' The plugin declares the license it needs through its parameters.
         ParamsValue(mProperties, "NeedLicense") = Mellaria.SAF.SAFTypeLibNET.SAFServerAttributeEnum.SAF_UI_CAL_Or_Client_NewLicense
     End Sub
@@ -192,7 +192,7 @@ Public Class SampoFactRegrImp
 
         fReader.Close()
         ' The header must contain these columns. The comparison is case-insensitive.
-        If InStr(Lines(0), "ostja;arve nr.;summa;valuuta", 1) = 0 Then
+        If InStr(Lines(0), "ostja;arve nr.;summa;valuuta", CompareMethod.Text) = 0 Then
             mCallback.MsgBox(1, SStr(str_ErrInvalidFile), 48, "", "", 0)
             GoTo ext_f
         End If
@@ -337,7 +337,7 @@ Public Class SampoFactRegrImp
                 If phaser.EOF Then
                     ' The "not found" heading is added once; each unmatched row is then listed
                     ' below it.
-                    If InStr(vrAdditionalText, SStr(str_SampoDontExist), 1) = 0 Then
+                    If InStr(vrAdditionalText, SStr(str_SampoDontExist), CompareMethod.Text) = 0 Then
                     
                         vrAdditionalText = vrAdditionalText & vbCrLf & SStr(str_SampoDontExist) & vbCrLf
                         

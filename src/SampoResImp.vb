@@ -31,7 +31,7 @@ Public Class SampoResImp
     End Property
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            ISAFImportExportNET_ImportFileMask = SStr(safStrings.str_ImportSampoRes, "", "")
+            ISAFImportExportNET_ImportFileMask = SStr(safStrings.strSampoResFileMask, "", "")
         End Get
     End Property
     Private Property ISAFImportExportNET_Properties() As ISAFParams Implements ISAFImportExportNET.Properties

@@ -30,7 +30,7 @@ Public Class SwedFactImp
 
     Private ReadOnly Property _ImportFileMask As String Implements SAFPluginNET.ISAFImportExportNET.ImportFileMask
         Get
-            _ImportFileMask = UIStrings.SStr(UIStrings.safStrings.str_Files, "", "")
+            _ImportFileMask = UIStrings.SStr(UIStrings.safStrings.strFileMask, "", "")
         End Get
     End Property
 

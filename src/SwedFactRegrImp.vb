@@ -39,7 +39,7 @@ Public Class SwedFactRegrImp
 
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            Return SStr(safStrings.str_ImportFileMask48, "", "")
+            Return SStr(safStrings.strFileMask, "", "")
         End Get
     End Property
 

@@ -56,7 +56,7 @@ Public Class SwedResImp
     Private ReadOnly Property ImportFileMask() As String _
         Implements ISAFImportExportNET.ImportFileMask
         Get
-            ImportFileMask = SStr(safStrings.str_SwedResFiles, "", "")
+            ImportFileMask = SStr(safStrings.strResFileMask, "", "")
         End Get
     End Property
 
