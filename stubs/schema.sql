@@ -4,7 +4,8 @@ CREATE TABLE SAFSettings (IDSAFUser INTEGER NOT NULL DEFAULT 0, Module TEXT NOT 
 CREATE TABLE SAFUser (ID INTEGER PRIMARY KEY, Name TEXT, IDEREmployee INTEGER);
 CREATE TABLE SAFLog (ID INTEGER PRIMARY KEY, IDSAFUser INTEGER, Action INTEGER, TableName TEXT, RecordID INTEGER, Text TEXT,
   LogTime TEXT DEFAULT CURRENT_TIMESTAMP);
-CREATE TABLE GRCurrency (ID INTEGER PRIMARY KEY, CODE TEXT NOT NULL);
+-- ExchangeRate: the currency's rate against the base currency, which a new document takes.
+CREATE TABLE GRCurrency (ID INTEGER PRIMARY KEY, CODE TEXT NOT NULL, ExchangeRate DOUBLE NOT NULL DEFAULT 1);
 CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT, Name TEXT);
 CREATE TABLE GRBankAccount (ID INTEGER PRIMARY KEY, IDGRCompany INTEGER, BANKACCNO TEXT, NAME TEXT);
 CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDPartner INTEGER, PartnerName TEXT, PartnerAddr TEXT, SourceDocNo TEXT,
@@ -15,7 +16,7 @@ CREATE TABLE SDInvoice (ID INTEGER PRIMARY KEY, IDPartner INTEGER, PartnerName T
   IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
 -- Document headers; a bank document (VDBank) is a row with DocName 'VDBank'.
 CREATE TABLE GDocument (ID INTEGER PRIMARY KEY, DocName TEXT NOT NULL, DocState TEXT NOT NULL DEFAULT 'N',
-  IDPartner INTEGER, PartnerName TEXT, PartnerAddr TEXT, IDGRCurrency INTEGER, ExchangeRate DOUBLE DEFAULT 1,
+  IDPartner INTEGER, PartnerName TEXT, PartnerAddr TEXT, IDGRCurrency INTEGER, ExchangeRate DOUBLE,
   DocDate DATE, DealDate DATE, IsOutGo INTEGER NOT NULL DEFAULT 0, SourceDocNo TEXT, IDEREmployee INTEGER,
   IDSAFUser INTEGER, IDGRDocType INTEGER NOT NULL, IDGRDocSeries INTEGER NOT NULL, IDOwnerBAcc INTEGER,
   Total DOUBLE NOT NULL DEFAULT 0);
@@ -25,6 +26,9 @@ CREATE TABLE VDVoucherRow (ID INTEGER PRIMARY KEY, IDVDVoucher INTEGER NOT NULL 
   IDBRAccount INTEGER, IDGRProject INTEGER, IDGRDepartment INTEGER, IDDRStore INTEGER, IDWorker INTEGER,
   IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
   IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
+CREATE TRIGGER GDocumentRate AFTER INSERT ON GDocument WHEN NEW.ExchangeRate IS NULL BEGIN
+  UPDATE GDocument SET ExchangeRate = IFNULL((SELECT ExchangeRate FROM GRCurrency WHERE ID = NEW.IDGRCurrency), 1) WHERE ID = NEW.ID;
+END;
 -- What each invoice has been paid so far, from the voucher rows that name it.
 CREATE VIEW Q_Payment AS SELECT R.IDSourceDoc, SUM(R.Amount) AS Amount, SUM(R.Amount * IFNULL(G.ExchangeRate, 1)) AS AmountBase,
   SUM(R.Amount) AS AmountRef FROM VDVoucherRow R JOIN GDocument G ON G.ID = R.IDVDVoucher GROUP BY R.IDSourceDoc;

@@ -17,7 +17,7 @@ Public Class TestHost
         IO.Directory.CreateDirectory(Folder)
         Connect = New SQLiteConnect(IO.Path.Combine(Folder, "host.db"), 1)
         Sql("INSERT INTO SAFUser VALUES (1, 'demo', 7);
-            INSERT INTO GRCurrency VALUES (1, 'EUR'), (2, 'USD');
+            INSERT INTO GRCurrency VALUES (1, 'EUR', 1), (2, 'USD', 0.9);
             INSERT INTO GRCompany VALUES (100, 'OWN', 'Owner Ltd'), (201, 'ALPHA', 'Alpha Ltd'), (202, 'BETA', 'Beta Ltd'), (300, 'FACT', 'Factor Bank');
             INSERT INTO GRBankAccount VALUES (10, 100, 'EE001', 'Main account'), (11, 100, 'EE002', 'Second account');")
         Setting("Owner", "GRCompany", 100)
