@@ -7,13 +7,11 @@ Public Class DefaultPluginTests
     <Fact>
     Public Sub PluginTypesListsTheSixImportersWithTheirDescriptions()
         Dim types = Host.PluginTypes().ToDictionary(Function(t) t.ClassName)
-        Assert.Equal({"SEBFactImp", "SEBFactRegrImp", "SEBResImp", "SwedFactImp", "SwedFactRegrImp", "SwedResImp"},
-                     types.Keys.Select(Function(k) k.Replace("SAFFactoringImpNET.", "")).OrderBy(Function(k) k, StringComparer.Ordinal))
+        Assert.Equal({"SEBFactImp=YLFactImp", "SEBFactRegrImp=YLFactRegrImp", "SEBResImp=YLResImp", "SwedFactImp=FactImp", "SwedFactRegrImp=FactRegrImp", "SwedResImp=ResImp"},
+                     types.Values.Select(Function(t) t.ClassName.Replace("SAFFactoringImpNET.", "") & "=" & t.ClassToReplace.Replace("SAFHLFactImp.", "")).OrderBy(Function(k) k, StringComparer.Ordinal))
+        Assert.All(types.Values, Sub(t) Assert.Equal({"VDBank"}, t.SupportedSAFTypes))
         Dim seb = types("SAFFactoringImpNET.SEBResImp")
-        Assert.Equal("SAFHLFactImp.YLResImp", seb.ClassToReplace)
-        Assert.Equal("SAFHLFactImp.FactRegrImp", types("SAFFactoringImpNET.SwedFactRegrImp").ClassToReplace)
         Assert.Equal(SAFPluginTypeEnum.SAFExpImpPlugin, seb.PluginType)
-        Assert.Equal({"VDBank"}, seb.SupportedSAFTypes)
         Assert.Equal("SEB factoring reserves import (XML)", seb.Description(SAFLanguageEnum.SAFLangEN))
         Assert.Equal("SEB faktooringu reservide import (XML)", seb.Description(SAFLanguageEnum.SAFLangEE))
         Assert.Equal("SEB faktooringu reservide import (XML)", seb.Description(SAFLanguageEnum.SAFLangRU))
