@@ -715,6 +715,10 @@ Public Class SwedFactRegrImp
                                         sInvoiceNo = xNodeL2.InnerText
                                         xNodeL2 = xSub1.SelectSingleNode("InvAdvPaid")
                                         cApproxAdvPaid = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
+                                        xNodeL2 = xSub1.SelectSingleNode("InvComm")
+                                        cApproxFactoringComm = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
+                                        xNodeL2 = xSub1.SelectSingleNode("InvCommVat")
+                                        cApproxFactoringComm_VAT = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
                                         xNodeL2 = xSub1.SelectSingleNode("InvNo")
                                         sTxt = xNodeL2.InnerText
                                         xNodeL2 = xSub1.SelectSingleNode("InvDate")
