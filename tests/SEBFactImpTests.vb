@@ -10,7 +10,7 @@ Public Class SEBFactImpTests
         Prow("Alpha", "INV-1", "2024-03-01", "1 000.00", "1.50", "988.50") & Prow("Beta", "INV-2", "2024-03-02", "200.00", "3.00", "177.00") &
         Prow("Gamma", "INV-9", "2024-03-03", "50.00", "0.50", "44.50") & "</PG_Payer_Total></Paym_Rows></Doc_PDF></Payment_Explanation>"
 
-    Private Shared Function NewHost() As TestHost
+    Friend Shared Function NewHost() As TestHost
         Dim host As New TestHost
         host.Setting("VDBankIn", "FactAdvDocType", 3)
         host.Setting("VDBankIn", "FactAdvDocSeries", 4)
