@@ -1719,9 +1719,9 @@ NextBuyer:
         ' been created.
         tVDBankIn = Nothing
 
-        ' Loops over the partners collected during residual matching. A set-off line is written
+        ' Loops over the partners collected during set-off matching. A set-off line is written
         ' only when its IDPartner is one of them and its Error tag is No.
-        For Each tOffPartnerID In tCorrectRows
+        For Each tOffPartnerID In tIncorrectRows
             tVDBankCreated = False
             xNodeList = tRoot.SelectSingleNode("List_Off")
             xNodeList = xNodeList.FirstChild
