@@ -16,7 +16,6 @@ Namespace SAFHost
         ''' <summary>Opens the database file, creating the schema when the file is new.</summary>
         Public Sub New(ByVal DatabaseFile As String, ByVal UserID As Integer)
             Dim isNew As Boolean = Not IO.File.Exists(DatabaseFile) OrElse New IO.FileInfo(DatabaseFile).Length = 0
-            SqliteFunction.RegisterFunction(GetType(IsNullFunction))
             mDb = New SqliteConnection("Data Source=" & DatabaseFile)
             mDb.Open()
             mUserID = UserID
@@ -108,8 +107,10 @@ Namespace SAFHost
         End Sub
 
         ''' <summary>Runs the plug-ins' SQL; SQL Server's "UPDATE alias SET .. FROM table alias, .." is
-        ''' given SQLite's form "UPDATE table AS alias SET .. FROM ..".</summary>
+        ''' given SQLite's form "UPDATE table AS alias SET .. FROM ..", and its ISNULL( (a keyword in
+        ''' SQLite) SQLite's IFNULL(.</summary>
         Public Function ExecuteSQL(ByVal SQL As String, Optional ByVal Options As SQLExecuteEnum = SQLExecuteEnum.safSQLExecuteNoLog) As Object Implements ISAFConnect.ExecuteSQL
+            SQL = Regex.Replace(SQL, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
             Dim m As Match = Regex.Match(SQL, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(.*?)(\s+WHERE\s.*)?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If m.Success Then
                 Dim sources As List(Of String) = m.Groups(3).Value.Split(","c).Select(Function(s) s.Trim()).ToList()
@@ -153,15 +154,6 @@ Namespace SAFHost
             mDb.Dispose()
         End Sub
 
-    End Class
-
-    ''' <summary>SQL Server's ISNULL(value, replacement), which the plug-ins' SQL uses.</summary>
-    <SqliteFunction(Name:="ISNULL", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Public Class IsNullFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(ByVal args() As Object) As Object
-            Return If(args(0) Is Nothing OrElse IsDBNull(args(0)), args(1), args(0))
-        End Function
     End Class
 
 End Namespace

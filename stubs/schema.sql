@@ -25,10 +25,15 @@ CREATE TABLE VDVoucherRow (ID INTEGER PRIMARY KEY, IDVDVoucher INTEGER NOT NULL 
   RateDiffLoss DOUBLE, RateDiffProfit DOUBLE, IDGRCurrency INTEGER, IDGRCompany INTEGER, IDGRArticle INTEGER,
   IDBRAccount INTEGER, IDGRProject INTEGER, IDGRDepartment INTEGER, IDDRStore INTEGER, IDWorker INTEGER,
   IDGARegister1 INTEGER, IDGARegister2 INTEGER, IDGARegister3 INTEGER, IDGARegister4 INTEGER, IDGARegister5 INTEGER,
-  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER);
+  IDGBRegister1 INTEGER, IDGBRegister2 INTEGER, IDGBRegister3 INTEGER, IDGBRegister4 INTEGER, IDGBRegister5 INTEGER,
+  IsOutgo INTEGER NOT NULL DEFAULT 0, RateDiffProfitRef DOUBLE DEFAULT 0, RateDiffLossRef DOUBLE DEFAULT 0);
 CREATE TRIGGER GDocumentRate AFTER INSERT ON GDocument WHEN NEW.ExchangeRate IS NULL BEGIN
   UPDATE GDocument SET ExchangeRate = IFNULL((SELECT ExchangeRate FROM GRCurrency WHERE ID = NEW.IDGRCurrency), 1) WHERE ID = NEW.ID;
 END;
--- What each invoice has been paid so far, from the voucher rows that name it.
-CREATE VIEW Q_Payment AS SELECT R.IDSourceDoc, SUM(R.Amount) AS Amount, SUM(R.Amount * IFNULL(G.ExchangeRate, 1)) AS AmountBase,
-  SUM(R.Amount) AS AmountRef FROM VDVoucherRow R JOIN GDocument G ON G.ID = R.IDVDVoucher GROUP BY R.IDSourceDoc;
+-- What each invoice has been paid so far, from the voucher rows that name it: in its own currency (DocAmount),
+-- in base currency (the row's amount with its approximate difference, at the document's rate) and in the
+-- reference currency (option GRCurrency/RefCurrency, at its rate).
+CREATE VIEW Q_Payment AS SELECT R.IDSourceDoc, SUM(R.DocAmount) AS Amount, SUM((R.Amount + IFNULL(R.ApproxDifference, 0)) * IFNULL(G.ExchangeRate, 1)) AS AmountBase,
+  SUM((R.Amount + IFNULL(R.ApproxDifference, 0)) * IFNULL(G.ExchangeRate, 1)) / IFNULL((SELECT C.ExchangeRate FROM SAFSettings S JOIN GRCurrency C
+  ON C.ID = S.Value WHERE S.Module = 'GRCurrency' AND S.Name = 'RefCurrency' ORDER BY S.IDSAFUser DESC LIMIT 1), 1) AS AmountRef
+  FROM VDVoucherRow R JOIN GDocument G ON G.ID = R.IDVDVoucher GROUP BY R.IDSourceDoc;
