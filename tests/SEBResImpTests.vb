@@ -14,7 +14,7 @@ Public Class SEBResImpTests
         RRow("Alpha", "INV-1", "2024-03-01", "1 000.00", "98.50", "100.00") & RRow("Beta", "INV-2", "2024-03-02", "200.00", "17.00", "20.00") &
         RRow("Gamma", "INV-9", "2024-03-03", "50.00", "4.50", "5.00") & "</RG_Payer_Total></Rest_Rows></Doc_PDF></Payment_Explanation>"
 
-    Private Shared Function NewHost() As TestHost
+    Friend Shared Function NewHost() As TestHost
         Dim host As New TestHost
         host.Setting("VDBankIn", "FactResDocType", 3)
         host.Setting("VDBankIn", "FactResDocSeries", 4)

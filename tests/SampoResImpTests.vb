@@ -8,18 +8,9 @@ Public Class SampoResImpTests
         "Gamma;INV-9;50.00;EUR;2024-03-03;2024-04-03;0;0;0;45.00" & vbCrLf &
         "Faktooringarvete summa;;;;;;;;;" & vbCrLf
 
-    Private Shared Function NewHost() As TestHost
-        Dim host As New TestHost
-        host.Setting("VDBankIn", "FactResDocType", 3)
-        host.Setting("VDBankIn", "FactResDocSeries", 4)
-        host.Invoice(1, 201, "INV-1", "2024-03-01", 1200, 1000)
-        host.Invoice(2, 202, "INV-2", "2024-03-02", 200)
-        Return host
-    End Function
-
     <Fact>
     Public Sub BooksTheMatchedRowsAndReportsTheUnmatchedRow()
-        Using host = NewHost()
+        Using host = SEBResImpTests.NewHost()
             Dim output = host.Import("SampoResImp", "res.csv", File, "Second account" & vbLf)
             Dim docs = host.Rows("SELECT * FROM GDocument ORDER BY ID")
             Assert.Equal({201L, 202L}, docs.Select(Function(d) d("IDPartner")))
@@ -45,7 +36,7 @@ Public Class SampoResImpTests
 
     <Fact>
     Public Sub RefusesAFileWithoutTheHeader()
-        Using host = NewHost()
+        Using host = SEBResImpTests.NewHost()
             Assert.Contains("[message 1] Invalid file structure", host.Import("SampoResImp", "bad.csv", File.Substring(Header.Length)))
             Assert.Empty(host.Rows("SELECT ID FROM GDocument"))
         End Using
