@@ -107,8 +107,8 @@ Namespace SAFHost
         End Sub
 
         ''' <summary>Runs the plug-ins' SQL; SQL Server's "UPDATE alias SET .. FROM table alias, .." is
-        ''' given SQLite's form "UPDATE table AS alias SET .. FROM ..", and its ISNULL( (a keyword in
-        ''' SQLite) SQLite's IFNULL(.</summary>
+        ''' given SQLite's form "UPDATE table AS alias SET .. FROM ..", and SQL Server's ISNULL(a, b),
+        ''' which SQLite would read as its ISNULL operator, becomes IFNULL(a, b).</summary>
         Public Function ExecuteSQL(ByVal SQL As String, Optional ByVal Options As SQLExecuteEnum = SQLExecuteEnum.safSQLExecuteNoLog) As Object Implements ISAFConnect.ExecuteSQL
             SQL = Regex.Replace(SQL, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
             Dim m As Match = Regex.Match(SQL, "^\s*UPDATE\s+(\w+)\s+SET\s+(.*?)\s+FROM\s+(.*?)(\s+WHERE\s.*)?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
