@@ -30,7 +30,7 @@ Public Class SampoFactRegrImp
     End Property
     Private ReadOnly Property ImportFileMask() As String Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ImportFileMask
         Get
-            ImportFileMask = SStr(strSampoFactFileMask, "*.", "")
+            ImportFileMask = SStr(strSampoFactFileMask, "", "")
         End Get
     End Property
     Private Property Properties() As Mellaria.SAF.SAFParamsTypeLib.ISAFParams Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.Properties

@@ -772,7 +772,7 @@ Public Class SwedFactRegrImp
                                                 & "," & SQLDouble(cApproxAdvPaid) _
                                                 & ", " & mDocLiabilityAccountID _
                                                 & ", " & If(sGRCurrencyID = 0, "NULL", sGRCurrencyID) _
-                                                & ", D.IDPartner" _
+                                                & ", D.IDPartner" & tSELECTRegistersD _
                                                 & " FROM SDInvoice D WHERE D.ID=" & sInvoiceNo, SQLExecuteEnum.ExcludeFromCurrency)
                                         Else
                                             mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, DocAmount, Amount, ApproxDifference, IDBRACCOUNT, IDGRCurrency, IDGRCompany" _
@@ -785,7 +785,7 @@ Public Class SwedFactRegrImp
                                                 & ", " & SQLDouble(cApproxFactoringComm + cApproxFactoringComm_VAT) _
                                                 & ", " & mDocLiabilityAccountID _
                                                 & ", " & If(sGRCurrencyID = 0, "NULL", sGRCurrencyID) _
-                                                & ", D.IDPartner" _
+                                                & ", D.IDPartner" & tSELECTRegistersD _
                                                 & " FROM SDInvoice D WHERE D.ID=" & sInvoiceNo, SQLExecuteEnum.ExcludeFromCurrency)
                                         End If
                                     End If

@@ -25,6 +25,7 @@ Public Class DefaultPluginTests
         Assert.Null(Host.CreatePlugin("NoSuchImp", SAFLanguageEnum.SAFLangEN))
         Assert.Equal("Avansi impordi fail (*.xml)|*.xml", Host.CreatePlugin("SEBFactImp", SAFLanguageEnum.SAFLangEE).ImportFileMask)
         Assert.Equal("Reserves import file (*.csv)|*.csv", Host.CreatePlugin("SampoResImp", SAFLanguageEnum.SAFLangEN).ImportFileMask)
+        Assert.Equal("Advance import file (*.csv)|*.csv", Host.CreatePlugin("SampoFactRegrImp", SAFLanguageEnum.SAFLangEN).ImportFileMask)
     End Sub
 
     <Fact>

@@ -56,4 +56,19 @@ Public Class SwedFactRegrImpTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CopiesTheInvoiceRegistersAfterAnotherImportTurnedThemOnInTheSameProcess()
+        Using host = NewHost()
+            host.Sql("INSERT INTO SAFSettings VALUES (0, 'VDVoucher', 'RegistersFromSourceDoc', 1); UPDATE SDInvoice SET IDGRProject = 70 + ID, IDGBRegister5 = 80 + ID")
+            host.Import("SEBFactImp", "pay.xml", SEBFactImpTests.File, vbLf)
+            host.Sql("DELETE FROM VDVoucherRow; DELETE FROM GDocument")
+            host.Import("SwedFactRegrImp", "adv.xml", File, vbLf & vbLf)
+            Dim rows = host.Rows("SELECT * FROM VDVoucherRow ORDER BY IDFactInvoice")
+            Assert.Equal({900.0, 450.0}, rows.Select(Function(r) r("Amount")))
+            Assert.Equal({71L, 72L}, rows.Select(Function(r) r("IDGRProject")))
+            Assert.Equal({81L, 82L}, rows.Select(Function(r) r("IDGBRegister5")))
+            Assert.Equal(1350.0, Assert.Single(host.Rows("SELECT Total FROM GDocument"))("Total"))
+        End Using
+    End Sub
+
 End Class
