@@ -163,9 +163,10 @@ Public Class SEBFactImp
             GoTo CleanUp
         End If
 
-        On Error Resume Next
+        On Error GoTo parserror
 
         For Each RootNode In aDocAdvXML.DocumentElement.ChildNodes
+            PartnersHash.Clear()
             If RootNode.Name <> "Doc_PDF" Then
                 mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msbExclamation + SAFTypeLibNET.SAFMsgBoxStyle.msbOKOnly, "", "", 0)
                 GoTo CleanUp
@@ -349,8 +350,7 @@ Public Class SEBFactImp
                                 ' paid.
                                 On Error Resume Next
                                 PartnersHash.Add(Advoc.Field("IDPartner"))
-                                ' From here on, errors in later rows jump to parserror instead of
-                                ' being skipped as under the Resume Next set before the loop.
+                                ' Errors jump to parserror again from here on.
                                 On Error GoTo parserror
                                 Advoc = Nothing
                             End If
@@ -376,6 +376,7 @@ Public Class SEBFactImp
             ' for later Doc_PDF elements, which reuse CompanyID.
             If Not AdvMultipleBodies Then
                 Dim OwnerID As String, OwnerBankAcc As SAFTypeLibNET.ISAFObject
+                BAccCount = 0
                 OwnerID = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False)
                 OwnerBankAcc = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & OwnerID, "", "", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnlyRecordSet)
 
@@ -409,10 +410,10 @@ Public Class SEBFactImp
                     ' Cancelling skips booking for this payment document. The next Doc_PDF asks
                     ' again, because AdvMultipleBodies is still False.
                     If mCallback.InputBox(123, paramsBAcc, SAFTypeLibNET.SAFMsgBoxStyle.msbArrowCursor, "") Then
-                        On Error Resume Next
+                        On Error GoTo parserror
                         ' The chosen name is looked up in the owner's account list to get the ID
                         ' stored in IDOwnerBAcc.
-                        OwnerBankAcc.Find("NAME='" & ServFunctions.SAFServFunctions.ParamsValue(paramsBAcc, "grbankaccount") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindForward)
+                        OwnerBankAcc.Find("NAME='" & Replace(ServFunctions.SAFServFunctions.ParamsValue(paramsBAcc, "grbankaccount"), "'", "''") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
                         CompanyID = OwnerBankAcc.Field("ID")
                         OwnerBankAcc = Nothing
                         AdvMultipleBodies = True
@@ -444,10 +445,10 @@ Public Class SEBFactImp
                 For Each node In arow.ChildNodes
 
                     For Each prow In node.ChildNodes
-                        node1 = prow.SelectSingleNode("Error")
+                        node1 = prow.SelectSingleNode("Error[last()]")
                         If node1 Is Nothing Then GoTo NextRow
                         If node1.InnerText = "No" Then
-                            node1 = prow.SelectSingleNode("IDPartner")
+                            node1 = prow.SelectSingleNode("IDPartner[last()]")
                             If node1.InnerText = CStr(PartnerID) Then
                                 ' The bank document header is created on the partner's first
                                 ' matched row. VDBankRowImp is reset after the partner's rows so
@@ -503,7 +504,7 @@ Public Class SEBFactImp
                                     ' Here SDNr holds the invoice ID stored during the first pass,
                                     ' not the invoice number. Val turns it into the numeric key
                                     ' for the SELECT.
-                                    node1 = prow.SelectSingleNode("IDInvoice")
+                                    node1 = prow.SelectSingleNode("IDInvoice[last()]")
                                     SDNr = node1.InnerText
 
                                     node1 = prow.SelectSingleNode("PG_Inv_Dt")
@@ -609,6 +610,7 @@ CleanUp:
         prow = Nothing
         node = Nothing
         Err.Clear()
+        ISAFImportExportNET_ImportData = RetVal
     End Function
 
     Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ExportData

@@ -170,7 +170,7 @@ Public Class SEBFactRegrImp
       GoTo MyExit_
     End If
 
-    On Error Resume Next
+    On Error GoTo MyError
 
     For Each RowsRec In XMLControl.DocumentElement.ChildNodes
       If RowsRec.Name <> "Doc_PDF" Then
@@ -369,6 +369,7 @@ Public Class SEBFactRegrImp
       ' The bank account and partner are asked for once. Later Doc_PDF elements reuse the choice,
       ' unless the dialog was cancelled, in which case it is asked again.
       If Not bAccountSet Then
+        i = 0 : CountId = 0
         AccCompany = CStr(mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False))
         ' Only bank accounts of the owner company are offered. The entry matching FactAccount is
         ' preselected.
@@ -421,14 +422,13 @@ Public Class SEBFactRegrImp
           End With
 
           If mCallback.InputBox(123, Parameters, SAFMsgBoxStyle.mbOKCancel, "") Then
-            On Error Resume Next
-            ' Find uses the first account with the chosen name. Resume Next stays active through
-            ' these lookups.
-            Account.Find("NAME='" & CStr(ParamsValue(Parameters, "grbankaccount")) & "'", 0)
+            On Error GoTo MyError
+            ' Find uses the first account with the chosen name.
+            Account.Find("NAME='" & Replace(CStr(ParamsValue(Parameters, "grbankaccount")), "'", "''") & "'", 0)
             AccAccount = CStr(Account.Field("ID"))
             Account = Nothing
 
-            Payment.Find("CODE='" & CStr(ParamsValue(Parameters, "factpartner")) & "'", 0)
+            Payment.Find("CODE='" & Replace(CStr(ParamsValue(Parameters, "factpartner")), "'", "''") & "'", 0)
             CompanyID = CStr(Payment.Field("ID"))
             ' The name of the partner picked in the dialog replaces the one read at 131 and
             ' becomes the document's PartnerName.
@@ -470,12 +470,12 @@ Public Class SEBFactRegrImp
         RowsCol = RowsRec.SelectSingleNode("Paym_Rows")
         For Each Node In RowsCol.ChildNodes
           For Each RowsRecSub In Node.ChildNodes
-            objAttrib = RowsRecSub.SelectSingleNode("Error")
+            objAttrib = RowsRecSub.SelectSingleNode("Error[last()]")
             If objAttrib Is Nothing Then
               GoTo SkipPrepayimportPpp
             End If
             If objAttrib.InnerText = "No" Then
-              objAttrib = RowsRecSub.SelectSingleNode("IDPartner")
+              objAttrib = RowsRecSub.SelectSingleNode("IDPartner[last()]")
               If objAttrib.InnerText = CStr(rowImport) Then
                 If Not blPosted Then
                   ImpPaymsRowsID = rowImport
@@ -525,9 +525,9 @@ Public Class SEBFactRegrImp
                   End If
                 End If
                 If Not ImpPayms Is Nothing Then
-                  objAttrib = RowsRecSub.SelectSingleNode("IDInvoice")
-                  ' From here PayNum holds the invoice ID taken from IDInvoice, not the invoice
-                  ' number. It is spliced unquoted into the INSERT.
+                  objAttrib = RowsRecSub.SelectSingleNode("IDInvoice[last()]")
+                  ' From here PayNum holds the invoice ID taken from the IDInvoice appended by the
+                  ' first pass, not the invoice number. It is spliced unquoted into the INSERT.
                   PayNum = objAttrib.InnerText
                   objAttrib = RowsRecSub.SelectSingleNode("PG_Inv_Dt")
                   PayNumDate = objAttrib.InnerText

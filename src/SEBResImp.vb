@@ -214,14 +214,13 @@ Public Class SEBResImp
             GoTo L3
         End If
 
-        ' From here on, errors are skipped instead of jumping to L1. This holds until a matched
-        ' invoice row sets On Error GoTo L1 again.
-        On Error Resume Next
+        On Error GoTo L1
 
         If Not mCallback.Notify(1, NOTIFY_START, "", tmp * 2) Then GoTo L3
         If Not mCallback.Notify(1, NOTIFY_PROGRESS, "", 1) Then GoTo L3
 
         For Each tElement In tXMLfile.DocumentElement.ChildNodes
+            tInvoicePartners.Clear()
             tRec += 1
             If Not mCallback.Notify(1, NOTIFY_PROGRESS, SStr(safStrings.str_ImportStructure) & Vb6Format(tProgress * (tRec - 1), "###") & "%", Nothing) Then GoTo L2
             ' Every child of the root must be Doc_PDF; any other name stops the whole import.
@@ -434,6 +433,7 @@ Public Class SEBResImp
             ' Doc_PDF elements reuse that choice. Cancelling skips the current element, so the
             ' dialog appears again for the next one.
             If Not tParamsEmpty Then
+                tBankAccountsCnt = 0 : tFPCnt = 0
                 tOwnerBAcc = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False)
                 Dim tOwnerBAccl As ISAFObject = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & tOwnerBAcc, "", "", "", SET_IDS)
                 If tOwnerBAccl IsNot Nothing Then
@@ -490,15 +490,15 @@ Public Class SEBResImp
                         End If
                     End With
                     If mCallback.InputBox(123, tParams, vbOKCancel, "") Then
-                        On Error Resume Next
+                        On Error GoTo L1
                         ' The chosen bank account name and partner code are turned back into IDs
                         ' by Find on the lists loaded above. The chosen partner's name replaces
                         ' the one read from the configured FactPartner.
-                        tOwnerBAccl.Find("NAME='" & CStr(ParamsValue(tParams, "grbankaccount")) & "'", 0)
+                        tOwnerBAccl.Find("NAME='" & Replace(CStr(ParamsValue(tParams, "grbankaccount")), "'", "''") & "'", 0)
                         tBankAccountID = tOwnerBAccl.Field("ID")
                         tOwnerBAccl = Nothing
                         If tFactCheck Then
-                            tFactoringPartner.Find("CODE='" & CStr(ParamsValue(tParams, "factpartner")) & "'", 0)
+                            tFactoringPartner.Find("CODE='" & Replace(CStr(ParamsValue(tParams, "factpartner")), "'", "''") & "'", 0)
                             tFactoringPartnerID = tFactoringPartner.Field("ID")
                             tFactoringPartnerName = tFactoringPartner.Field("Name")
                             tFactoringPartner = Nothing
@@ -515,12 +515,12 @@ Public Class SEBResImp
                 tRowsNode = tElement.SelectSingleNode("Rest_Rows")
                 For Each subNode In tRowsNode.ChildNodes
                     For Each tRowNode In subNode.ChildNodes
-                        tAttNode = tRowNode.SelectSingleNode("Error")
+                        tAttNode = tRowNode.SelectSingleNode("Error[last()]")
                         If tAttNode Is Nothing Then
                             Continue For
                         End If
                         If tAttNode.InnerText = "No" Then
-                            tAttNode = tRowNode.SelectSingleNode("IDPartner")
+                            tAttNode = tRowNode.SelectSingleNode("IDPartner[last()]")
                             If tAttNode.InnerText = CStr(tPartner) Then
                                 If Not tImported Then
                                     If Not tInsert Then
@@ -588,7 +588,7 @@ Public Class SEBResImp
                                     End If
                                 End If
                                 If Not tVDBankRow Is Nothing Then
-                                    tAttNode = tRowNode.SelectSingleNode("IDInvoice")
+                                    tAttNode = tRowNode.SelectSingleNode("IDInvoice[last()]")
                                     ' From here tInvoiceNo holds the SDInvoice ID stored in the
                                     ' first pass, not the number from the file. The INSERT uses it
                                     ' both as IDFactInvoice and to select the source invoice.

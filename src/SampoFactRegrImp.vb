@@ -198,7 +198,8 @@ Public Class SampoFactRegrImp
         End If
 
         ' Data rows run until the first blank line or a line starting with "Faktooritud". If
-        ' neither appears, n_rows stays 0 and the import stops with the no-rows message.
+        ' neither appears, every line after the header is a data row.
+        n_rows = UBound(Lines)
         For i = 1 To UBound(Lines)
             If Trim(Lines(i)) = "" Or Left(Lines(i), 11) = "Faktooritud" Then
                 n_rows = i - 1
@@ -206,14 +207,14 @@ Public Class SampoFactRegrImp
             End If
         Next
         If n_rows <> 0 Then
-            apProgess = 100 / n_rows
+            apProgess = 100
             procDone = 1
         Else
             mCallback.MsgBox(0, SStr(str_ErrNoCorrectRows), 48, "", "", 0)
             GoTo ext_f
         End If
-        ' From here until the first processed row, errors are skipped, so a failed lookup leaves
-        ' the variable empty rather than stopping the import.
+        ' From here until the dialog, errors are skipped, so a failed lookup leaves the variable
+        ' empty rather than stopping the import.
         On Error Resume Next
         factBankAcc = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "")
 
@@ -273,14 +274,13 @@ Public Class SampoFactRegrImp
         ' Cancelling the dialog ends the import before anything is written.
         If Not mCallback.InputBox(123, rParamC, 1, "") Then GoTo ext_f
 
-        On Error Resume Next
-        ' The chosen name is mapped back to its ID. Errors are skipped, so a failed Find leaves
-        ' idBankAcc empty.
-        AvansBankInV3.Find("NAME='" & CStr(ParamsValue(rParamC, "grbankaccount")) & "'")
+        On Error GoTo ex
+        ' The chosen name is mapped back to its ID.
+        AvansBankInV3.Find("NAME='" & Replace(CStr(ParamsValue(rParamC, "grbankaccount")), "'", "''") & "'")
         idBankAcc = AvansBankInV3.Field("ID")
         AvansBankInV3 = Nothing
 
-        dbrGrCompany.Find("CODE='" & CStr(ParamsValue(rParamC, "factpartner")) & "'")
+        dbrGrCompany.Find("CODE='" & Replace(CStr(ParamsValue(rParamC, "factpartner")), "'", "''") & "'")
         idPartnerNr = dbrGrCompany.Field("ID")
         namePartner = dbrGrCompany.Field("Name")
 
@@ -438,8 +438,8 @@ Public Class SampoFactRegrImp
             amount = 0
             idOp = 0
             
-            ' Progress percent is apProgess * (procDone - 1). With 4 rows, apProgess is 25 and
-            ' each row adds 0.2, so the first row shows 5%.
+            ' Progress percent is apProgess * (procDone - 1). With 4 rows, apProgess is 100 and
+            ' each row adds 0.2, so the first row shows 20% and the step after the loop 100%.
             procDone = procDone + (1 / (n_rows + 1))
 
             If mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.SAF_NT_SHOW_VALUE, _

@@ -202,7 +202,8 @@ Public Class SampoResImp
 
         ' The data rows end at the first blank line or at a line starting with "Faktooringarvete".
         ' For example, a header at 0, data at 1 to 3 and a blank at 4 give tRowCount = 3. If no
-        ' terminator is found, tRowCount stays 0.
+        ' terminator is found, every line after the header is a data row.
+        tRowCount = UBound(tText)
         For tRowNum = 1 To UBound(tText)
             If Trim(tText(tRowNum)) = "" Or Left(tText(tRowNum), 16) = "Faktooringarvete" Then
                 tRowCount = tRowNum - 1
@@ -289,11 +290,11 @@ Public Class SampoResImp
             On Error Resume Next
             ' The chosen name and code are located again in the open record sets to obtain their
             ' IDs.
-            tRS2.Find("NAME='" & CStr(ParamsValue(tParam, "grbankaccount")) & "'", SAFFindDirectionEnum.saFindForward)
+            tRS2.Find("NAME='" & Replace(CStr(ParamsValue(tParam, "grbankaccount")), "'", "''") & "'", SAFFindDirectionEnum.saFindForward)
             tOwnerBAccID = tRS2.Field("ID")
             tRS2 = Nothing
             If tUseFactPartner Then
-                tRSFP.Find("CODE='" & CStr(ParamsValue(tParam, "factpartner")) & "'", SAFFindDirectionEnum.saFindForward)
+                tRSFP.Find("CODE='" & Replace(CStr(ParamsValue(tParam, "factpartner")), "'", "''") & "'", SAFFindDirectionEnum.saFindForward)
                 tFactPartnerID = tRSFP.Field("ID")
                 tFactPartnerName = tRSFP.Field("Name")
                 tRSFP = Nothing
@@ -301,6 +302,7 @@ Public Class SampoResImp
         Else
             GoTo L_9
         End If
+        On Error GoTo M_Err
         For tRowNum = 1 To tRowCount
             tArr = Split(tText(tRowNum), ";")
             ' Vouchers are dated on the import day, not on any date taken from the file.

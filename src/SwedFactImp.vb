@@ -270,7 +270,7 @@ End Sub
             End If
 
 
-            On Error Resume Next
+            On Error GoTo fMyEnd
             ' Notify returns False when the user cancels, which exits through 31 without a
             ' message.
             If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safGauge, "", I * 2) Then GoTo 31
@@ -528,8 +528,8 @@ End Sub
             End With
 
             If mCallback.InputBox(123, Pam, SAFTypeLibNET.SAFMsgBoxStyle.msgOkCancel, "") Then
-                On Error Resume Next
-                objRS2.Find("NAME='" & CStr(SAFServFunctions.ParamsValue(Pam, "grbankaccount")) & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
+                On Error GoTo fMyEnd
+                objRS2.Find("NAME='" & Replace(CStr(SAFServFunctions.ParamsValue(Pam, "grbankaccount")), "'", "''") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
                 ' fIDGRCompany holds the chosen GRBankAccount ID, written to IDOwnerBAcc.
                 fIDGRCompany = objRS2.Field("ID")
 
@@ -630,7 +630,9 @@ End Sub
                                         ' oDbankR is only checked for Nothing; the rows themselves
                                         ' are inserted with SQL.
                                         If Not oDbankR Is Nothing Then
-                                            ChildNod = NodListChild.SelectSingleNode("IDInvoice")
+                                            ' Paid, commission and the FX fee are optional, so they are reset per Adv.
+                                            objAdvPaid = 0 : objAdvComm = 0 : objAdvCommVat = 0 : valFXFee = 0 : valFXFeeVat = 0
+                                            ChildNod = NodListChild.SelectSingleNode("IDInvoice[last()]")
                                             objAdvNo = ChildNod.InnerText
 
                                             ChildNod = NodListChild.SelectSingleNode("InvDate")
@@ -638,13 +640,13 @@ End Sub
 
 
                                             ChildNod = NodListChild.SelectSingleNode("InvAdvPaid")
-                                            objAdvPaid = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
+                                            If Not ChildNod Is Nothing Then objAdvPaid = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
 
                                             ChildNod = NodListChild.SelectSingleNode("InvComm")
-                                            objAdvComm = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
+                                            If Not ChildNod Is Nothing Then objAdvComm = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
 
                                             ChildNod = NodListChild.SelectSingleNode("InvCommVat")
-                                            objAdvCommVat = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
+                                            If Not ChildNod Is Nothing Then objAdvCommVat = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
 
                                             ChildNod = NodListChild.SelectSingleNode("TotalAmount")
 
@@ -668,7 +670,12 @@ End Sub
                                             ChildNod = NodListChild.SelectSingleNode("SourceDocCur")
                                             objAdvCurrRate = ChildNod.InnerText
                                             ChildNod = NodListChild.SelectSingleNode("InvCcy")
-                                            fNLoanBaseCode = ChildNod.InnerText
+                                            ' The same fallback as in the first pass.
+                                            If ChildNod Is Nothing Then
+                                                fNLoanBaseCode = SAFServFunctions.BaseCurrencyCode(mSAFConnect, If(IsDate(objInvDate), CDate(objInvDate), Today))
+                                            Else
+                                                fNLoanBaseCode = ChildNod.InnerText
+                                            End If
 
                                             ChildNod = NodListChild.SelectSingleNode("InvAdvFXFee")
 
@@ -717,11 +724,10 @@ End Sub
                                                     ElseIf fNInvBaseCode <> objAdvCurrRate Then
                                                         objTotalAdv = SAFServFunctions.Round(fRate * (valFXFee + valFXFeeVat) / ExchRate, 2)
                                                     Else
-                                                        ' When all three currencies agree, the fee is
-                                                        ' multiplied by fRate rather than divided by the
-                                                        ' invoice rate. Example: fee 10 plus VAT 2 at fRate
-                                                        ' 1 gives 12.
-                                                        objTotalAdv = Math.Round((valFXFee + valFXFeeVat) * fRate, 2)
+                                                        ' When all three currencies agree, the fee is not
+                                                        ' converted, like the main row. Example: fee 10 plus
+                                                        ' VAT 2 gives 12.
+                                                        objTotalAdv = Math.Round(valFXFee + valFXFeeVat, 2)
                                                     End If
 
                                                     ' Fee row: Amount 0 and the unconverted fee plus VAT

@@ -274,9 +274,7 @@ Public Class SwedFactRegrImp
                 mCallback.MsgBox(0, SStr(safStrings.str_ErrNoCorrectRows), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
                 GoTo Fel
             End If
-            ' From here, runtime errors are ignored instead of jumping to Err_Import, until
-            ' the first matched invoice resets handling.
-            On Error Resume Next
+            On Error GoTo Err_Import
             ' A False Notify means the user cancelled. Fel then leaves without creating
             ' anything and returns False.
             If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.GotLinesCount, "", ii * 2) Then
@@ -596,23 +594,23 @@ Public Class SwedFactRegrImp
             ' Cancel leaves through Fel after parsing, with nothing created; OK sets bAcc and
             ' ends the loop.
             If mCallback.InputBox(123, paraAcc, SAFTypeLibNET.SAFMsgBoxStyle.OkCancel, "") Then
-                On Error Resume Next
+                On Error GoTo Err_Import
 
                 ' Accounts are looked up by name, so the name must match a GRBankAccount row
                 ' of the owner company.
                 If sFactAccountName <> "" Then
-                    rsBankAC.Find("NAME='" & sFactAccountName & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
+                    rsBankAC.Find("NAME='" & Replace(sFactAccountName, "'", "''") & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
                 Else
-                    rsBankAC.Find("NAME='" & CStr(ParamsValue(paraAcc, "grbankaccount")) & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
+                    rsBankAC.Find("NAME='" & Replace(CStr(ParamsValue(paraAcc, "grbankaccount")), "'", "''") & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
                 End If
 
                 mAccountID = rsBankAC.Field("ID")
                 rsBankAC = Nothing
 
                 If sFactoringCode <> "" Then
-                    rsx.Find("CODE='" & sFactoringCode & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
+                    rsx.Find("CODE='" & Replace(sFactoringCode, "'", "''") & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
                 Else
-                    rsx.Find("CODE='" & CStr(ParamsValue(paraAcc, "factpartner")) & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
+                    rsx.Find("CODE='" & Replace(CStr(ParamsValue(paraAcc, "factpartner")), "'", "''") & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
                 End If
 
                 mPartnerID = rsx.Field("ID")
@@ -711,14 +709,16 @@ Public Class SwedFactRegrImp
                                         ' sInvoiceNo is reused here for the matched SDInvoice
                                         ' ID, not the invoice number. It goes into the SQL
                                         ' unquoted as a number.
-                                        xNodeL2 = xSub1.SelectSingleNode("IDInvoice")
+                                        xNodeL2 = xSub1.SelectSingleNode("IDInvoice[last()]")
                                         sInvoiceNo = xNodeL2.InnerText
+                                        ' Paid and commission are optional, so they are reset per Adv.
+                                        cApproxAdvPaid = 0 : cApproxFactoringComm = 0 : cApproxFactoringComm_VAT = 0
                                         xNodeL2 = xSub1.SelectSingleNode("InvAdvPaid")
-                                        cApproxAdvPaid = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
+                                        If Not xNodeL2 Is Nothing Then cApproxAdvPaid = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
                                         xNodeL2 = xSub1.SelectSingleNode("InvComm")
-                                        cApproxFactoringComm = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
+                                        If Not xNodeL2 Is Nothing Then cApproxFactoringComm = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
                                         xNodeL2 = xSub1.SelectSingleNode("InvCommVat")
-                                        cApproxFactoringComm_VAT = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
+                                        If Not xNodeL2 Is Nothing Then cApproxFactoringComm_VAT = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
                                         xNodeL2 = xSub1.SelectSingleNode("InvNo")
                                         sTxt = xNodeL2.InnerText
                                         xNodeL2 = xSub1.SelectSingleNode("InvDate")
@@ -744,7 +744,13 @@ Public Class SwedFactRegrImp
                                         xNodeL2 = xSub1.SelectSingleNode("SourceDocCur")
                                         sSourceDocCur = xNodeL2.InnerText
                                         xNodeL2 = xSub1.SelectSingleNode("InvCcy")
-                                        sInvCcy = xNodeL2.InnerText
+                                        ' The same fallback as in the first pass.
+                                        If xNodeL2 Is Nothing Then
+                                            xNodeL2 = xSub1.SelectSingleNode("InvDate")
+                                            sInvCcy = SAFServFunctions.BaseCurrencyCode(mSAFConnect, If(IsDate(xNodeL2.InnerText), CDate(xNodeL2.InnerText), Today))
+                                        Else
+                                            sInvCcy = xNodeL2.InnerText
+                                        End If
 
                                         ' Converts the difference only when the file's InvCcy
                                         ' differs from the matched invoice's currency code.

@@ -434,10 +434,9 @@ Public Class SwedResImp
                     GoTo CloseFunctionOK
                 End If
 
-                ' From here, failing statements are stepped over until a matched invoice switches
-                ' the handler back to err_. Notify returning False means the user cancelled, and
-                ' the function leaves without a log.
-                On Error Resume Next
+                ' Notify returning False means the user cancelled, and the function leaves without
+                ' a log.
+                On Error GoTo err_
 
                 If Not mCallback.Notify(1, enuSAFNotifies.saTotalValue, "", tTotalRes * 2) Then GoTo CloseFunctionOK
                 If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, "", 1) Then GoTo CloseFunctionOK
@@ -685,7 +684,7 @@ Public Class SwedResImp
             End If
 
             ' Same error mode and cancel rule as in the forwarded branch.
-            On Error Resume Next
+            On Error GoTo err_
 
             If Not mCallback.Notify(1, enuSAFNotifies.saTotalValue, "", tTotalRes * 2 + tPmtOffNumber * 2) Then GoTo CloseFunctionOK
             If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, "", 1) Then GoTo CloseFunctionOK
@@ -1066,17 +1065,17 @@ Public Class SwedResImp
                 ' Host-supplied FactAccount and FactPartner take precedence over the user's choice
                 ' and are matched by bank account NAME and company CODE.
                 If tFactPartnerLoggedIn <> "" Then
-                    tBankAccountNR.Find("NAME='" & tFactPartnerLoggedIn & "'", SAFFindDirectionEnum.saFindFirst)
+                    tBankAccountNR.Find("NAME='" & Replace(tFactPartnerLoggedIn, "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
                 Else
-                    tBankAccountNR.Find("NAME='" & CStr(ParamsValue(tListParams, "grbankaccount")) & "'", SAFFindDirectionEnum.saFindFirst)
+                    tBankAccountNR.Find("NAME='" & Replace(CStr(ParamsValue(tListParams, "grbankaccount")), "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
                 End If
                 tOwnerBankAcc = CStr(tBankAccountNR.Field("ID"))
                 tBankAccountNR = Nothing
                 If tNetFormat Then
                     If tIDFactPartnerNet <> "" Then
-                        tFactPartnerNet.Find("CODE='" & tIDFactPartnerNet & "'", SAFFindDirectionEnum.saFindFirst)
+                        tFactPartnerNet.Find("CODE='" & Replace(tIDFactPartnerNet, "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
                     Else
-                        tFactPartnerNet.Find("CODE='" & CStr(ParamsValue(tListParams, "factpartner")) & "'", SAFFindDirectionEnum.saFindFirst)
+                        tFactPartnerNet.Find("CODE='" & Replace(CStr(ParamsValue(tListParams, "factpartner")), "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
                     End If
                     tNetPartnerID = CStr(tFactPartnerNet.Field("ID"))
                     tVDBankPartnerName = CStr(tFactPartnerNet.Field("Name"))
@@ -1493,10 +1492,9 @@ NextFwdBuyer:
                                                     ElseIf tPmtCcy <> tSourceCurrency Then
                                                         tExchPaidAmount = CDbl(Round(tVDBankRate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2))
                                                     Else
-                                                        ' Same currency everywhere, so the fee total is only
-                                                        ' scaled by the voucher rate. Example: fees 10 ×
-                                                        ' rate 10.50 = 105.00.
-                                                        tExchPaidAmount = Math.Round((tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) * tVDBankRate, 2)
+                                                        ' Same currency everywhere, so the fee total is not
+                                                        ' converted, like the main row.
+                                                        tExchPaidAmount = Math.Round(tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT, 2)
                                                     End If
                                                     If tExchPaidAmount <> 0 Then
                                                         mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, DocAmount, Amount, ApproxDifference , IDGRCurrency, IDGRCompany, IDGRArticle, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & ", D.ID, " & SQLDouble(tExchPaidAmount) & "," & SQLDouble(0) & ", " & SQLDouble(tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) & ", " & If(CDbl(tCurrencyCode) = 0, "NULL", tCurrencyCode) & ", D.IDPartner, " & If(tFXFeeArticleID = 0, "NULL", CStr(tFXFeeArticleID)) & ",  D.IDBRAccount " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)

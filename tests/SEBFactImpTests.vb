@@ -55,7 +55,22 @@ Public Class SEBFactImpTests
             host.Sql("DELETE FROM SAFSettings WHERE Name = 'FactAdvDocType'")
             Assert.Contains("[message 124] VDBankIn - Advance document type is missing!", host.Import("SEBFactImp", "c.xml", File))
             Assert.Contains("VDBankIn - Advance document type is missing!", host.ReadFile("c.errlog"))
+            host.Setting("VDBankIn", "FactAdvDocType", 3)
+            host.Import("SEBFactImp", "d.xml", File.Replace("C_Crc=""22""", "C_Crc=""99"""))
+            Assert.Contains("Cannot find corresponding currency", host.ReadFile("d.errlog"))
             Assert.Empty(host.Rows("SELECT ID FROM GDocument"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ALaterPaymentDocumentBooksOnlyItsOwnPartners()
+        Using host = NewHost()
+            Dim output = host.Import("SEBFactImp", "pay.xml", File.Replace("</Payment_Explanation>", "<Doc_PDF><Header C_Crc=""22"" Paym_Doc_Num=""PD-2"" Paym_Date=""2024-03-16""/><Paym_Rows><PG_Payer_Total>" &
+                Prow("Beta", "INV-2", "2024-03-02", "200.00", "2.00", "20.00") & "</PG_Payer_Total></Paym_Rows></Doc_PDF></Payment_Explanation>")).Replace(vbCr, "")
+            ' The progress maximum is the document's partner count plus one: two in PD-1, one in PD-2.
+            Assert.Contains("progress: 0 of 3" & vbLf & "Import data...33%" & vbLf & "Import data...67%" & vbLf, output)
+            Assert.Contains("progress: 0 of 2" & vbLf & "Import data...50%" & vbLf, output)
+            Assert.Equal({"PD-1|201", "PD-1|202", "PD-2|202"}, host.Rows("SELECT SourceDocNo || '|' || IDPartner AS D FROM GDocument ORDER BY ID").Select(Function(r) r("D")))
         End Using
     End Sub
 

@@ -1,7 +1,8 @@
 Public Class SEBFactRegrImpTests
 
     ' Alpha's and Beta's rows match on TotalAmount; Gamma's does not; PD-2 has no row section.
-    Private Shared ReadOnly File As String = SEBFactImpTests.File.Replace("</Payment_Explanation>",
+    ' Alpha's row carries an IDInvoice of the bank's own.
+    Private Shared ReadOnly File As String = Replace(SEBFactImpTests.File, "<Prow>", "<Prow><IDInvoice>7</IDInvoice>", 1, 1).Replace("</Payment_Explanation>",
         "<Doc_PDF><Header C_Crc=""22"" Paym_Doc_Num=""PD-2"" Paym_Date=""2024-03-16""/></Doc_PDF></Payment_Explanation>")
 
     ' SEBFactImp's data, with invoice 1 matching on TotalAmount (1000) but not on TotalAmountBase.

@@ -75,6 +75,17 @@ Public Class SEBResImpTests
     End Sub
 
     <Fact>
+    Public Sub ALaterDocPdfTakesOnlyItsOwnPartners()
+        Using host = NewHost()
+            Dim output = host.Import("SEBResImp", "res.xml", File.Replace("</Payment_Explanation>", "<Doc_PDF>" & Header("RD-2", "2024-03-16") & "<Rest_Rows><RG_Payer_Total>" &
+                RRow("Beta", "INV-2", "2024-03-02", "200.00", "8.00", "10.00") & "</RG_Payer_Total></Rest_Rows></Doc_PDF></Payment_Explanation>"), "Second account" & vbLf)
+            ' Each element's progress step is split among its own partners: two in RD-1, one in RD-2.
+            Assert.Contains("Import data...58%" & vbLf & "Loading file structure...83%" & vbLf & "Import data...96%", output)
+            Assert.Equal({"RD-1|201", "RD-1|202", "RD-2|202"}, host.Rows("SELECT SourceDocNo || '|' || IDPartner AS D FROM GDocument ORDER BY ID").Select(Function(r) r("D")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReportsADocPdfWithoutRestRows()
         Using host = NewHost()
             Dim output = host.Import("SEBResImp", "empty.xml", "<Payment_Explanation><Doc_PDF>" & Header("RD-2", "2024-03-16") & "</Doc_PDF></Payment_Explanation>")

@@ -35,9 +35,11 @@ Public Class SampoResImpTests
     End Sub
 
     <Fact>
-    Public Sub RefusesAFileWithoutTheHeader()
+    Public Sub RefusesAFileWithoutTheHeaderOrWithAShortRow()
         Using host = SEBResImpTests.NewHost()
             Assert.Contains("[message 1] Invalid file structure", host.Import("SampoResImp", "bad.csv", File.Substring(Header.Length)))
+            host.Import("SampoResImp", "short.csv", Header & "Alpha;INV-1;1,200.00;EUR;2024-03-01" & vbCrLf & vbCrLf)
+            Assert.Contains("Index was outside the bounds of the array.", host.ReadFile("short.errlog"))
             Assert.Empty(host.Rows("SELECT ID FROM GDocument"))
         End Using
     End Sub

@@ -88,4 +88,33 @@ Public Class SwedFactImpTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnAdvWithoutCurrencyCommissionOrFXFeeTakesNoneOfTheAdvBeforeIt()
+        Using host = NewHost()
+            host.Setting("GRCurrency", "BaseCurrency", 1)
+            host.Invoice(3, 201, "INV-3", "2024-03-05", 300)
+            host.Import("SwedFactImp", "adv.xml", File(Buyer("Alpha",
+                Adv("INV-1", "2024-03-01", "1000.00", "1000.00", "900.00", "20.00", "4.00", FXFee).Replace(">EUR<", ">USD<").Replace("<InvCurrRate>1<", "<InvCurrRate>2<"),
+                "<Adv><InvNo>INV-3</InvNo><InvDate>2024-03-05</InvDate><InvAmt>300.00</InvAmt><InvAmt_E>300.00</InvAmt_E><InvCurrRate>3</InvCurrRate><InvAdvPaid>270.00</InvAdvPaid><InvAdvFXFeeVAT>1.00</InvAdvFXFeeVAT></Adv>")))
+            Dim rows = VoucherRows(host)
+            Assert.Equal({1L, 1L, 3L, 3L}, rows.Select(Function(r) r("IDSourceDoc")))
+            Assert.Equal({1848.0, 12.0, 270.0, 1.0}, rows.Select(Function(r) r("DocAmount")))
+            Assert.Equal({900.0, 0.0, 270.0, 0.0}, rows.Select(Function(r) r("Amount")))
+            Assert.Equal({24.0, 6.0, 0.0, 1.0}, rows.Select(Function(r) r("ApproxDifference")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADataErrorInEitherPassIsReportedAndNotSkipped()
+        Using host = NewHost()
+            host.Import("SwedFactImp", "a.xml", File(Buyer("Alpha", Adv("INV-1", "2024-03-01", "n/a", "1000.00", "900.00", "20.00", "4.00"))))
+            Assert.Contains("Data import error: ", host.ReadFile("a.errlog"))
+            Assert.Equal("", host.ReadFile("a.adv.err"))
+            Assert.Empty(host.Rows("SELECT ID FROM GDocument"))
+            Dim output = host.Import("SwedFactImp", "b.xml", File(Buyer("Alpha", Adv("INV-1", "2024-03-01", "1000.00", "1000.00", "n/a", "20.00", "4.00"))))
+            Assert.Contains("Data import error: ", host.ReadFile("b.errlog"))
+            Assert.DoesNotContain("Data import finished", output)
+        End Using
+    End Sub
+
 End Class

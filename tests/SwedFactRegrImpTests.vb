@@ -47,12 +47,15 @@ Public Class SwedFactRegrImpTests
     End Sub
 
     <Fact>
-    Public Sub RefusesWithoutBookingWhenTheFactoringPartnerIsMissing()
+    Public Sub RefusesWithoutTheFactoringPartnerAndStopsOnADataError()
         Using host = NewHost()
             host.Sql("DELETE FROM SAFSettings WHERE Name = 'FactPartner'")
             Assert.Contains("[message 124] VDBankIn - Factoring default partner is missing!", host.Import("SwedFactRegrImp", "adv.xml", File))
             Assert.Contains("VDBankIn - Factoring default partner is missing!", host.ReadFile("adv.errlog"))
             Assert.Empty(host.Rows("SELECT ID FROM GDocument"))
+            host.Setting("VDBankIn", "FactPartner", 300)
+            Assert.DoesNotContain("Data import finished", host.Import("SwedFactRegrImp", "b.xml", File.Replace("<InvAdvPaid>900.00<", "<InvAdvPaid>n/a<")))
+            Assert.Contains("Data import error: ", host.ReadFile("b.errlog"))
         End Using
     End Sub
 

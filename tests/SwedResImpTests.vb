@@ -38,6 +38,7 @@ Public Class SwedResImpTests
             host.Invoice(4, 201, "INV-4", "2024-03-04", 300)
             host.Sql("ALTER TABLE SDInvoice ADD COLUMN LastPaid DATE")
             host.Setting("VDBankIn", "LastPaidDateField", "LastPaid")
+            host.Sql("UPDATE GRCurrency SET ExchangeRate = 2 WHERE ID = 1")
             Dim output = host.Import("SwedResImp", "res.xml", File("EUR", "LIST_RES_BUYER",
                 "Res_Buyer", "Alpha", Res("INV-1", "2024-03-01", "1000.00", "200;150;5;Less payment;40", "<InvResFXFee>4</InvResFXFee><InvResFXFeeVAT>1</InvResFXFeeVAT>") &
                                       Res("INV-4", "2024-03-04", "300.00", "100;90;5;;0"),
