@@ -646,6 +646,7 @@ MyExit_:
     RowsRecSub = Nothing
     Node = Nothing
     Err.Clear()
+    ISAFImportExportNET_ImportData = bAllCorrect
   End Function
 
   Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData

@@ -719,6 +719,7 @@ L3:
         tRowNode = Nothing
         subNode = Nothing
         Err.Clear()
+        ImportData = tOne
     End Function
 
 

@@ -523,6 +523,7 @@ ext_f:
         obFkDok = Nothing
         phaser = Nothing
         Err.Clear()
+        ImportData = faktFileOpened
     End Function
     Public Function ExportData(ByVal SAFObject As Mellaria.SAF.SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ExportData
 

@@ -566,6 +566,7 @@ L_9:
         tRS1 = Nothing
         tIDs = Nothing
         Err.Clear()
+        ISAFImportExportNET_ImportData = tFound
     End Function
 
     Public Function ExportData(ByVal SAFObject As ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData

@@ -856,6 +856,7 @@ fMyEnd:
         RS1 = Nothing
         hshPartner = Nothing
         Err.Clear()
+        SAFPluginNET_ISAFImportExportNET_ImportData = ZZeroO
     End Function
 
     Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ExportData
