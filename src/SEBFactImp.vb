@@ -57,34 +57,34 @@ Public Class SEBFactImp
     ''' </summary>
     Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ImportData
         Dim MESSAGES As String, RetVal As Boolean, aDocAdvXML As System.Xml.XmlDocument
-        Dim RootNode As System.Xml.XmlElement, A As Integer
+        Dim RootNode As System.Xml.XmlElement, DocCount As Integer
         Dim PartnersHash As System.Collections.Generic.HashSet(Of Integer)
         Dim arow, prow As System.Xml.XmlNode
-        Dim ISOCurrency As String, Advoc As SAFTypeLibNET.ISAFObject, VDBank As SAFTypeLibNET.ISAFObject
+        Dim ISOCurrency As String, InvoiceObj As SAFTypeLibNET.ISAFObject, VDBank As SAFTypeLibNET.ISAFObject
         Dim CurrencyObj As SAFTypeLibNET.ISAFObject
-        Dim SDNr As String, SDDate As String, PayerID As String, PayerName As String
+        Dim SDNr As String, SDDate As String, PayerName As String
         Dim PaymDocNr As String, PaymDate As String
         Dim GRCurrencyID As String
-        Dim node, node1, HeaderNode, tNode As System.Xml.XmlNode, ErrMsg As String, Qry As String
-        Dim tSuma As Double, tText As String
+        Dim node, node1, HeaderNode As System.Xml.XmlNode, ErrMsg As String, Qry As String
+        Dim tSuma As Double, tDeadline As String
         Dim VDBankRows As SAFTypeLibNET.ISAFObject
         Dim AccountName As String, ErrDesc As String
         Dim PaymentExplHC As Double, PaymReal As Double
-        Dim tPayerName As String
-        Dim AdvMultipleBodies As Boolean, VDBankRowImp As Boolean
-        Dim hcPayverBankAccountID As String, paramsBAcc As SAFParamsTypeLib.ISAFParams
-        Dim CompanyID As String, tPayerNames() As String, BAccCount As Integer
-        Dim ProcCount As Double, Done As Double
+        Dim tPaym As String
+        Dim BankAccountChosen As Boolean, VDBankRowImp As Boolean
+        Dim paramsBAcc As SAFParamsTypeLib.ISAFParams
+        Dim OwnerBankAccID As String, tBankAccountNames() As String, BAccCount As Integer
+        Dim ProcCount As Double, ProgressStep As Double
         Dim lBankID As Integer
         Dim File1 As System.IO.StreamWriter
 
         MESSAGES = ""
         VDBank = Nothing
         VDBankRows = Nothing
-        ReDim tPayerNames(-1)
-        CompanyID = ""
-        tText = ""
-        tPayerName = ""
+        ReDim tBankAccountNames(-1)
+        OwnerBankAccID = ""
+        tDeadline = ""
+        tPaym = ""
         AccountName = ""
 
         On Error GoTo parserror
@@ -154,9 +154,9 @@ Public Class SEBFactImp
             GoTo CleanUp
         End If
 
-        A = RootNode.ChildNodes.Count
-        If A Then
-            Done = 100 / (A * 2)
+        DocCount = RootNode.ChildNodes.Count
+        If DocCount Then
+            ProgressStep = 100 / (DocCount * 2)
             ProcCount = 2
         Else
             mCallback.MsgBox(0, SStr(UIStrings.safStrings.str_ErrNoCorrectRows), SAFTypeLibNET.SAFMsgBoxStyle.msbExclamation + SAFTypeLibNET.SAFMsgBoxStyle.msbOKOnly, "", "", 0)
@@ -289,8 +289,8 @@ Public Class SEBFactImp
                                 " from SDINVOICE where DocState<>'F' and TotalAmountBase=" & ServFunctions.SAFServFunctions.SQLDouble(tSuma) & _
                                 " and Sourcedocno='" & Replace(SDNr, "'", "''") & "' and DocDate=" & ServFunctions.SAFServFunctions.SQLDate(CDate(SDDate), False, True)
 
-                            Advoc = mSAFConnect.Parent.InitObject(Qry, "", "", "", SAFTypeLibNET.SAFRecordSetType.safReadOnlyRecordSet)
-                            If Advoc.EOF Then
+                            InvoiceObj = mSAFConnect.Parent.InitObject(Qry, "", "", "", SAFTypeLibNET.SAFRecordSetType.safReadOnlyRecordSet)
+                            If InvoiceObj.EOF Then
                                 ' Each Prow gets an Error child as a marker: "Yes" means unmatched
                                 ' and "No" means matched. The second pass below reads only these
                                 ' markers, plus the IDInvoice and IDPartner children added here.
@@ -298,15 +298,15 @@ Public Class SEBFactImp
                                 node1.InnerText = "Yes"
                                 prow.AppendChild(node1)
 
-                                ' Collects the fields for the unmatched-payment report. tPayerName
-                                ' is reused for the PG_Paym amount, normalised through CDbl.
+                                ' Collects the fields for the unmatched-payment report. tPaym
+                                ' holds the PG_Paym amount, normalised through CDbl.
                                 node1 = prow.FirstChild
                                 Do
                                     Select Case node1.Name
                                         Case "PG_Inv_Deadline"
-                                            tText = node1.InnerText
+                                            tDeadline = node1.InnerText
                                         Case "PG_Paym"
-                                            tPayerName = CStr(CDbl(Replace(Replace(node1.InnerText, " ", ""), ".", VB6Helper.VB6Helper.Vb6Format(0, "#."))))
+                                            tPaym = CStr(CDbl(Replace(Replace(node1.InnerText, " ", ""), ".", VB6Helper.VB6Helper.Vb6Format(0, "#."))))
                                         Case "PG_Inv_AKT"
                                             PaymentExplHC = CDbl(Replace(Replace(node1.InnerText, " ", ""), ".", VB6Helper.VB6Helper.Vb6Format(0, "#.")))
                                         Case "PG_Paym_Real"
@@ -324,57 +324,55 @@ Public Class SEBFactImp
                                 ' Semicolon-separated report line: payment number, payment date,
                                 ' invoice number, payer, invoice date, deadline, amount, PG_Paym,
                                 ' PG_Inv_AKT, PG_Paym_Real.
-                                MESSAGES = MESSAGES & PaymDocNr & ";" & PaymDate & ";" & SDNr & ";" & PayerName & ";" & SDDate & ";" & tText & ";" & CStr(tSuma) & ";" & tPayerName & ";" & CStr(PaymentExplHC) & ";" & CStr(PaymReal) & vbNewLine
+                                MESSAGES = MESSAGES & PaymDocNr & ";" & PaymDate & ";" & SDNr & ";" & PayerName & ";" & SDDate & ";" & tDeadline & ";" & CStr(tSuma) & ";" & tPaym & ";" & CStr(PaymentExplHC) & ";" & CStr(PaymReal) & vbNewLine
                             Else
                                 node1 = aDocAdvXML.CreateNode(System.Xml.XmlNodeType.Element, "Error", "")
                                 node1.InnerText = "No"
                                 prow.AppendChild(node1)
 
                                 ' If several invoices match, only the first record is used.
-                                Advoc.FirstRec()
+                                InvoiceObj.FirstRec()
                                 node1 = aDocAdvXML.CreateNode(System.Xml.XmlNodeType.Element, "IDInvoice", "")
-                                node1.InnerText = Advoc.Field("ID")
+                                node1.InnerText = InvoiceObj.Field("ID")
                                 prow.AppendChild(node1)
                                 node1 = aDocAdvXML.CreateNode(System.Xml.XmlNodeType.Element, "IDPartner", "")
-                                node1.InnerText = Advoc.Field("IDPartner")
+                                node1.InnerText = InvoiceObj.Field("IDPartner")
                                 prow.AppendChild(node1)
                                 node1 = aDocAdvXML.CreateNode(System.Xml.XmlNodeType.Element, "PartnerName", "")
-                                node1.InnerText = Advoc.Field("PartnerName")
+                                node1.InnerText = InvoiceObj.Field("PartnerName")
                                 prow.AppendChild(node1)
                                 node1 = aDocAdvXML.CreateNode(System.Xml.XmlNodeType.Element, "PartnerAddr", "")
-                                node1.InnerText = Advoc.Field("PartnerAddr")
+                                node1.InnerText = InvoiceObj.Field("PartnerAddr")
                                 prow.AppendChild(node1)
 
                                 ' The set ignores duplicates, so each partner gets one bank
                                 ' document per payment document however many of its invoices are
                                 ' paid.
                                 On Error Resume Next
-                                PartnersHash.Add(Advoc.Field("IDPartner"))
+                                PartnersHash.Add(InvoiceObj.Field("IDPartner"))
                                 ' Errors jump to parserror again from here on.
                                 On Error GoTo parserror
-                                Advoc = Nothing
+                                InvoiceObj = Nothing
                             End If
                         End If
 
                         ' Reset per row so values from one Prow do not appear in the next row's
                         ' report line.
-                        tPayerName = ""
-                        PayerID = ""
-                        hcPayverBankAccountID = ""
+                        tPaym = ""
                         PaymentExplHC = 0
                         tSuma = 0
                         PaymReal = 0
                         SDDate = ""
                         SDNr = ""
-                        tText = ""
+                        tDeadline = ""
                     End If
                     PayerName = ""
                 Next
             Next
 
-            ' The owner bank account is asked for once per import. AdvMultipleBodies stays True
-            ' for later Doc_PDF elements, which reuse CompanyID.
-            If Not AdvMultipleBodies Then
+            ' The owner bank account is asked for once per import. BankAccountChosen stays True
+            ' for later Doc_PDF elements, which reuse OwnerBankAccID.
+            If Not BankAccountChosen Then
                 Dim OwnerID As String, OwnerBankAcc As SAFTypeLibNET.ISAFObject
                 BAccCount = 0
                 OwnerID = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False)
@@ -388,10 +386,10 @@ Public Class SEBFactImp
                             If CInt(OwnerBankAcc.Field("ID")) = mDocAccountID Then
                                 AccountName = OwnerBankAcc.Field("Name")
                             End If
-                            ' Despite its name, tPayerNames holds the owner's bank account names
-                            ' for the selection list, grown one slot at a time.
-                            ReDim Preserve tPayerNames(BAccCount)
-                            tPayerNames(BAccCount) = OwnerBankAcc.Field("NAME")
+                            ' tBankAccountNames holds the owner's bank account names for the
+                            ' selection list, grown one slot at a time.
+                            ReDim Preserve tBankAccountNames(BAccCount)
+                            tBankAccountNames(BAccCount) = OwnerBankAcc.Field("NAME")
                             BAccCount += 1
                             OwnerBankAcc.NextRec()
                         Loop
@@ -399,7 +397,7 @@ Public Class SEBFactImp
                 End If
                 paramsBAcc = mSAFConnect.Parent.newISAFParams()
                 Do
-                    ServFunctions.SAFServFunctions.ParamsValue(paramsBAcc, "grbankaccount") = tPayerNames
+                    ServFunctions.SAFServFunctions.ParamsValue(paramsBAcc, "grbankaccount") = tBankAccountNames
                     ' The account set in the FactAccount option is preselected when it belongs to
                     ' the owner company.
                     If AccountName <> "" Then
@@ -408,19 +406,19 @@ Public Class SEBFactImp
                     ServFunctions.SAFServFunctions.ParamsValue(paramsBAcc, "grbankaccount", "mustexist") = True
                     ServFunctions.SAFServFunctions.ParamsValue(paramsBAcc, "grbankaccount", "selectonly") = True
                     ' Cancelling skips booking for this payment document. The next Doc_PDF asks
-                    ' again, because AdvMultipleBodies is still False.
+                    ' again, because BankAccountChosen is still False.
                     If mCallback.InputBox(123, paramsBAcc, SAFTypeLibNET.SAFMsgBoxStyle.msbArrowCursor, "") Then
                         On Error GoTo parserror
                         ' The chosen name is looked up in the owner's account list to get the ID
                         ' stored in IDOwnerBAcc.
                         OwnerBankAcc.Find("NAME='" & Replace(ServFunctions.SAFServFunctions.ParamsValue(paramsBAcc, "grbankaccount"), "'", "''") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
-                        CompanyID = OwnerBankAcc.Field("ID")
+                        OwnerBankAccID = OwnerBankAcc.Field("ID")
                         OwnerBankAcc = Nothing
-                        AdvMultipleBodies = True
+                        BankAccountChosen = True
                     Else
                         GoTo NextDoc
                     End If
-                Loop While Not AdvMultipleBodies
+                Loop While Not BankAccountChosen
             End If
 
             ' The progress maximum is the partner count plus one.
@@ -429,13 +427,13 @@ Public Class SEBFactImp
             End If
             ' Progress step per partner, with one extra slot. For example, 3 partners give 25, so
             ' the prompts show 25%, 50% and 75%.
-            Done = 100 / (PartnersHash.Count + 1)
+            ProgressStep = 100 / (PartnersHash.Count + 1)
             ProcCount = 1
             For Each PartnerID As Integer In PartnersHash
                 ProcCount += 1
                 ' Cancelling in the progress window skips the remaining partners of this payment
                 ' document.
-                If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.notifyPrompt, SStr(UIStrings.safStrings.str_Import) & VB6Helper.VB6Helper.Vb6Format(Done * (ProcCount - 1), "###") & "%", ProcCount - 1) Then
+                If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.notifyPrompt, SStr(UIStrings.safStrings.str_Import) & VB6Helper.VB6Helper.Vb6Format(ProgressStep * (ProcCount - 1), "###") & "%", ProcCount - 1) Then
                     GoTo NextDoc
                 End If
 
@@ -475,7 +473,7 @@ Public Class SEBFactImp
                                         .Field("IDGRDocType") = mDocTypeID
                                         .Field("IDGRDocSeries") = mDocSeriesID
                                         .Field("DocName") = "VDBank"
-                                        .Field("IDOwnerBAcc") = CompanyID
+                                        .Field("IDOwnerBAcc") = OwnerBankAccID
                                         .Update()
 
                                         ' The ID is read after Update and becomes IDVDVoucher for
@@ -603,10 +601,9 @@ CleanUp:
         arow = Nothing
         VDBank = Nothing
         VDBankRows = Nothing
-        Advoc = Nothing
+        InvoiceObj = Nothing
         PartnersHash = Nothing
         HeaderNode = Nothing
-        tNode = Nothing
         prow = Nothing
         node = Nothing
         Err.Clear()
