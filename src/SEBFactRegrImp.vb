@@ -54,18 +54,18 @@ Public Class SEBFactRegrImp
   End Sub
 
   Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
-    Dim bPrePayImported As Boolean, blPosted As Boolean, bAccountSet As Boolean, vatInclusive As Boolean, bAllCorrect As Boolean
-    Dim PayImportExpl As ISAFObject = Nothing, ImpPayms As ISAFObject = Nothing, CurrObj As ISAFObject, Inv As ISAFObject
-    Dim Payment As ISAFObject, Account As ISAFObject
-    Dim InvoiceCurrency As String, CorrCalc As String, InvDate As String, SourceDocNo As String, AccPayment As String
-    Dim sError As String, ErrString As String, AccCompany As String, strSQL As String, AttribName As String
-    Dim strCalc As String = "", strNum As String
-    Dim AccountDefault As String = "", CompanyCode As String = "", CompanyName As String = "", AccAccount As String = "", CompanyID As String = ""
-    Dim RowsRec As XmlElement, objAttrib As XmlNode, HeaderRec As XmlNode, strPayRowTemp As XmlNode
+    Dim bPrePayImported As Boolean, blPosted As Boolean, bAccountSet As Boolean, FillApproxDifference As Boolean, bAllCorrect As Boolean
+    Dim VDBank As ISAFObject = Nothing, VDBankRows As ISAFObject = Nothing, CurrObj As ISAFObject, Inv As ISAFObject
+    Dim Company As ISAFObject, Account As ISAFObject
+    Dim CurrencyCode As String, CurrencyID As String, PaymDate As String, SourceDocNo As String, RowExplanation As String
+    Dim sError As String, ErrString As String, OwnerCompanyID As String, strSQL As String
+    Dim strPaym As String = ""
+    Dim AccountDefault As String = "", CompanyCode As String = "", CompanyName As String = "", OwnerBankAccID As String = "", CompanyID As String = ""
+    Dim RowsRec As XmlElement, objAttrib As XmlNode, HeaderRec As XmlNode
     Dim RowsCol As XmlNode, Node As XmlNode, RowsRecSub As XmlNode
-    Dim Parameters As ISAFParams, i As Integer, CountId As Integer, ItemCount As Integer, ImpPaymsID As Integer, ImpPaymsRowsID As Integer, rowImport As Integer
+    Dim Parameters As ISAFParams, i As Integer, CountId As Integer, ItemCount As Integer, VDBankID As Integer, PartnerID As Integer
     Dim PayDeadline As String = "", PayPayer As String, PayNumDate As String, PayNum As String
-    Dim PayAmount As Double, PayAmountP As Double, PaymentValue As Double, CoeffImp As Double, lalast As Double
+    Dim PayAmount As Double, PayInvAKT As Double, PaymentValue As Double, ProgressStep As Double, ProgressPos As Double
     Dim strImpErrMes As String = ""
     Dim XMLControl As XmlDocument
     Dim strWrite As StreamWriter
@@ -89,7 +89,7 @@ Public Class SEBFactRegrImp
     ' The liability account is read from the Default_BRAccount section, not from VDBankIn.
     mDocLiabilityAccountID = CInt(mSAFConnect.GetUserOption(mSAFConnect.UserID, "Default_BRAccount", "FactLiability", 0, False))
     mFactPartnerID = CInt(mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactPartner", 0, False))
-    vatInclusive = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactRegrFillApproxDifference", 0, False)
+    FillApproxDifference = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactRegrFillApproxDifference", 0, False)
     On Error Resume Next
     ' Vb6Format(0, "#.") yields the current decimal separator, so a dot-written value such as
     ' "0.05" parses under a comma locale. If the option is missing or cannot be parsed, the field
@@ -133,16 +133,16 @@ Public Class SEBFactRegrImp
       GoTo MyError
     End If
 
-    Payment = mSAFConnect.Parent.InitObject("Select Name From GRCOMPANY where ID=" & mFactPartnerID, "", "", "", SAFRecordSetType.rtOpenStatic)
-    If Not Payment Is Nothing Then
-      If Not Payment.EOF Then
-        CompanyName = CStr(Payment.Field("Name"))
+    Company = mSAFConnect.Parent.InitObject("Select Name From GRCOMPANY where ID=" & mFactPartnerID, "", "", "", SAFRecordSetType.rtOpenStatic)
+    If Not Company Is Nothing Then
+      If Not Company.EOF Then
+        CompanyName = CStr(Company.Field("Name"))
       End If
     End If
-    Payment = Nothing
+    Company = Nothing
 
-    ' sError serves as the context message if a later step jumps to MyError. It is updated at 178
-    ' and 193 as the parsing moves on.
+    ' sError serves as the context message if a later step jumps to MyError. It is updated as the
+    ' parsing moves on.
     sError = SStr(safStrings.str_ErrOpenFile)
 
     XMLControl = New XmlDocument
@@ -163,8 +163,8 @@ Public Class SEBFactRegrImp
     ItemCount = RowsRec.ChildNodes.Count
     If ItemCount Then
       ' An empty root element ends the import with a message.
-      CoeffImp = 100 / (ItemCount * 2)
-      lalast = 2
+      ProgressStep = 100 / (ItemCount * 2)
+      ProgressPos = 2
     Else
       mCallback.MsgBox(0, SStr(safStrings.str_ErrNoCorrectRows), SAFMsgBoxStyle.mbStop, "", "", 0)
       GoTo MyExit_
@@ -183,24 +183,24 @@ Public Class SEBFactRegrImp
           mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), SAFMsgBoxStyle.mbStop, "", "", 0)
           GoTo MyExit_
         Else
-          InvoiceCurrency = objAttrib.InnerText
+          CurrencyCode = objAttrib.InnerText
           objAttrib = Nothing
           sError = SStr(safStrings.str_ErrOpenGRCurrency)
           ' The file sends numeric currency codes. Only 1, 22 and 2 are mapped; any other value is
           ' looked up in GRCurrency.CODE as it stands.
-          If InvoiceCurrency = "1" Then
-            InvoiceCurrency = "EEK"
-          ElseIf InvoiceCurrency = "22" Then
-            InvoiceCurrency = "EUR"
-          ElseIf InvoiceCurrency = "2" Then
-            InvoiceCurrency = "USD"
+          If CurrencyCode = "1" Then
+            CurrencyCode = "EEK"
+          ElseIf CurrencyCode = "22" Then
+            CurrencyCode = "EUR"
+          ElseIf CurrencyCode = "2" Then
+            CurrencyCode = "USD"
           End If
-          CurrObj = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(InvoiceCurrency, "'", "''") & "'", "", "", "", SAFRecordSetType.rtOpenDynamic)
+          CurrObj = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(CurrencyCode, "'", "''") & "'", "", "", "", SAFRecordSetType.rtOpenDynamic)
           If CurrObj Is Nothing Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrOpenGRCurrency), SAFMsgBoxStyle.mbStop, "", "", 0)
             GoTo MyExit_
           Else
-            CorrCalc = CStr(CurrObj.Field("ID"))
+            CurrencyID = CStr(CurrObj.Field("ID"))
             CurrObj = Nothing
             sError = SStr(safStrings.str_ErrDataError)
           End If
@@ -219,7 +219,7 @@ Public Class SEBFactRegrImp
           mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), SAFMsgBoxStyle.mbStop, "", "", 0)
           GoTo MyExit_
         Else
-          InvDate = objAttrib.InnerText
+          PaymDate = objAttrib.InnerText
           objAttrib = Nothing
         End If
       End If
@@ -230,13 +230,13 @@ Public Class SEBFactRegrImp
       ' A Doc_PDF without payment rows is written to the error text and skipped, and the import
       ' continues with the next Doc_PDF.
       If RowsCol Is Nothing Then
-        strImpErrMes = strImpErrMes & SStr(safStrings.str_AdvanceSectionDontExist, SourceDocNo, InvDate) & vbNewLine
-        GoTo PaymNotFound
+        strImpErrMes = strImpErrMes & SStr(safStrings.str_AdvanceSectionDontExist, SourceDocNo, PaymDate) & vbNewLine
+        GoTo NextDoc
       End If
 
       If RowsCol.ChildNodes.Count = 0 Then
-        strImpErrMes = strImpErrMes & SStr(safStrings.str_AdvanceSectionDontExist, SourceDocNo, InvDate) & vbNewLine
-        GoTo PaymNotFound
+        strImpErrMes = strImpErrMes & SStr(safStrings.str_AdvanceSectionDontExist, SourceDocNo, PaymDate) & vbNewLine
+        GoTo NextDoc
       End If
 
       For Each Node In RowsCol.ChildNodes
@@ -247,7 +247,7 @@ Public Class SEBFactRegrImp
         End If
 
         For Each RowsRecSub In Node.ChildNodes
-          ' Only Prow children are processed. PayPayer is still cleared for every child at 330.
+          ' Only Prow children are processed. PayPayer is still cleared for every child.
           If RowsRecSub.Name = "Prow" Then
             objAttrib = RowsRecSub.SelectSingleNode("PG_Inv_Payer")
             If objAttrib Is Nothing Then
@@ -291,7 +291,7 @@ Public Class SEBFactRegrImp
                         " and Sourcedocno='" & Replace(PayNum, "'", "''") & "' and DocDate=" & SQLDate(CDate(PayNumDate), False, True)
               Inv = mSAFConnect.Parent.InitObject(strSQL, "", "", "", SAFRecordSetType.rtOpenForwardOnlyReadOnly)
               ' An unmatched Prow gets an Error=Yes child and a matched one gets Error=No. The
-              ' partner pass at 421 reads these markers back, so rows without a marker are never
+              ' partner pass below reads these markers back, so rows without a marker are never
               ' imported.
               If Inv.EOF Then
                 objAttrib = XMLControl.CreateNode(XmlNodeType.Element, "Error", "")
@@ -303,10 +303,10 @@ Public Class SEBFactRegrImp
                 Do
                   Select Case objAttrib.Name
                     Case "PG_Inv_Deadline" : PayDeadline = objAttrib.InnerText
-                    ' strCalc is a String, so the parsed number is turned back into text in the
+                    ' strPaym is a String, so the parsed number is turned back into text in the
                     ' current locale.
-                    Case "PG_Paym" : strCalc = CDbl(Replace(Replace(objAttrib.InnerText, " ", "", 1, -1, CompareMethod.Text), ".", Vb6Format(0, "#."), 1, -1, CompareMethod.Text))
-                    Case "PG_Inv_AKT" : PayAmountP = CDbl(Replace(Replace(objAttrib.InnerText, " ", "", 1, -1, CompareMethod.Text), ".", Vb6Format(0, "#."), 1, -1, CompareMethod.Text))
+                    Case "PG_Paym" : strPaym = CDbl(Replace(Replace(objAttrib.InnerText, " ", "", 1, -1, CompareMethod.Text), ".", Vb6Format(0, "#."), 1, -1, CompareMethod.Text))
+                    Case "PG_Inv_AKT" : PayInvAKT = CDbl(Replace(Replace(objAttrib.InnerText, " ", "", 1, -1, CompareMethod.Text), ".", Vb6Format(0, "#."), 1, -1, CompareMethod.Text))
                     Case "PG_Paym_Real" : PaymentValue = CDbl(Replace(Replace(objAttrib.InnerText, " ", "", 1, -1, CompareMethod.Text), ".", Vb6Format(0, "#."), 1, -1, CompareMethod.Text))
                     Case "PG_Inv_Payer" : PayPayer = objAttrib.InnerText
                   End Select
@@ -319,7 +319,7 @@ Public Class SEBFactRegrImp
                 End If
                 ' The report fields are separated by semicolons in this order, one line per
                 ' unmatched row.
-                strImpErrMes = strImpErrMes & SourceDocNo & ";" & InvDate & ";" & PayNum & ";" & PayPayer & ";" & PayNumDate & ";" & PayDeadline & ";" & PayAmount & ";" & strCalc & ";" & PayAmountP & ";" & PaymentValue & vbNewLine
+                strImpErrMes = strImpErrMes & SourceDocNo & ";" & PaymDate & ";" & PayNum & ";" & PayPayer & ";" & PayNumDate & ";" & PayDeadline & ";" & PayAmount & ";" & strPaym & ";" & PayInvAKT & ";" & PaymentValue & vbNewLine
               Else
                 objAttrib = XMLControl.CreateNode(XmlNodeType.Element, "Error", "")
                 objAttrib.InnerText = "No"
@@ -352,10 +352,8 @@ Public Class SEBFactRegrImp
             End If
             ' These resets keep values from one Prow from leaking into the report line of the
             ' next.
-            strCalc = ""
-            strNum = ""
-            AttribName = ""
-            PayAmountP = 0.0#
+            strPaym = ""
+            PayInvAKT = 0.0#
             PayAmount = 0.0#
             PaymentValue = 0.0#
             PayNumDate = ""
@@ -370,10 +368,10 @@ Public Class SEBFactRegrImp
       ' unless the dialog was cancelled, in which case it is asked again.
       If Not bAccountSet Then
         i = 0 : CountId = 0
-        AccCompany = CStr(mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False))
+        OwnerCompanyID = CStr(mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False))
         ' Only bank accounts of the owner company are offered. The entry matching FactAccount is
         ' preselected.
-        Account = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & AccCompany, "", "", "", SAFRecordSetType.rtOpenDynamic)
+        Account = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & OwnerCompanyID, "", "", "", SAFRecordSetType.rtOpenDynamic)
         If Not Account Is Nothing Then
           If Not Account.EOF Then
             Account.FirstRec()
@@ -388,18 +386,18 @@ Public Class SEBFactRegrImp
             End While
           End If
         End If
-        Payment = mSAFConnect.Parent.InitObject("Select Code,Name,ID From GRCOMPANY", "", "", "", SAFRecordSetType.rtOpenStatic)
-        If Not Payment Is Nothing Then
-          If Not Payment.EOF Then
-            Payment.FirstRec()
-            While Not Payment.EOF
-              If CInt(Payment.Field("ID")) = mFactPartnerID Then
-                CompanyCode = CStr(Payment.Field("Code"))
+        Company = mSAFConnect.Parent.InitObject("Select Code,Name,ID From GRCOMPANY", "", "", "", SAFRecordSetType.rtOpenStatic)
+        If Not Company Is Nothing Then
+          If Not Company.EOF Then
+            Company.FirstRec()
+            While Not Company.EOF
+              If CInt(Company.Field("ID")) = mFactPartnerID Then
+                CompanyCode = CStr(Company.Field("Code"))
               End If
               ReDim Preserve partcodes(CountId)
-              partcodes(CountId) = CStr(Payment.Field("Code"))
+              partcodes(CountId) = CStr(Company.Field("Code"))
               CountId = CountId + 1
-              Payment.NextRec()
+              Company.NextRec()
             End While
           End If
         End If
@@ -424,21 +422,21 @@ Public Class SEBFactRegrImp
           If mCallback.InputBox(123, Parameters, SAFMsgBoxStyle.mbOKCancel, "") Then
             On Error GoTo MyError
             ' Find uses the first account with the chosen name.
-            Account.Find("NAME='" & Replace(CStr(ParamsValue(Parameters, "grbankaccount")), "'", "''") & "'", 0)
-            AccAccount = CStr(Account.Field("ID"))
+            Account.Find("NAME='" & Replace(CStr(ParamsValue(Parameters, "grbankaccount")), "'", "''") & "'", SAFFindDirectionEnum.safFindFirst)
+            OwnerBankAccID = CStr(Account.Field("ID"))
             Account = Nothing
 
-            Payment.Find("CODE='" & Replace(CStr(ParamsValue(Parameters, "factpartner")), "'", "''") & "'", 0)
-            CompanyID = CStr(Payment.Field("ID"))
-            ' The name of the partner picked in the dialog replaces the one read at 131 and
+            Company.Find("CODE='" & Replace(CStr(ParamsValue(Parameters, "factpartner")), "'", "''") & "'", SAFFindDirectionEnum.safFindFirst)
+            CompanyID = CStr(Company.Field("ID"))
+            ' The name of the partner picked in the dialog replaces the one read for FactPartner and
             ' becomes the document's PartnerName.
-            CompanyName = CStr(Payment.Field("Name"))
-            Payment = Nothing
+            CompanyName = CStr(Company.Field("Name"))
+            Company = Nothing
 
             bAccountSet = True
           Else
             ' Cancel skips the rest of this Doc_PDF. The next Doc_PDF shows the dialog again.
-            GoTo PaymNotFound
+            GoTo NextDoc
           End If
         Loop While Not bAccountSet
       End If
@@ -449,21 +447,21 @@ Public Class SEBFactRegrImp
         GoTo MyExit_
       End If
 
-      ' With 3 partners, CoeffImp = 25 and lalast starts at 1.25, which shows "6%". Each partner
-      ' then adds 1, giving 31%, 56% and 81%.
-      CoeffImp = 100 / (PartnersID.Count + 1)
-      lalast = 1
-      lalast += 1 / (PartnersID.Count + 1)
-      If Not mCallback.Notify(1, enuSAFNotifies.sfSetPosition, SStr(safStrings.str_Import) & Vb6Format(CoeffImp * (lalast - 1), "###") & "%", lalast) Then
-        GoTo PaymNotFound
+      ' With 3 partners, ProgressStep = 25 and ProgressPos starts at 1.25, which shows "6%".
+      ' Each partner then adds 1, giving 31%, 56% and 81%.
+      ProgressStep = 100 / (PartnersID.Count + 1)
+      ProgressPos = 1
+      ProgressPos += 1 / (PartnersID.Count + 1)
+      If Not mCallback.Notify(1, enuSAFNotifies.sfSetPosition, SStr(safStrings.str_Import) & Vb6Format(ProgressStep * (ProgressPos - 1), "###") & "%", ProgressPos) Then
+        GoTo NextDoc
       End If
 
       ' For each partner, all rows of the current Doc_PDF are scanned again and only rows with
       ' Error=No and that IDPartner are imported.
-      For Each rowImport In PartnersID
-        lalast += 1
-        If Not mCallback.Notify(1, enuSAFNotifies.sfSetPosition, SStr(safStrings.str_Import) & Vb6Format(CoeffImp * (lalast - 1), "###") & "%", lalast - 1) Then
-          GoTo PaymNotFound
+      For Each PartnerID In PartnersID
+        ProgressPos += 1
+        If Not mCallback.Notify(1, enuSAFNotifies.sfSetPosition, SStr(safStrings.str_Import) & Vb6Format(ProgressStep * (ProgressPos - 1), "###") & "%", ProgressPos - 1) Then
+          GoTo NextDoc
         End If
         ' RowsRec is the current Doc_PDF here, since the outer loop reuses the variable that held
         ' the root.
@@ -472,19 +470,18 @@ Public Class SEBFactRegrImp
           For Each RowsRecSub In Node.ChildNodes
             objAttrib = RowsRecSub.SelectSingleNode("Error[last()]")
             If objAttrib Is Nothing Then
-              GoTo SkipPrepayimportPpp
+              GoTo NextRow
             End If
             If objAttrib.InnerText = "No" Then
               objAttrib = RowsRecSub.SelectSingleNode("IDPartner[last()]")
-              If objAttrib.InnerText = CStr(rowImport) Then
+              If objAttrib.InnerText = CStr(PartnerID) Then
                 If Not blPosted Then
-                  ImpPaymsRowsID = rowImport
                   ' bPrePayImported is set once and never cleared, so only the first partner to
                   ' reach here creates a VDBank document. Rows of later partners and later Doc_PDF
-                  ' elements are inserted under the same ImpPaymsID.
+                  ' elements are inserted under the same VDBankID.
                   If Not bPrePayImported Then
-                    PayImportExpl = mSAFConnect.Parent.InitObject("VDBank", "", "", "", SAFRecordSetType.rtOpenDynamic)
-                    With PayImportExpl
+                    VDBank = mSAFConnect.Parent.InitObject("VDBank", "", "", "", SAFRecordSetType.rtOpenDynamic)
+                    With VDBank
                       'disable logging
                       .Execute("DisableLogging", Nothing, 0)
                       .AddNew()
@@ -492,9 +489,9 @@ Public Class SEBFactRegrImp
                       ' partner. Each voucher row carries the invoice partner instead.
                       .Field("IDPartner") = CompanyID
                       .Field("PartnerName") = CompanyName
-                      .Field("IDGRCurrency") = CorrCalc
-                      .Field("DocDate") = CDate(InvDate)
-                      .Field("DealDate") = CDate(InvDate)
+                      .Field("IDGRCurrency") = CurrencyID
+                      .Field("DocDate") = CDate(PaymDate)
+                      .Field("DealDate") = CDate(PaymDate)
                       .Field("IsOutGo") = False
                       .Field("SourceDocNo") = SourceDocNo
                       .Field("IDEREmployee") = GetEmployeeID(mSAFConnect)
@@ -502,29 +499,29 @@ Public Class SEBFactRegrImp
                       .Field("IDGRDocType") = mDocTypeID
                       .Field("IDGRDocSeries") = mDocSeriesID
                       .Field("DocName") = "VDBank"
-                      .Field("IDOwnerBAcc") = AccAccount
+                      .Field("IDOwnerBAcc") = OwnerBankAccID
                       .Update()
                       ' The ID is read before IsValid is checked, and it is used in the log entry.
-                      ImpPaymsID = CInt(.Field("ID"))
+                      VDBankID = CInt(.Field("ID"))
                       If .IsValid Then
                         'write actionlog
                         If mSAFConnect.GetAudit(0, "Document", "VDBank", 0, 8) = 8 Then
-                          mSAFConnect.WriteLog(1, "VDBank", ImpPaymsID, "VDBank Added ID:" & CStr(ImpPaymsID) & vbNewLine & "From: Factoring", "", 0)
+                          mSAFConnect.WriteLog(LogActionEnum.safLogInsert, "VDBank", VDBankID, "VDBank Added ID:" & CStr(VDBankID) & vbNewLine & "From: Factoring", "", 0)
                         End If
                       Else
                         sError = CStr(.Attributes(ISAFObjectAttributeEnum.saErrorMessage + ISAFObjectAttributeEnum.saExtendedErrorMessage + ISAFObjectAttributeEnum.saValidationErrorMessage))
                         GoTo MyError
                       End If
                       .Execute("EnableLogging", Nothing, 0)
-                      ' ImpPayms is only tested for Nothing. The voucher rows themselves are
+                      ' VDBankRows is only tested for Nothing. The voucher rows themselves are
                       ' written by direct SQL below.
-                      ImpPayms = PayImportExpl.Field("VDVoucherRow")
+                      VDBankRows = VDBank.Field("VDVoucherRow")
                       bPrePayImported = True
                       blPosted = True
                     End With
                   End If
                 End If
-                If Not ImpPayms Is Nothing Then
+                If Not VDBankRows Is Nothing Then
                   objAttrib = RowsRecSub.SelectSingleNode("IDInvoice[last()]")
                   ' From here PayNum holds the invoice ID taken from the IDInvoice appended by the
                   ' first pass, not the invoice number. It is spliced unquoted into the INSERT.
@@ -534,52 +531,51 @@ Public Class SEBFactRegrImp
                   objAttrib = RowsRecSub.SelectSingleNode("PG_Paym_Real")
                   PaymentValue = CDbl(Replace(Replace(objAttrib.InnerText, " ", "", 1, -1, CompareMethod.Text), ".", Vb6Format(0, "#."), 1, -1, CompareMethod.Text))
                   objAttrib = RowsRecSub.SelectSingleNode("PG_Inv_AKT")
-                  PayAmountP = CDbl(Replace(Replace(objAttrib.InnerText, " ", "", 1, -1, CompareMethod.Text), ".", Vb6Format(0, "#."), 1, -1, CompareMethod.Text))
+                  PayInvAKT = CDbl(Replace(Replace(objAttrib.InnerText, " ", "", 1, -1, CompareMethod.Text), ".", Vb6Format(0, "#."), 1, -1, CompareMethod.Text))
                   objAttrib = RowsRecSub.SelectSingleNode("PG_Inv_Num")
-                  AccPayment = objAttrib.InnerText
+                  RowExplanation = objAttrib.InnerText
                   objAttrib = RowsRecSub.SelectSingleNode("PG_Inv_Dt")
-                  AccPayment = AccPayment & ", " & objAttrib.InnerText
+                  RowExplanation = RowExplanation & ", " & objAttrib.InnerText
                   objAttrib = RowsRecSub.SelectSingleNode("PG_Inv_Amt")
-                  AccPayment = AccPayment & ", " & objAttrib.InnerText
+                  RowExplanation = RowExplanation & ", " & objAttrib.InnerText
                   objAttrib = RowsRecSub.SelectSingleNode("PG_Inv_Payer")
-                  AccPayment = AccPayment & ", " & objAttrib.InnerText
+                  RowExplanation = RowExplanation & ", " & objAttrib.InnerText
                   ' The explanation is joined as "number, date, amount, payer", wrapped in quotes,
                   ' and any apostrophes are doubled for SQL.
-                  AccPayment = "'" & Replace(AccPayment, "'", "''") & "'"
+                  RowExplanation = "'" & Replace(RowExplanation, "'", "''") & "'"
                   ' When FactRegrFillApproxDifference is on, the PG_Inv_AKT value is also written
                   ' to ApproxDifference.
-                  If Not vatInclusive Then
+                  If Not FillApproxDifference Then
                     ' IDGRCompany and the register columns come from the invoice row selected by
-                    ' ID. If that ID has no invoice, nothing is inserted. A CorrCalc of 0 is
+                    ' ID. If that ID has no invoice, nothing is inserted. A CurrencyID of 0 is
                     ' stored as NULL.
-                    mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount,  IDBRAccount , IDGRCurrency, IDGRCompany " & tINSERTRegisters & ") SELECT " & ImpPaymsID & ", " & PayNum & ", " & AccPayment & ", " & SQLDouble(PaymentValue) & ", " & mDocLiabilityAccountID & ", " & If(CDbl(CorrCalc) = 0.0#, "NULL", CorrCalc) & ", D.IDPartner " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & PayNum, 4)
+                    mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount,  IDBRAccount , IDGRCurrency, IDGRCompany " & tINSERTRegisters & ") SELECT " & VDBankID & ", " & PayNum & ", " & RowExplanation & ", " & SQLDouble(PaymentValue) & ", " & mDocLiabilityAccountID & ", " & If(CDbl(CurrencyID) = 0.0#, "NULL", CurrencyID) & ", D.IDPartner " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & PayNum, SQLExecuteEnum.safSQLExecuteNoLog)
                   Else
-                    mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount, ApproxDifference, IDBRAccount , IDGRCurrency, IDGRCompany " & tINSERTRegisters & ") SELECT " & ImpPaymsID & ", " & PayNum & ", " & AccPayment & ", " & SQLDouble(PaymentValue) & ", " & SQLDouble(PayAmountP) & ", " & mDocLiabilityAccountID & ", " & If(CDbl(CorrCalc) = 0.0#, "NULL", CorrCalc) & ", D.IDPartner " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & PayNum, 4)
+                    mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount, ApproxDifference, IDBRAccount , IDGRCurrency, IDGRCompany " & tINSERTRegisters & ") SELECT " & VDBankID & ", " & PayNum & ", " & RowExplanation & ", " & SQLDouble(PaymentValue) & ", " & SQLDouble(PayInvAKT) & ", " & mDocLiabilityAccountID & ", " & If(CDbl(CurrencyID) = 0.0#, "NULL", CurrencyID) & ", D.IDPartner " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & PayNum, SQLExecuteEnum.safSQLExecuteNoLog)
                   End If
                 End If
               End If
             End If
-SkipPrepayimportPpp:
+NextRow:
           Next RowsRecSub
         Next Node
-        '===================================================================
         Parameters = mSAFConnect.Parent.newISAFParams
         ' AfterUpdate runs once per partner, after that partner's rows are inserted.
-        ParamsValue(Parameters, "ID", "1") = PayImportExpl.Field("ID")
-        PayImportExpl.Execute("AfterUpdate", Parameters, 0)
+        ParamsValue(Parameters, "ID", "1") = VDBank.Field("ID")
+        VDBank.Execute("AfterUpdate", Parameters, 0)
         PayNum = ""
         PayNumDate = ""
         PaymentValue = 0.0#
-        PayAmountP = 0.0#
+        PayInvAKT = 0.0#
         Parameters = Nothing
         ' This reset lets the next partner pass through the posting block. No new document is
         ' created, because bPrePayImported stays True.
         blPosted = False
-      Next rowImport
-PaymNotFound:
+      Next PartnerID
+NextDoc:
     Next RowsRec
 
-    If Not mCallback.Notify(1, enuSAFNotifies.sfSetPosition, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", lalast + 1) Then
+    If Not mCallback.Notify(1, enuSAFNotifies.sfSetPosition, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", ProgressPos + 1) Then
       GoTo MyExit_
     End If
 
@@ -593,7 +589,7 @@ PaymNotFound:
     sError = strImpErrMes
     If Trim(strImpErrMes) = "" Then
       If Not mCallback Is Nothing Then
-        mCallback.Notify(124, CType(1, enuSAFNotifies), " ", Nothing)
+        mCallback.Notify(124, enuSAFNotifies.notifyEnd, " ", Nothing)
         mCallback.MsgBox(124, SStr(safStrings.str_ImportOk), SAFMsgBoxStyle.mbOK, "", "", 0)
       End If
     Else
@@ -603,7 +599,7 @@ PaymNotFound:
       strWrite.WriteLine("****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbNewLine & sError)
       strWrite.Close()
       If Not mCallback Is Nothing Then
-        mCallback.Notify(124, CType(0, enuSAFNotifies), "", Nothing)
+        mCallback.Notify(124, enuSAFNotifies.notifyStart, "", Nothing)
         Dim impForm As New frmImpMessagesBase
         impForm.Messages = strImpErrMes
         impForm.Text = SStr(safStrings.str_MesFormCaption)
@@ -626,7 +622,7 @@ MyError:
       strWrite.WriteLine("****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbNewLine & sError & vbNewLine & ErrString)
       strWrite.Close()
       If Not mCallback Is Nothing Then
-        mCallback.Notify(124, CType(1, enuSAFNotifies), " ", Nothing)
+        mCallback.Notify(124, enuSAFNotifies.notifyEnd, " ", Nothing)
         mCallback.MsgBox(124, sError & vbNewLine & ErrString, SAFMsgBoxStyle.mbStop, "", "", 0)
       End If
     End If
@@ -637,12 +633,11 @@ MyExit_:
     XMLControl = Nothing
     RowsRec = Nothing
     RowsCol = Nothing
-    PayImportExpl = Nothing
-    ImpPayms = Nothing
+    VDBank = Nothing
+    VDBankRows = Nothing
     Inv = Nothing
     PartnersID = Nothing
     HeaderRec = Nothing
-    strPayRowTemp = Nothing
     RowsRecSub = Nothing
     Node = Nothing
     Err.Clear()
