@@ -62,54 +62,53 @@ Public Class SEBResImp
     End Sub
 
     ''' <summary>
-    ''' Runs the whole import. Configuration errors go through L1, and aborts go through L3.
+    ''' Runs the whole import. Configuration errors go through WriteErrLog, and aborts go through
+    ''' CleanUp.
     ''' </summary>
     Private Function ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
-        Dim tFactCheck As Boolean
+        Dim tFactoringMode As Boolean
         Dim tInsert As Boolean
         Dim tOne As Boolean
         Dim tImported As Boolean
-        Dim tParamsEmpty As Boolean
-        Dim tCurrID As String
+        Dim tBankAccountChosen As Boolean
+        Dim tCurrCode As String
         Dim tCurrencyID As String
         Dim tVDBankID As Integer
         Dim tVDBank As ISAFObject = Nothing
         Dim tVDBankRow As ISAFObject = Nothing
         Dim tInvoice As ISAFObject
-        Dim tOwnerBAcc As String
+        Dim tOwnerCompanyID As String
         Dim tBankAccounts() As String = {}
         Dim tBankAccountsCnt As Int32
-        Dim tAC As Double
+        Dim tInvAmount As Double
         Dim tBankAccountID As String = ""
         Dim tBankAccountName As String = ""
-        Dim tErr1 As String = ""
-        Dim tPaymName As String
+        Dim tMessages As String = ""
+        Dim tPaymNr As String
         Dim tParams As SAFParamsTypeLib.ISAFParams
         Dim tInvoiceNo As String
         Dim tInvoiceDate As String
         Dim tPaymDate As String
-        Dim tRowDate As String
-        Dim tRowCurrency As String
         Dim tInvoicePayer As String
         Dim tRestReal As Double
-        Dim tRestRealPaym As Double
+        Dim tRest As Double
         Dim tInvDiff As Double
         Dim tAmount As Double
         Dim tApproxDifference As Double
-        Dim tTranDifference As Double
+        Dim tRowAmount As Double
         Dim tDesc As String
-        Dim tFactCheckQ As String
+        Dim tErrMsg As String
         Dim tErrDescription As String
         Dim tFactoringPartner As ISAFObject = Nothing
         Dim tFactoringPartnerName As String = ""
         Dim tInvoiceDeadLine As String = ""
-        Dim tPaymCode As String = ""
+        Dim tPaym As String = ""
         Dim tFactoringPartnerCode As String = ""
         Dim tFactPartnerList() As String = {}
         Dim tFPCnt As Int32
         Dim tFactoringPartnerID As String = ""
 
-        On Error GoTo L1
+        On Error GoTo WriteErrLog
         mSAFConnect = SAFConnect
         If mSAFConnect Is Nothing Then Exit Function
         Dim tInvoicePartners As New HashSet(Of Integer)
@@ -134,13 +133,13 @@ Public Class SEBResImp
         ' RowsFromSourceDoc is on.
         If tRowsFromSourceDoc Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrRowsFromSourceDoc), vbOKOnly + vbExclamation, "", "", 0)
-            GoTo L3
+            GoTo CleanUp
         End If
 
         ' A configured factoring partner switches the import to factoring mode. In that mode a
         ' partner list is offered and one document collects all rows.
         If mFactPartnerID <> 0 Then
-            tFactCheck = True
+            tFactoringMode = True
             tFactoringPartner = mSAFConnect.Parent.InitObject("Select Name From GRCOMPANY where ID=" & mFactPartnerID, "", "", "", SET_DEFAULT)
             If tFactoringPartner IsNot Nothing Then
                 If Not tFactoringPartner.EOF Then
@@ -160,20 +159,20 @@ Public Class SEBResImp
         End If
 
         If mDocTypeID = 0 Then
-            tFactCheckQ = mSAFConnect.Parent.Translate(mDocName, LNG_ORIGINAL, LNG_CURRENT) & " - " & SStr(safStrings.str_ErrRDocTypeMissing)
-            GoTo L1
+            tErrMsg = mSAFConnect.Parent.Translate(mDocName, LNG_ORIGINAL, LNG_CURRENT) & " - " & SStr(safStrings.str_ErrRDocTypeMissing)
+            GoTo WriteErrLog
         ElseIf mDocSeriesID = 0 Then
-            tFactCheckQ = mSAFConnect.Parent.Translate(mDocName, LNG_ORIGINAL, LNG_CURRENT) & " - " & SStr(safStrings.str_ErrRDocSeriesMissing)
-            GoTo L1
+            tErrMsg = mSAFConnect.Parent.Translate(mDocName, LNG_ORIGINAL, LNG_CURRENT) & " - " & SStr(safStrings.str_ErrRDocSeriesMissing)
+            GoTo WriteErrLog
         ElseIf mDocAccountID = 0 Then
-            tFactCheckQ = mSAFConnect.Parent.Translate(mDocName, LNG_ORIGINAL, LNG_CURRENT) & " - " & SStr(safStrings.str_ErrDocAccountMissing)
-            GoTo L1
+            tErrMsg = mSAFConnect.Parent.Translate(mDocName, LNG_ORIGINAL, LNG_CURRENT) & " - " & SStr(safStrings.str_ErrDocAccountMissing)
+            GoTo WriteErrLog
         End If
 
-        ' tFactCheckQ names the current step. If an error jumps to L1, this text goes to the
-        ' errlog file and the message box. It is cleared before L1 on success so that nothing is
-        ' logged.
-        tFactCheckQ = SStr(safStrings.str_ErrOpenFile)
+        ' tErrMsg names the current step. If an error jumps to WriteErrLog, this text goes to the
+        ' errlog file and the message box. It is cleared before WriteErrLog on success so that
+        ' nothing is logged.
+        tErrMsg = SStr(safStrings.str_ErrOpenFile)
 
         Dim tXMLfile As New Xml.XmlDocument
         Dim tElement As Xml.XmlElement
@@ -181,7 +180,6 @@ Public Class SEBResImp
         Dim tRowsNode As Xml.XmlNode
         Dim tRowNode As Xml.XmlNode
         Dim subNode As Xml.XmlNode
-        Dim tChildNode As Xml.XmlNode
         Dim tAttNode As Xml.XmlNode
 
         ' A file that cannot be parsed gives a message and ends without writing the errlog.
@@ -190,86 +188,86 @@ Public Class SEBResImp
         tXMLfile.Load(FileName)
         If Err.Number <> 0 Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrLoadingXML), vbOKOnly + vbExclamation, "", "", 0)
-            GoTo L3
+            GoTo CleanUp
         End If
 
-        On Error GoTo L1
+        On Error GoTo WriteErrLog
         tElement = tXMLfile.DocumentElement
         If tElement.Name <> "Payment_Explanation" Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-            GoTo L3
+            GoTo CleanUp
         End If
 
-        Dim tmp As Int32 = tElement.ChildNodes.Count
+        Dim tDocCount As Int32 = tElement.ChildNodes.Count
         Dim tProgress As Double
         Dim tRec As Double
 
-        If tmp <> 0 Then
+        If tDocCount <> 0 Then
             ' Progress uses two steps per root child, and tRec starts at 2. For example, with 4
             ' children tProgress is 12.5, the total is 8, and the first element shows 25%.
-            tProgress = 100 / (tmp * 2)
+            tProgress = 100 / (tDocCount * 2)
             tRec = 2
         Else
             mCallback.MsgBox(0, SStr(safStrings.str_ErrNoCorrectRows), vbOKOnly + vbExclamation, "", "", 0)
-            GoTo L3
+            GoTo CleanUp
         End If
 
-        On Error GoTo L1
+        On Error GoTo WriteErrLog
 
-        If Not mCallback.Notify(1, NOTIFY_START, "", tmp * 2) Then GoTo L3
-        If Not mCallback.Notify(1, NOTIFY_PROGRESS, "", 1) Then GoTo L3
+        If Not mCallback.Notify(1, NOTIFY_START, "", tDocCount * 2) Then GoTo CleanUp
+        If Not mCallback.Notify(1, NOTIFY_PROGRESS, "", 1) Then GoTo CleanUp
 
         For Each tElement In tXMLfile.DocumentElement.ChildNodes
             tInvoicePartners.Clear()
             tRec += 1
-            If Not mCallback.Notify(1, NOTIFY_PROGRESS, SStr(safStrings.str_ImportStructure) & Vb6Format(tProgress * (tRec - 1), "###") & "%", Nothing) Then GoTo L2
+            If Not mCallback.Notify(1, NOTIFY_PROGRESS, SStr(safStrings.str_ImportStructure) & Vb6Format(tProgress * (tRec - 1), "###") & "%", Nothing) Then GoTo NextDoc
             ' Every child of the root must be Doc_PDF; any other name stops the whole import.
             ' Documents already created for earlier elements stay.
             If tElement.Name <> "Doc_PDF" Then
                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                GoTo L3
+                GoTo CleanUp
             Else
                 tNode = tElement.SelectSingleNode("Header")
                 tAttNode = tNode.Attributes.GetNamedItem("C_Crc")
                 If tAttNode Is Nothing Then
                     mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                    GoTo L3
+                    GoTo CleanUp
                 Else
-                    tCurrID = tAttNode.InnerText
+                    tCurrCode = tAttNode.InnerText
                     tAttNode = Nothing
-                    tFactCheckQ = SStr(safStrings.str_ErrOpenGRCurrency)
+                    tErrMsg = SStr(safStrings.str_ErrOpenGRCurrency)
                     ' C_Crc codes 1, 22 and 2 are mapped to EEK, EUR and USD. Any other value is
                     ' looked up as a currency CODE just as it stands.
-                    If tCurrID = "1" Then
-                        tCurrID = "EEK"
-                    ElseIf tCurrID = "22" Then
-                        tCurrID = "EUR"
-                    ElseIf tCurrID = "2" Then
-                        tCurrID = "USD"
+                    If tCurrCode = "1" Then
+                        tCurrCode = "EEK"
+                    ElseIf tCurrCode = "22" Then
+                        tCurrCode = "EUR"
+                    ElseIf tCurrCode = "2" Then
+                        tCurrCode = "USD"
                     End If
-                    Dim tGRCurrency As ISAFObject = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(tCurrID, "'", "''") & "'", "", "", "", SET_IDS)
+                    Dim tGRCurrency As ISAFObject = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(tCurrCode, "'", "''") & "'", "", "", "", SET_IDS)
                     If tGRCurrency Is Nothing Then
                         mCallback.MsgBox(1, SStr(safStrings.str_ErrOpenGRCurrency), vbOKOnly + vbExclamation, "", "", 0)
-                        GoTo L3
+                        GoTo CleanUp
                     Else
                         tCurrencyID = tGRCurrency.Field("ID")
                         tGRCurrency = Nothing
-                        tFactCheckQ = SStr(safStrings.str_ErrDataError)
+                        tErrMsg = SStr(safStrings.str_ErrDataError)
                     End If
                 End If
                 tAttNode = tNode.Attributes.GetNamedItem("Paym_Doc_Num")
                 If tAttNode Is Nothing Then
                     mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                    GoTo L3
+                    GoTo CleanUp
                 Else
-                    tPaymName = tAttNode.InnerText
+                    tPaymNr = tAttNode.InnerText
                     tAttNode = Nothing
                 End If
 
                 tAttNode = tNode.Attributes.GetNamedItem("Paym_Date")
                 If tAttNode Is Nothing Then
                     mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                    GoTo L3
+                    GoTo CleanUp
                 Else
                     tPaymDate = tAttNode.InnerText
                     tAttNode = Nothing
@@ -283,13 +281,13 @@ Public Class SEBResImp
             ' A payment with no Rest_Rows, or an empty one, is reported and skipped before the
             ' dialog is shown.
             If tRowsNode Is Nothing Then
-                tErr1 = tErr1 & SStr(safStrings.str_ReserveSectionDontExist, tPaymName, tPaymDate) & vbNewLine
-                GoTo L2
+                tMessages = tMessages & SStr(safStrings.str_ReserveSectionDontExist, tPaymNr, tPaymDate) & vbNewLine
+                GoTo NextDoc
             End If
 
             If tRowsNode.ChildNodes.Count = 0 Then
-                tErr1 = tErr1 & SStr(safStrings.str_ReserveSectionDontExist, tPaymName, tPaymDate) & vbNewLine
-                GoTo L2
+                tMessages = tMessages & SStr(safStrings.str_ReserveSectionDontExist, tPaymNr, tPaymDate) & vbNewLine
+                GoTo NextDoc
             End If
 
             For Each subNode In tRowsNode.ChildNodes
@@ -297,7 +295,7 @@ Public Class SEBResImp
                 ' are read and others are ignored.
                 If subNode.Name <> "RG_Payer_Total" Then
                     mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                    GoTo L3
+                    GoTo CleanUp
                 End If
 
                 For Each tRowNode In subNode.ChildNodes
@@ -306,7 +304,7 @@ Public Class SEBResImp
                         tAttNode = tRowNode.SelectSingleNode("RG_Inv_Payer")
                         If tAttNode Is Nothing Then
                             mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                            GoTo L3
+                            GoTo CleanUp
                         Else
                             tInvoicePayer = tAttNode.InnerText
                             tAttNode = Nothing
@@ -314,7 +312,7 @@ Public Class SEBResImp
                         tAttNode = tRowNode.SelectSingleNode("RG_Inv_Num")
                         If tAttNode Is Nothing Then
                             mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                            GoTo L3
+                            GoTo CleanUp
                         Else
                             tInvoiceNo = tAttNode.InnerText
                             tAttNode = Nothing
@@ -322,7 +320,7 @@ Public Class SEBResImp
                         tAttNode = tRowNode.SelectSingleNode("RG_Inv_Dt")
                         If tAttNode Is Nothing Then
                             mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                            GoTo L3
+                            GoTo CleanUp
                         Else
                             tInvoiceDate = tAttNode.InnerText
                             tAttNode = Nothing
@@ -330,13 +328,13 @@ Public Class SEBResImp
                         tAttNode = tRowNode.SelectSingleNode("RG_Inv_Amt")
                         If tAttNode Is Nothing Then
                             mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), vbOKOnly + vbExclamation, "", "", 0)
-                            GoTo L3
+                            GoTo CleanUp
                         Else
                             ' Removes spaces and swaps the dot for whatever Vb6Format(0, "#.")
                             ' returns, so the implicit conversion to Double reads the text in the
                             ' current culture. For example, "1 234.50" becomes 1234.5. The same
                             ' conversion is used for every amount in this file.
-                            tAC = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
+                            tInvAmount = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
                             tAttNode = Nothing
                         End If
                         ' Rows with an empty invoice number or date are never looked up and get no
@@ -347,7 +345,7 @@ Public Class SEBResImp
                             ' in base currency, source document number and document date all equal
                             ' the values in the file. SET_FIRST_REC_ONLY means that when several
                             ' invoices match, the first one returned is used.
-                            Dim tQ As String = "Select ID,IDPartner,PartnerName, PartnerAddr from SDINVOICE where DocState<>'F' and TotalAmountBase=" & SQLDouble(tAC) & " and Sourcedocno='" & Replace(tInvoiceNo, "'", "''") & "' and DocDate=" & SQLDate(CDate(tInvoiceDate), False, True)
+                            Dim tQ As String = "Select ID,IDPartner,PartnerName, PartnerAddr from SDINVOICE where DocState<>'F' and TotalAmountBase=" & SQLDouble(tInvAmount) & " and Sourcedocno='" & Replace(tInvoiceNo, "'", "''") & "' and DocDate=" & SQLDate(CDate(tInvoiceDate), False, True)
                             tInvoice = mSAFConnect.Parent.InitObject(tQ, "", "", "", SET_FIRST_REC_ONLY)
                             If tInvoice.EOF Then
                                 tAttNode = tXMLfile.CreateNode(Xml.XmlNodeType.Element, "Error", "")
@@ -361,7 +359,7 @@ Public Class SEBResImp
                                         Case "RG_Inv_Deadline"
                                             tInvoiceDeadLine = tAttNode.InnerText
                                         Case "RG_Paym"
-                                            tPaymCode = CDbl(Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#.")))
+                                            tPaym = CDbl(Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#.")))
                                         Case "RG_Inv_AKT"
                                             tInvDiff = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
                                         Case "RG_Paym_Real"
@@ -371,17 +369,17 @@ Public Class SEBResImp
                                         Case "RG_Rest_Real"
                                             tRestReal = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
                                         Case "RG_Rest"
-                                            tRestRealPaym = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
+                                            tRest = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
                                     End Select
                                     tAttNode = tAttNode.NextSibling
                                 Loop While Not tAttNode Is Nothing
 
                                 ' The heading for missing invoices is added only once, before the
                                 ' first unmatched row.
-                                If InStr(tErr1, SStr(safStrings.str_RYDontExist)) = 0 Then
-                                    tErr1 = tErr1 & vbNewLine & SStr(safStrings.str_RYDontExist) & vbNewLine
+                                If InStr(tMessages, SStr(safStrings.str_RYDontExist)) = 0 Then
+                                    tMessages = tMessages & vbNewLine & SStr(safStrings.str_RYDontExist) & vbNewLine
                                 End If
-                                tErr1 = tErr1 & tPaymName & ";" & tPaymDate & ";" & tInvoiceNo & ";" & tInvoicePayer & ";" & tInvoiceDate & ";" & tInvoiceDeadLine & ";" & tAC & ";" & tPaymCode & ";" & tInvDiff & ";" & tAmount & ";" & tRestReal & ";" & tRestRealPaym & vbNewLine
+                                tMessages = tMessages & tPaymNr & ";" & tPaymDate & ";" & tInvoiceNo & ";" & tInvoicePayer & ";" & tInvoiceDate & ";" & tInvoiceDeadLine & ";" & tInvAmount & ";" & tPaym & ";" & tInvDiff & ";" & tAmount & ";" & tRestReal & ";" & tRest & vbNewLine
                             Else
                                 ' The Error, IDInvoice, IDPartner, PartnerName and PartnerAddr
                                 ' nodes are added only to the in-memory XML, where the second pass
@@ -407,19 +405,17 @@ Public Class SEBResImp
                                 ' partner is handled once. The Resume Next skips an IDPartner that
                                 ' cannot be converted to Integer.
                                 tInvoicePartners.Add(tInvoice.Field("IDPartner"))
-                                On Error GoTo L1
+                                On Error GoTo WriteErrLog
                                 tInvoice = Nothing
                             End If
                         End If
                         ' Values are cleared after each row so that an unmatched row never reports
                         ' fields left over from the previous one.
-                        tPaymCode = ""
-                        tRowDate = ""
-                        tRowCurrency = ""
+                        tPaym = ""
                         tInvDiff = 0
-                        tAC = 0
+                        tInvAmount = 0
                         tAmount = 0
-                        tRestRealPaym = 0
+                        tRest = 0
                         tRestReal = 0
                         tInvoiceDate = ""
                         tInvoiceNo = ""
@@ -432,25 +428,25 @@ Public Class SEBResImp
             ' The bank account and partner dialog appears only until it is confirmed once; later
             ' Doc_PDF elements reuse that choice. Cancelling skips the current element, so the
             ' dialog appears again for the next one.
-            If Not tParamsEmpty Then
+            If Not tBankAccountChosen Then
                 tBankAccountsCnt = 0 : tFPCnt = 0
-                tOwnerBAcc = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False)
-                Dim tOwnerBAccl As ISAFObject = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & tOwnerBAcc, "", "", "", SET_IDS)
-                If tOwnerBAccl IsNot Nothing Then
-                    If Not tOwnerBAccl.EOF Then
-                        tOwnerBAccl.FirstRec()
-                        While Not tOwnerBAccl.EOF
-                            If CInt(tOwnerBAccl.Field("ID")) = mDocAccountID Then
-                                tBankAccountName = tOwnerBAccl.Field("Name")
+                tOwnerCompanyID = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False)
+                Dim tOwnerBAcc As ISAFObject = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & tOwnerCompanyID, "", "", "", SET_IDS)
+                If tOwnerBAcc IsNot Nothing Then
+                    If Not tOwnerBAcc.EOF Then
+                        tOwnerBAcc.FirstRec()
+                        While Not tOwnerBAcc.EOF
+                            If CInt(tOwnerBAcc.Field("ID")) = mDocAccountID Then
+                                tBankAccountName = tOwnerBAcc.Field("Name")
                             End If
                             ReDim Preserve tBankAccounts(tBankAccountsCnt)
-                            tBankAccounts(tBankAccountsCnt) = tOwnerBAccl.Field("NAME")
+                            tBankAccounts(tBankAccountsCnt) = tOwnerBAcc.Field("NAME")
                             tBankAccountsCnt += 1
-                            tOwnerBAccl.NextRec()
+                            tOwnerBAcc.NextRec()
                         End While
                     End If
                 End If
-                If tFactCheck Then
+                If tFactoringMode Then
                     tFactoringPartner = mSAFConnect.Parent.InitObject("Select Code,Name,ID From GRCOMPANY", "", "", "", SET_DEFAULT)
                     If tFactoringPartner IsNot Nothing Then
                         If Not tFactoringPartner.EOF Then
@@ -479,7 +475,7 @@ Public Class SEBResImp
                         End If
                         ParamsValue(tParams, "grbankaccount", "mustexist") = True
                         ParamsValue(tParams, "grbankaccount", "selectonly") = True
-                        If tFactCheck Then
+                        If tFactoringMode Then
                             ParamsValue(tParams, "factpartner") = tFactPartnerList
                             If tFactoringPartnerCode <> "" Then
                                 ParamsValue(tParams, "factpartner", "DefaultValue") = tFactoringPartnerCode
@@ -490,27 +486,27 @@ Public Class SEBResImp
                         End If
                     End With
                     If mCallback.InputBox(123, tParams, vbOKCancel, "") Then
-                        On Error GoTo L1
+                        On Error GoTo WriteErrLog
                         ' The chosen bank account name and partner code are turned back into IDs
                         ' by Find on the lists loaded above. The chosen partner's name replaces
                         ' the one read from the configured FactPartner.
-                        tOwnerBAccl.Find("NAME='" & Replace(CStr(ParamsValue(tParams, "grbankaccount")), "'", "''") & "'", 0)
-                        tBankAccountID = tOwnerBAccl.Field("ID")
-                        tOwnerBAccl = Nothing
-                        If tFactCheck Then
-                            tFactoringPartner.Find("CODE='" & Replace(CStr(ParamsValue(tParams, "factpartner")), "'", "''") & "'", 0)
+                        tOwnerBAcc.Find("NAME='" & Replace(CStr(ParamsValue(tParams, "grbankaccount")), "'", "''") & "'", SAFFindDirectionEnum.safFindFirst)
+                        tBankAccountID = tOwnerBAcc.Field("ID")
+                        tOwnerBAcc = Nothing
+                        If tFactoringMode Then
+                            tFactoringPartner.Find("CODE='" & Replace(CStr(ParamsValue(tParams, "factpartner")), "'", "''") & "'", SAFFindDirectionEnum.safFindFirst)
                             tFactoringPartnerID = tFactoringPartner.Field("ID")
                             tFactoringPartnerName = tFactoringPartner.Field("Name")
                             tFactoringPartner = Nothing
                         End If
-                        tParamsEmpty = True
+                        tBankAccountChosen = True
                     Else
-                        GoTo L2
+                        GoTo NextDoc
                     End If
-                Loop Until tParamsEmpty
+                Loop Until tBankAccountChosen
             End If
             tRec += (1 / (tInvoicePartners.Count + 1))
-            If Not mCallback.Notify(1, NOTIFY_PROGRESS, SStr(safStrings.str_Import) & Vb6Format(tProgress * (tRec - 1), "###") & "%", tRec) Then GoTo L2
+            If Not mCallback.Notify(1, NOTIFY_PROGRESS, SStr(safStrings.str_Import) & Vb6Format(tProgress * (tRec - 1), "###") & "%", tRec) Then GoTo NextDoc
             For Each tPartner As Integer In tInvoicePartners
                 tRowsNode = tElement.SelectSingleNode("Rest_Rows")
                 For Each subNode In tRowsNode.ChildNodes
@@ -531,7 +527,7 @@ Public Class SEBResImp
                                             ' returns 8.
                                             .Execute("DisableLogging", Nothing, 0)
                                             .AddNew()
-                                            If tFactCheck Then
+                                            If tFactoringMode Then
                                                 ' With a factoring partner, the header names that
                                                 ' company and leaves SourceDocNo empty. Otherwise it
                                                 ' names the invoice partner and uses Paym_Doc_Num as
@@ -549,8 +545,8 @@ Public Class SEBResImp
                                             .Field("DocDate") = CDate(tPaymDate)
                                             .Field("DealDate") = CDate(tPaymDate)
                                             .Field("IsOutGo") = False
-                                            If Not tFactCheck Then
-                                                .Field("SourceDocNo") = tPaymName
+                                            If Not tFactoringMode Then
+                                                .Field("SourceDocNo") = tPaymNr
                                             End If
                                             .Field("IDEREmployee") = GetEmployeeID(mSAFConnect)
                                             .Field("IDSAFUser") = mSAFConnect.UserID
@@ -565,16 +561,16 @@ Public Class SEBResImp
                                                     mSAFConnect.WriteLog(ACTION_INSERT, "VDBank", tVDBankID, "VDBank Added ID:" & tVDBankID & vbNewLine & "From: Factoring", "", 0)
                                                 End If
                                             Else
-                                                ' An invalid header ends the import through L1 with
-                                                ' the reason it gives.
-                                                tFactCheckQ = .Attributes(ATTR_INVALIDATE_REASON)
-                                                GoTo L1
+                                                ' An invalid header ends the import through
+                                                ' WriteErrLog with the reason it gives.
+                                                tErrMsg = .Attributes(ATTR_INVALIDATE_REASON)
+                                                GoTo WriteErrLog
                                             End If
                                             .Execute("EnableLogging", Nothing, 0)
                                             ' The row object is only checked for Nothing below;
                                             ' the rows themselves are inserted by SQL.
                                             tVDBankRow = tVDBank.Field("VDVoucherRow")
-                                            If tFactCheck Then
+                                            If tFactoringMode Then
                                                 ' With a factoring partner, tInsert is set once and
                                                 ' never reset. After that no new header is created,
                                                 ' so every matched row of the whole file goes into
@@ -602,12 +598,12 @@ Public Class SEBResImp
                                     tAttNode = tRowNode.SelectSingleNode("RG_Rest_Real")
                                     tRestReal = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
                                     tAttNode = tRowNode.SelectSingleNode("RG_Rest")
-                                    tRestRealPaym = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
+                                    tRest = Replace(Replace(tAttNode.InnerText, " ", ""), ".", Vb6Format(0, "#."))
                                     ' The voucher row amount is RG_Rest_Real, and the difference
                                     ' is RG_Rest minus RG_Rest_Real. For example, RG_Rest 1000 and
                                     ' RG_Rest_Real 980 give Amount 980 and ApproxDifference 20.
-                                    tApproxDifference = tRestRealPaym - tRestReal
-                                    tTranDifference = tRestReal
+                                    tApproxDifference = tRest - tRestReal
+                                    tRowAmount = tRestReal
                                     tAttNode = tRowNode.SelectSingleNode("RG_Inv_Num")
                                     tDesc = tAttNode.InnerText
                                     tAttNode = tRowNode.SelectSingleNode("RG_Inv_Dt")
@@ -620,13 +616,13 @@ Public Class SEBResImp
                                     ' file, quoted as an SQL literal with apostrophes doubled.
                                     tDesc = "'" & Replace(tDesc, "'", "''") & "'"
                                     If tRowsFromSourceDoc Then
-                                        GoTo L3
+                                        GoTo CleanUp
                                     Else
                                         ' Partner, account and, when the register option is on,
                                         ' the register columns are copied from the matched
                                         ' SDInvoice. Currency is written as NULL when tCurrencyID
                                         ' is 0.
-                                        mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & tVDBankID & ", " & tInvoiceNo & ", " & tDesc & ", D.ID, " & SQLDouble(tTranDifference) & ", " & SQLDouble(tApproxDifference) & ", " & If(tCurrencyID = 0, "NULL", tCurrencyID) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvoiceNo, SET_IDS)
+                                        mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & tVDBankID & ", " & tInvoiceNo & ", " & tDesc & ", D.ID, " & SQLDouble(tRowAmount) & ", " & SQLDouble(tApproxDifference) & ", " & If(tCurrencyID = 0, "NULL", tCurrencyID) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvoiceNo, SET_IDS)
                                     End If
                                 End If
                             End If
@@ -643,27 +639,27 @@ Public Class SEBResImp
                 tInvoiceDate = ""
                 tAmount = 0
                 tInvDiff = 0
-                tRestRealPaym = 0
+                tRest = 0
                 tRestReal = 0
                 tApproxDifference = 0
-                tTranDifference = 0
+                tRowAmount = 0
                 tParams = Nothing
                 tImported = False
             Next tPartner
-L2:
+NextDoc:
         Next tElement
-        tRec = 2 * tmp
-        If Not mCallback.Notify(1, NOTIFY_PROGRESS, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tRec) Then GoTo L3
+        tRec = 2 * tDocCount
+        If Not mCallback.Notify(1, NOTIFY_PROGRESS, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tRec) Then GoTo CleanUp
         tOne = True
         ' A trailing line break is dropped before the report is saved and shown.
-        If Right(tErr1, 2) = vbNewLine Then
-            tErr1 = Left(tErr1, Len(tErr1) - 2)
+        If Right(tMessages, 2) = vbNewLine Then
+            tMessages = Left(tMessages, Len(tMessages) - 2)
         End If
-        tFactCheckQ = tErr1
+        tErrMsg = tMessages
         ' An empty report means every listed row was matched or skipped.
-        If Trim(tErr1) = "" Then
+        If Trim(tMessages) = "" Then
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, 1, " ", Nothing)
+                mCallback.Notify(124, enuSAFNotifies.notifyEnd, " ", Nothing)
                 mCallback.MsgBox(124, SStr(safStrings.str_ImportOk), vbOKOnly, "", "", 0)
             End If
         Else
@@ -672,39 +668,39 @@ L2:
             ' The unmatched-row report overwrites "<name without last 3 chars>adv.err" on each
             ' run; for example, "pay.xml" gives "pay.adv.err".
             FileOpen(FileNum, Left(FileName, Len(FileName) - 3) & "adv.err", OpenMode.Output, OpenAccess.Write, OpenShare.Default, -1)
-            PrintLine(FileNum, "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & tFactCheckQ)
+            PrintLine(FileNum, "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & tErrMsg)
             FileClose(FileNum)
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, 0, "", Nothing)
+                mCallback.Notify(124, enuSAFNotifies.notifyStart, "", Nothing)
                 Dim frmImpMessages As New frmImpMessagesBase
-                frmImpMessages.Messages = tErr1
+                frmImpMessages.Messages = tMessages
                 frmImpMessages.Text = SStr(safStrings.str_MesFormCaption)
                 frmImpMessages.ShowDialog()
                 frmImpMessages.Dispose()
                 frmImpMessages = Nothing
             End If
         End If
-        tFactCheckQ = ""
-L1:
+        tErrMsg = ""
+WriteErrLog:
         ' The description is read first because the On Error statement below resets Err.
         tErrDescription = Err.Description
         On Error Resume Next
-        If tFactCheckQ <> "" Then
+        If tErrMsg <> "" Then
             Dim FileNum As Integer
             FileNum = FreeFile()
             ' Appends to the file name minus its last three characters plus "errlog"; for example,
             ' "pay.xml" gives "pay.errlog". It is opened in binary mode and written at LOF + 1, so
             ' earlier entries are kept.
             FileOpen(FileNum, Left(FileName, Len(FileName) - 3) & "errlog", OpenMode.Binary, OpenAccess.Write, OpenShare.Default, -1)
-            FilePut(FileNum, vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & tFactCheckQ & vbNewLine & tErrDescription, LOF(FileNum) + 1, False)
+            FilePut(FileNum, vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & tErrMsg & vbNewLine & tErrDescription, LOF(FileNum) + 1, False)
             FileClose(FileNum)
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, 1, " ", Nothing)
-                mCallback.MsgBox(124, tFactCheckQ & vbNewLine & tErrDescription, vbOKOnly + vbExclamation, "", "", 0)
+                mCallback.Notify(124, enuSAFNotifies.notifyEnd, " ", Nothing)
+                mCallback.MsgBox(124, tErrMsg & vbNewLine & tErrDescription, vbOKOnly + vbExclamation, "", "", 0)
             End If
         End If
 ' Early aborts jump here, past the errlog, and only release references.
-L3:
+CleanUp:
         On Error Resume Next
         tParams = Nothing
         tXMLfile = Nothing
@@ -715,7 +711,6 @@ L3:
         tInvoice = Nothing
         tInvoicePartners = Nothing
         tNode = Nothing
-        tChildNode = Nothing
         tRowNode = Nothing
         subNode = Nothing
         Err.Clear()
