@@ -84,7 +84,6 @@ Public Class DefaultPlugin
 
         End Select
 
-Cleanup:
         'set return value
         CreatePlugin = objPlugin
 

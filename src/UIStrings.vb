@@ -87,7 +87,7 @@ Module UIStrings
     Public Sub LoadSAFStrings()
         ' This procedure loads language aware strings into
         ' array. This is a reference to different languages
-        ReDim strArray(safStrings.str_Last, 5)
+        ReDim strArray(safStrings.str_Last, SAFTypeLibNET.SAFLanguageEnum.SAFLangRU)
         Map_Str(safStrings.str_ImportOk, "Data import finished", "Andmete import lõpetatud")
         ' Both %s need a value: with the single parameter "X", SStr gives "Advance import file
         ' (*X.xml)|*.xml", dropping the second one.
@@ -156,13 +156,13 @@ Module UIStrings
         ' Out-of-range IDs return an empty string rather than raising an error.
         SStr = ""
         If sID > 0 And sID < safStrings.str_Last Then
-            If gSAFLanguage >= 3 And gSAFLanguage <= 5 Then
+            If gSAFLanguage >= SAFTypeLibNET.SAFLanguageEnum.SAFLangEN And gSAFLanguage <= SAFTypeLibNET.SAFLanguageEnum.SAFLangRU Then
                 SStr = strArray(sID, gSAFLanguage)
             End If
             ' An unmapped entry is Nothing, so Len is 0 and the English text is used instead,
             ' which for an unmapped ID is also empty.
             If Len(SStr) = 0 Then
-                SStr = strArray(sID, 3)
+                SStr = strArray(sID, SAFTypeLibNET.SAFLanguageEnum.SAFLangEN)
             End If
             ' With no parameters Params is empty (UBound -1), so %s markers stay in the text
             ' unchanged.
@@ -195,12 +195,12 @@ Module UIStrings
     End Function
     
     Private Sub Map_Str(ByRef sID As safStrings, ByRef s_Eng As String, ByRef s_Est As String, Optional ByRef s_Rus As String = "")
-        strArray(sID, 3) = s_Eng
+        strArray(sID, SAFTypeLibNET.SAFLanguageEnum.SAFLangEN) = s_Eng
         ' An empty translation is replaced by the English text, so columns 4 and 5 are never empty
         ' for a mapped ID.
-        strArray(sID, 4) = IIf(Len(s_Est) > 0, s_Est, s_Eng)
+        strArray(sID, SAFTypeLibNET.SAFLanguageEnum.SAFLangEE) = IIf(Len(s_Est) > 0, s_Est, s_Eng)
         ' No call here passes s_Rus, so column 5 always holds the English text.
-        strArray(sID, 5) = IIf(Len(s_Rus) > 0, s_Rus, s_Eng)
+        strArray(sID, SAFTypeLibNET.SAFLanguageEnum.SAFLangRU) = IIf(Len(s_Rus) > 0, s_Rus, s_Eng)
     End Sub
 
 End Module
