@@ -99,10 +99,10 @@ Public Class SwedResImp
     Private Function ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object _
         Implements ISAFImportExportNET.ImportData
         Dim tNetFormat As Boolean
-        Dim tUseFXFee As Boolean
-        Dim tVDBankIncRateOk As Boolean
-        Dim tNoSuchFwdInvForPayment As Boolean
-        Dim tNetExcluded As Boolean
+        Dim tReconciled As Boolean
+        Dim tHasFXFee As Boolean
+        Dim tForwardedFile As Boolean
+        Dim tNetVoucherCreated As Boolean
         Dim tLogged As Boolean
         Dim tRefCurrencyPayment As Boolean
         Dim tUpdateRateDiff As Boolean
@@ -119,8 +119,8 @@ Public Class SwedResImp
         Dim tFactComm As Double
         Dim tFactCommVAT As Double
         Dim tLessPmt As Double
-        Dim tCorrectRows As HashSet(Of Integer)
-        Dim tIncorrectRows As HashSet(Of Integer)
+        Dim tInvoicePartners As HashSet(Of Integer)
+        Dim tOffPartners As HashSet(Of Integer)
         Dim tExchAmount As Double
         Dim tDocAmount As Double
         Dim tBalanceDiff As Double
@@ -165,7 +165,7 @@ Public Class SwedResImp
         Dim tPmtAmount As String
         Dim tRateDiffLoss As Double
         Dim tRateDiffProfit As Double
-        Dim tNewEntry As Boolean
+        Dim tConfirmed As Boolean
         Dim tResPaidAmount As Double
         Dim tSDOpenInvoices As ISAFObject
         Dim tDocNumber As String
@@ -189,7 +189,7 @@ Public Class SwedResImp
         Dim tFactPartnerCount As Integer
         Dim tVDBankRes As ISAFObject
         Dim tQuery As String
-        Dim tIDFactPartner As Integer
+        Dim tPartnerID As Integer
         Dim tOffPartnerID As Integer
 
         tVDBankIn = Nothing
@@ -238,8 +238,8 @@ Public Class SwedResImp
         tFactPartnerLoggedIn = CStr(ParamsValue(mProperties, "General", "FactAccount"))
         tIDFactPartnerNet = CStr(ParamsValue(mProperties, "General", "FactPartner"))
 
-        tCorrectRows = New HashSet(Of Integer)
-        tIncorrectRows = New HashSet(Of Integer)
+        tInvoicePartners = New HashSet(Of Integer)
+        tOffPartners = New HashSet(Of Integer)
 
         mDocName = "VDBankIn"
 
@@ -407,7 +407,7 @@ Public Class SwedResImp
 
         xNodeList = Nothing
         ' A residual list takes precedence. Only when it is absent is the file treated as
-        ' forwarded; tNoSuchFwdInvForPayment marks that mode, which skips set-offs and names the
+        ' forwarded; tForwardedFile marks that mode, which skips set-offs and names the
         ' report .fwd.err.
         xNodeList = tRoot.SelectSingleNode("LIST_RES_BUYER")
 
@@ -417,7 +417,7 @@ Public Class SwedResImp
                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), MsgBoxStyle.Exclamation, "", "", 0)
                 GoTo CloseFunctionOK
             Else
-                tNoSuchFwdInvForPayment = True
+                tForwardedFile = True
                 For Each xNode In xNodeList.ChildNodes
                     ' Counts every child of each buyer, including InvBuyerName and total nodes, so
                     ' the progress range is an upper bound.
@@ -615,7 +615,7 @@ Public Class SwedResImp
 
                                         On Error Resume Next
 
-                                        tCorrectRows.Add(CInt(tSDOpenInvoices.Field("IDPartner")))
+                                        tInvoicePartners.Add(CInt(tSDOpenInvoices.Field("IDPartner")))
 
                                         On Error GoTo err_
 
@@ -856,22 +856,22 @@ Public Class SwedResImp
                                 ' line is reported as unmatched.
                                 If Not Len(tResInfo) = 0 And Not Left(tResInfo, 3) = "CN:" Then
                                     If Math.Abs(tResCalcAmount - tResPaidAmount - tResInvAmtE - tLessPmt - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT) < AllowedError Then
-                                        tUseFXFee = True
+                                        tReconciled = True
                                     Else
-                                        tUseFXFee = False
+                                        tReconciled = False
                                     End If
                                 Else
                                     If Math.Abs(tResCalcAmount - tResPaidAmount - tResInvAmtE - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT) < AllowedError Then
-                                        tUseFXFee = True
+                                        tReconciled = True
                                     Else
-                                        tUseFXFee = False
+                                        tReconciled = False
                                     End If
                                 End If
 
                                 ' Unmatched or non-reconciling residual line. It is tagged
                                 ' Error=Yes and its report line is built. Forwarded and residual
                                 ' lists use different element names for due date and paid amount.
-                                If tSDOpenInvoices.EOF Or Not tUseFXFee Then
+                                If tSDOpenInvoices.EOF Or Not tReconciled Then
                                     tScheduleNode = xmlDoc.CreateNode(XmlNodeType.Element, "Error", "")
                                     tScheduleNode.InnerText = "Yes"
                                     xNode.AppendChild(tScheduleNode)
@@ -953,7 +953,7 @@ Public Class SwedResImp
 
                                     On Error Resume Next
 
-                                    tCorrectRows.Add(CInt(tSDOpenInvoices.Field("IDPartner")))
+                                    tInvoicePartners.Add(CInt(tSDOpenInvoices.Field("IDPartner")))
 
                                     On Error GoTo err_
 
@@ -1081,14 +1081,14 @@ Public Class SwedResImp
                     tVDBankPartnerName = CStr(tFactPartnerNet.Field("Name"))
                     tFactPartnerNet = Nothing
                 End If
-                tNewEntry = True
+                tConfirmed = True
             Else
                 GoTo CloseFunctionOK
             End If
-        Loop Until tNewEntry
+        Loop Until tConfirmed
 
-        For Each tIDFactPartner In tCorrectRows
-            If tNoSuchFwdInvForPayment Then
+        For Each tPartnerID In tInvoicePartners
+            If tForwardedFile Then
                 xNodeList = tRoot.SelectSingleNode("LIST_FWD_BUYER")
                 xNodeList = xNodeList.FirstChild
                 Do
@@ -1101,7 +1101,7 @@ Public Class SwedResImp
                                 End If
                                 If tScheduleNode.InnerText = "No" Then
                                     tScheduleNode = xNode.SelectSingleNode("IDPartner")
-                                    If tScheduleNode.InnerText = CStr(tIDFactPartner) Then
+                                    If tScheduleNode.InnerText = CStr(tPartnerID) Then
                                         If Not tVDBankCreated Then
                                             ' Created on the partner's first matching line;
                                             ' tVDBankCreated keeps the partner's remaining lines
@@ -1112,7 +1112,7 @@ Public Class SwedResImp
                                             tVDBankRes = tVDBankIn
                                             tVDBankRes.Execute("DisableLogging", Nothing, 0)
                                             tVDBankRes.AddNew()
-                                            tVDBankRes.Field("IDPartner") = CStr(tIDFactPartner)
+                                            tVDBankRes.Field("IDPartner") = CStr(tPartnerID)
                                             tScheduleNode = xNode.SelectSingleNode("PartnerName")
                                             tVDBankRes.Field("PartnerName") = tScheduleNode.InnerText
                                             tScheduleNode = xNode.SelectSingleNode("PartnerAddr")
@@ -1273,13 +1273,13 @@ NextFwdBuyer:
                                 End If
                                 If tScheduleNode.InnerText = "No" Then
                                     tScheduleNode = xNode.SelectSingleNode("IDPartner")
-                                    If tScheduleNode.InnerText = CStr(tIDFactPartner) Then
+                                    If tScheduleNode.InnerText = CStr(tPartnerID) Then
                                         If Not tVDBankCreated Then
                                             ' In net format only the first partner creates a
                                             ' voucher. Later partners keep tVDBankID and
                                             ' tExchVoucherRow, so their rows land on that same
                                             ' voucher.
-                                            If Not tNetExcluded Then
+                                            If Not tNetVoucherCreated Then
                                                 tVDBankIn = mSAFConnect.Parent.InitObject("VDBank", "", "", "", SAFRecordSetType.saRecordSet)
                                                 tVDBankRes = tVDBankIn
                                                 tVDBankRes.Execute("DisableLogging", Nothing, 0)
@@ -1288,7 +1288,7 @@ NextFwdBuyer:
                                                     tVDBankRes.Field("IDPartner") = tNetPartnerID
                                                     tVDBankRes.Field("PartnerName") = tVDBankPartnerName
                                                 Else
-                                                    tVDBankRes.Field("IDPartner") = CStr(tIDFactPartner)
+                                                    tVDBankRes.Field("IDPartner") = CStr(tPartnerID)
                                                     tScheduleNode = xNode.SelectSingleNode("PartnerName")
                                                     tVDBankRes.Field("PartnerName") = tScheduleNode.InnerText
                                                     tScheduleNode = xNode.SelectSingleNode("PartnerAddr")
@@ -1325,7 +1325,7 @@ NextFwdBuyer:
                                                 tExchVoucherRow = CType(tVDBankIn.Field("VDVoucherRow"), ISAFObject)
 
                                                 If tNetFormat Then
-                                                    tNetExcluded = True
+                                                    tNetVoucherCreated = True
                                                 End If
 
                                                 tVDBankCreated = True
@@ -1361,25 +1361,25 @@ NextFwdBuyer:
                                             If tScheduleNode Is Nothing Then
                                             Else
                                                 tResFXFee = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
-                                                tVDBankIncRateOk = True
+                                                tHasFXFee = True
                                             End If
                                             tScheduleNode = xNode.SelectSingleNode("InvResFXFeeVAT")
                                             If tScheduleNode Is Nothing Then
                                             Else
                                                 tResFXFeeVAT = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
-                                                tVDBankIncRateOk = True
+                                                tHasFXFee = True
                                             End If
                                             tScheduleNode = xNode.SelectSingleNode("InvResIncFXFee")
                                             If tScheduleNode Is Nothing Then
                                             Else
                                                 tResIncFXFee = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
-                                                tVDBankIncRateOk = True
+                                                tHasFXFee = True
                                             End If
                                             tScheduleNode = xNode.SelectSingleNode("InvResIncFXFeeVAT")
                                             If tScheduleNode Is Nothing Then
                                             Else
                                                 tResIncFXFeeVAT = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
-                                                tVDBankIncRateOk = True
+                                                tHasFXFee = True
                                             End If
 
                                             tScheduleNode = xNode.SelectSingleNode("ResInvInfo")
@@ -1486,7 +1486,7 @@ NextFwdBuyer:
                                                 ' converted the same way as the main row. The row is
                                                 ' skipped when the converted total rounds to 0. The
                                                 ' flag is cleared for each invoice.
-                                                If tVDBankIncRateOk Then
+                                                If tHasFXFee Then
                                                     If tCurrency <> tSourceCurrency Then
                                                         tExchPaidAmount = CDbl(Round(tFwdInvExchrate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2))
                                                     ElseIf tPmtCcy <> tSourceCurrency Then
@@ -1506,7 +1506,7 @@ NextFwdBuyer:
                                                             tUpdateRateDiff = True
                                                         End If
                                                     End If
-                                                    tVDBankIncRateOk = False
+                                                    tHasFXFee = False
                                                 End If
                                             End If
 
@@ -1565,13 +1565,13 @@ NextBuyer:
                 tResFXFeeVAT = 0
                 tResIncFXFee = 0
                 tResIncFXFeeVAT = 0
-                tVDBankIncRateOk = False
+                tHasFXFee = False
                 tVDBankCreated = False
             End If
         Next
 
         ' Forwarded files have no set-off stage.
-        If tNoSuchFwdInvForPayment Then
+        If tForwardedFile Then
             GoTo CloseFunction
         End If
 
@@ -1582,7 +1582,7 @@ NextBuyer:
 
         ' Reset so that, in net format, set-offs get a voucher of their own rather than joining
         ' the residual one.
-        tNetExcluded = False
+        tNetVoucherCreated = False
 
         xNodeList = Nothing
         xNodeList = tRoot.SelectSingleNode("List_Off")
@@ -1682,7 +1682,7 @@ NextBuyer:
 
                             On Error Resume Next
 
-                            tIncorrectRows.Add(CInt(tSDOpenInvoices.Field("IDPartner")))
+                            tOffPartners.Add(CInt(tSDOpenInvoices.Field("IDPartner")))
 
                             On Error GoTo err_
 
@@ -1719,7 +1719,7 @@ NextBuyer:
 
         ' Loops over the partners collected during set-off matching. A set-off line is written
         ' only when its IDPartner is one of them and its Error tag is No.
-        For Each tOffPartnerID In tIncorrectRows
+        For Each tOffPartnerID In tOffPartners
             tVDBankCreated = False
             xNodeList = tRoot.SelectSingleNode("List_Off")
             xNodeList = xNodeList.FirstChild
@@ -1732,7 +1732,7 @@ NextBuyer:
                     tScheduleNode = xNodeList.SelectSingleNode("IDPartner")
                     If tScheduleNode.InnerText = CStr(tOffPartnerID) Then
                         If Not tVDBankCreated Then
-                            If Not tNetExcluded Then
+                            If Not tNetVoucherCreated Then
                                 tVDBankIn = mSAFConnect.Parent.InitObject("VDBank", "", "", "", SAFRecordSetType.saRecordSet)
                                 tVDBankRes = tVDBankIn
                                 tVDBankRes.Execute("DisableLogging", Nothing, 0)
@@ -1774,7 +1774,7 @@ NextBuyer:
                                 tExchVoucherRow = CType(tVDBankIn.Field("VDVoucherRow"), ISAFObject)
 
                                 If tNetFormat Then
-                                    tNetExcluded = True
+                                    tNetVoucherCreated = True
                                 End If
 
                                 tVDBankCreated = True
@@ -1863,7 +1863,7 @@ CloseFunction:
                 mCallback.MsgBox(124, SStr(safStrings.str_ImportOk), MsgBoxStyle.OkOnly, "", "", 0)
             End If
         Else
-            If tNoSuchFwdInvForPayment Then
+            If tForwardedFile Then
                 ' Replaces the last three characters of the file name. For example, pay.xml
                 ' becomes pay.fwd.err or pay.res.err. An existing file of that name is
                 ' overwritten.
@@ -1916,8 +1916,8 @@ CloseFunctionOK:
         tVDBankIn = Nothing
         tExchVoucherRow = Nothing
         tSDOpenInvoices = Nothing
-        tCorrectRows = Nothing
-        tIncorrectRows = Nothing
+        tInvoicePartners = Nothing
+        tOffPartners = Nothing
         Err.Clear()
     End Function
 
