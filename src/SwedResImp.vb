@@ -121,40 +121,40 @@ Public Class SwedResImp
         Dim tLessPmt As Double
         Dim tInvoicePartners As HashSet(Of Integer)
         Dim tOffPartners As HashSet(Of Integer)
-        Dim tExchAmount As Double
-        Dim tDocAmount As Double
+        Dim tInvAmount As Double
+        Dim tInvAmountE As Double
         Dim tBalanceDiff As Double
         Dim tVDBankIn As ISAFObject
         Dim tExchVoucherRow As ISAFObject
         Dim tCurrency As String
         Dim tPmtCcy As String
-        Dim tCurrencyCode As String
+        Dim tPmtCurrencyID As String
         Dim tExchVoucher As ISAFObject
         Dim tExchRate As Double
-        Dim tFwdInvExchrate As Double
+        Dim tInvExchRate As Double
         Dim tDocDate As String
         Dim tDefaultAccount As String
         Dim tDefaultFactPartner As String
         Dim tSourceDocInfo As String
         Dim tExchPaidAmount As Double
         Dim tVouDate As String
-        Dim tBankInvNr As String
+        Dim tPmtNr As String
         Dim tErrDescr As String
         Dim tFactPaidAmount As Double
         Dim tFactPartnerLoggedIn As String
         Dim tIDFactPartnerNet As String
-        Dim tCurrInvNr As String
-        Dim tSourceDocCur As String
+        Dim tInvAmtText As String
+        Dim tInvAmtEText As String
         Dim tInvPaidAmt As String
         Dim tFactorBatch As String
         Dim tBuyer As String
-        Dim tVDBankCur As String
+        Dim tInvCcy As String
         Dim tCreditNote As String
         Dim tInvCurrRate As String
         Dim tInvDate As String
-        Dim tFwdInvDueDate As String
+        Dim tInvDueDate As String
         Dim tResInfo As String
-        Dim tResInvAmtE As Double
+        Dim tResInterest As Double
         Dim tResPaidDate As String
         Dim tResultPaymentDate As String
         Dim tInvNr As String
@@ -198,17 +198,17 @@ Public Class SwedResImp
         tBankAccounts = New String() {}
         tPmtAmount = ""
         tFactorBatch = ""
-        tVDBankCur = ""
-        tFwdInvDueDate = ""
+        tInvCcy = ""
+        tInvDueDate = ""
         tBuyer = ""
         tInvCurrRate = ""
-        tSourceDocCur = ""
+        tInvAmtEText = ""
         tResPaidDate = ""
         tInvPaidAmt = ""
         tCreditNote = ""
         tSetOffReason = ""
         tInvDate = ""
-        tCurrInvNr = ""
+        tInvAmtText = ""
         tResInfo = ""
         tDefaultAccount = ""
         tFactPartnerNet = Nothing
@@ -376,7 +376,7 @@ Public Class SwedResImp
                 Else
                     ' Kept as the ID in text form. Rows insert NULL for IDGRCurrency when it
                     ' converts to 0.
-                    tCurrencyCode = CStr(tExchVoucher.Field("ID"))
+                    tPmtCurrencyID = CStr(tExchVoucher.Field("ID"))
                     tExchVoucher = Nothing
                     tErrMsg = SStr(safStrings.str_ErrDataError)
                 End If
@@ -387,7 +387,7 @@ Public Class SwedResImp
                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), MsgBoxStyle.Exclamation, "", "", 0)
                 GoTo CloseFunctionOK
             Else
-                tBankInvNr = tScheduleNode.InnerText
+                tPmtNr = tScheduleNode.InnerText
                 tScheduleNode = Nothing
             End If
             tScheduleNode = xNodeList.SelectSingleNode("PmtDate")
@@ -490,7 +490,7 @@ Public Class SwedResImp
                                 Else
                                     ' Same decimal-separator conversion as the balance option, so
                                     ' the file's point-decimal amounts convert under any locale.
-                                    tExchAmount = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                                    tInvAmount = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                     tScheduleNode = Nothing
                                 End If
                                 tScheduleNode = xNode.SelectSingleNode("InvAmt_E")
@@ -498,7 +498,7 @@ Public Class SwedResImp
                                     mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), MsgBoxStyle.Exclamation, "", "", 0)
                                     GoTo CloseFunctionOK
                                 Else
-                                    tDocAmount = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                                    tInvAmountE = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                     tScheduleNode = Nothing
                                 End If
                                 tScheduleNode = xNode.SelectSingleNode("InvFwdPaid")
@@ -521,14 +521,14 @@ Public Class SwedResImp
                                 ' step can match. An empty date or invoice number ends the whole
                                 ' import with the XML error message.
                                 If Not tDocDate = "" And Not tInvNr = "" Then
-                                    tQuery = "Select ID,IDPartner,PartnerName, PartnerAddr, IDGRCURRENCY, TotalAmount, TotalAmountBase, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmount=" & SQLDouble(tExchAmount) & " and Sourcedocno='" & Replace(tInvNr, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
+                                    tQuery = "Select ID,IDPartner,PartnerName, PartnerAddr, IDGRCURRENCY, TotalAmount, TotalAmountBase, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmount=" & SQLDouble(tInvAmount) & " and Sourcedocno='" & Replace(tInvNr, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
                                     tSDOpenInvoices = mSAFConnect.Parent.InitObject(tQuery, "", "", "", SAFRecordSetType.saMaxCrit)
                                     tBalanceDiff = 0
                                     If tSDOpenInvoices.EOF Then
-                                        tQuery = "Select ID,IDPartner,PartnerName,PartnerAddr,TotalAmount, TotalAmountBase, IDGRCURRENCY, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmountBase<" & SQLDouble(tDocAmount + tDocAmount * mBalanceAllowedError) & " and TotalAmountBase>" & SQLDouble(tDocAmount - tDocAmount * mBalanceAllowedError) & " and Sourcedocno='" & Replace(tInvNr, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
+                                        tQuery = "Select ID,IDPartner,PartnerName,PartnerAddr,TotalAmount, TotalAmountBase, IDGRCURRENCY, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmountBase<" & SQLDouble(tInvAmountE + tInvAmountE * mBalanceAllowedError) & " and TotalAmountBase>" & SQLDouble(tInvAmountE - tInvAmountE * mBalanceAllowedError) & " and Sourcedocno='" & Replace(tInvNr, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
                                         tSDOpenInvoices = mSAFConnect.Parent.InitObject(tQuery, "", "", "", SAFRecordSetType.saMaxCrit)
                                         If Not tSDOpenInvoices.EOF Then
-                                            tBalanceDiff = CDbl(tSDOpenInvoices.Field("TotalAmountBase")) - tDocAmount
+                                            tBalanceDiff = CDbl(tSDOpenInvoices.Field("TotalAmountBase")) - tInvAmountE
                                         End If
                                     End If
                                     ' Unmatched forwarded line. It is tagged Error=Yes and its
@@ -545,13 +545,13 @@ Public Class SwedResImp
                                                 Case "InvBatchNo"
                                                     tFactorBatch = tScheduleNode.InnerText
                                                 Case "InvCcy"
-                                                    tVDBankCur = tScheduleNode.InnerText
+                                                    tInvCcy = tScheduleNode.InnerText
                                                 Case "InvDateDue"
-                                                    tFwdInvDueDate = tScheduleNode.InnerText
+                                                    tInvDueDate = tScheduleNode.InnerText
                                                 Case "InvCurrRate"
                                                     tInvCurrRate = tScheduleNode.InnerText
                                                 Case "InvAmt_E"
-                                                    tSourceDocCur = tScheduleNode.InnerText
+                                                    tInvAmtEText = tScheduleNode.InnerText
                                                 Case "InvFwdPaid"
                                                     tInvPaidAmt = tScheduleNode.InnerText
                                                 Case "InvCreditNote"
@@ -567,7 +567,7 @@ Public Class SwedResImp
                                         If tFwdInvoicesNotFound = "" Then
                                             tFwdInvoicesNotFound = SStr(safStrings.str_FDontExist) & vbNewLine
                                         End If
-                                        tFwdInvoicesNotFound = tFwdInvoicesNotFound & tPmtCcy & ";" & tBankInvNr & ";" & tVouDate & ";" & tPmtAmount & ";" & tInvNr & ";" & tFactorBatch & ";" & tVDBankCur & ";" & tBuyer & ";" & tDocDate & ";" & tFwdInvDueDate & ";" & CStr(tExchAmount) & ";" & tInvCurrRate & ";" & tSourceDocCur & ";" & CStr(tLessPmt) & ";" & tCreditNote & ";" & CStr(tFactComm) & ";" & CStr(tFactCommVAT) & ";" & CStr(tFactPaidAmount) & vbNewLine
+                                        tFwdInvoicesNotFound = tFwdInvoicesNotFound & tPmtCcy & ";" & tPmtNr & ";" & tVouDate & ";" & tPmtAmount & ";" & tInvNr & ";" & tFactorBatch & ";" & tInvCcy & ";" & tBuyer & ";" & tDocDate & ";" & tInvDueDate & ";" & CStr(tInvAmount) & ";" & tInvCurrRate & ";" & tInvAmtEText & ";" & CStr(tLessPmt) & ";" & tCreditNote & ";" & CStr(tFactComm) & ";" & CStr(tFactCommVAT) & ";" & CStr(tFactPaidAmount) & vbNewLine
                                     Else
                                         ' Only the first invoice found is used. Its data is
                                         ' appended to the line so the writing pass can read it
@@ -636,24 +636,24 @@ Public Class SwedResImp
                             ' not inherit this line's value in its report.
                             tResCalcAmount = 0
                             tFactorBatch = ""
-                            tVDBankCur = ""
+                            tInvCcy = ""
                             tFactComm = 0
                             tFactCommVAT = 0
-                            tExchAmount = 0
+                            tInvAmount = 0
                             tFactPaidAmount = 0
                             tDocDate = ""
                             tInvNr = ""
-                            tFwdInvDueDate = ""
+                            tInvDueDate = ""
                             tCreditNote = ""
-                            tSourceDocCur = ""
+                            tInvAmtEText = ""
                             tInvPaidAmt = ""
                             tInvCurrRate = ""
-                            tResInvAmtE = 0
+                            tResInterest = 0
                             tResPaidDate = ""
                             tLessPmt = 0
                             tResInfo = ""
                             tBalanceDiff = 0
-                            tDocAmount = 0
+                            tInvAmountE = 0
                         Next
                     End If
 
@@ -737,7 +737,7 @@ Public Class SwedResImp
                                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), MsgBoxStyle.Exclamation, "", "", 0)
                                 GoTo CloseFunctionOK
                             Else
-                                tExchAmount = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                                tInvAmount = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                 tScheduleNode = Nothing
                             End If
 
@@ -746,7 +746,7 @@ Public Class SwedResImp
                                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), MsgBoxStyle.Exclamation, "", "", 0)
                                 GoTo CloseFunctionOK
                             Else
-                                tDocAmount = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                                tInvAmountE = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                 tScheduleNode = Nothing
                             End If
                             tScheduleNode = xNode.SelectSingleNode("InvInterest")
@@ -754,7 +754,7 @@ Public Class SwedResImp
                                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), MsgBoxStyle.Exclamation, "", "", 0)
                                 GoTo CloseFunctionOK
                             Else
-                                tResInvAmtE = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                                tResInterest = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                 tScheduleNode = Nothing
                             End If
 
@@ -833,16 +833,16 @@ Public Class SwedResImp
                                 ' Same two-step match as for forwarded lines: exact TotalAmount
                                 ' first, then TotalAmountBase inside the relative
                                 ' mBalanceAllowedError window with BalanceDifference recorded.
-                                tQuery = "Select ID,IDPartner,PartnerName, PartnerAddr, IDGRCURRENCY, TotalAmount, TotalAmountBase, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmount=" & SQLDouble(tExchAmount) & " and Sourcedocno='" & Replace(tInvNr, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
+                                tQuery = "Select ID,IDPartner,PartnerName, PartnerAddr, IDGRCURRENCY, TotalAmount, TotalAmountBase, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmount=" & SQLDouble(tInvAmount) & " and Sourcedocno='" & Replace(tInvNr, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
                                 tSDOpenInvoices = mSAFConnect.Parent.InitObject(tQuery, "", "", "", SAFRecordSetType.saMaxCrit)
 
                                 tBalanceDiff = 0
 
                                 If tSDOpenInvoices.EOF Then
-                                    tQuery = "Select ID,IDPartner,PartnerName,PartnerAddr,TotalAmount, TotalAmountBase, IDGRCURRENCY, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmountBase<" & SQLDouble(tDocAmount + tDocAmount * mBalanceAllowedError) & " and TotalAmountBase>" & SQLDouble(tDocAmount - tDocAmount * mBalanceAllowedError) & " and Sourcedocno='" & Replace(tInvNr, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
+                                    tQuery = "Select ID,IDPartner,PartnerName,PartnerAddr,TotalAmount, TotalAmountBase, IDGRCURRENCY, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmountBase<" & SQLDouble(tInvAmountE + tInvAmountE * mBalanceAllowedError) & " and TotalAmountBase>" & SQLDouble(tInvAmountE - tInvAmountE * mBalanceAllowedError) & " and Sourcedocno='" & Replace(tInvNr, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
                                     tSDOpenInvoices = mSAFConnect.Parent.InitObject(tQuery, "", "", "", SAFRecordSetType.saMaxCrit)
                                     If Not tSDOpenInvoices.EOF Then
-                                        tBalanceDiff = CDbl(tSDOpenInvoices.Field("TotalAmountBase")) - tDocAmount
+                                        tBalanceDiff = CDbl(tSDOpenInvoices.Field("TotalAmountBase")) - tInvAmountE
                                     End If
                                 End If
 
@@ -855,13 +855,13 @@ Public Class SwedResImp
                                 ' 10 give 0, so the line passes. A remainder of 0.02 fails and the
                                 ' line is reported as unmatched.
                                 If Not Len(tResInfo) = 0 And Not Left(tResInfo, 3) = "CN:" Then
-                                    If Math.Abs(tResCalcAmount - tResPaidAmount - tResInvAmtE - tLessPmt - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT) < AllowedError Then
+                                    If Math.Abs(tResCalcAmount - tResPaidAmount - tResInterest - tLessPmt - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT) < AllowedError Then
                                         tReconciled = True
                                     Else
                                         tReconciled = False
                                     End If
                                 Else
-                                    If Math.Abs(tResCalcAmount - tResPaidAmount - tResInvAmtE - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT) < AllowedError Then
+                                    If Math.Abs(tResCalcAmount - tResPaidAmount - tResInterest - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT) < AllowedError Then
                                         tReconciled = True
                                     Else
                                         tReconciled = False
@@ -881,13 +881,13 @@ Public Class SwedResImp
                                             Case "InvBatchNo"
                                                 tFactorBatch = tScheduleNode.InnerText
                                             Case "InvCcy"
-                                                tVDBankCur = tScheduleNode.InnerText
+                                                tInvCcy = tScheduleNode.InnerText
                                             Case "InvDueDate"
-                                                tFwdInvDueDate = tScheduleNode.InnerText
+                                                tInvDueDate = tScheduleNode.InnerText
                                             Case "InvCurrRate"
                                                 tInvCurrRate = tScheduleNode.InnerText
                                             Case "InvAmt_E"
-                                                tSourceDocCur = tScheduleNode.InnerText
+                                                tInvAmtEText = tScheduleNode.InnerText
                                             Case "InvLastPaidDate"
                                                 tResPaidDate = tScheduleNode.InnerText
                                             Case "InvAmtPaid"
@@ -907,7 +907,7 @@ Public Class SwedResImp
                                     End If
                                     ' Semicolons are stripped from the info text so the report
                                     ' columns stay aligned.
-                                    tResInvoicesNotFound = tResInvoicesNotFound & tPmtCcy & ";" & tBankInvNr & ";" & tVouDate & ";" & tPmtAmount & ";" & tInvNr & ";" & tFactorBatch & ";" & Replace(tResInfo, ";", "") & ";" & tVDBankCur & ";" & tBuyer & ";" & tDocDate & ";" & tFwdInvDueDate & ";" & CStr(tExchAmount) & ";" & tInvCurrRate & ";" & tSourceDocCur & ";" & tResPaidDate & ";" & tInvPaidAmt & ";" & CStr(tResCalcAmount) & ";" & CStr(tLessPmt) & ";" & tCreditNote & ";" & CStr(tFactComm) & ";" & CStr(tFactCommVAT) & ";" & CStr(tResInvAmtE) & ";" & CStr(tResPaidAmount) & vbNewLine
+                                    tResInvoicesNotFound = tResInvoicesNotFound & tPmtCcy & ";" & tPmtNr & ";" & tVouDate & ";" & tPmtAmount & ";" & tInvNr & ";" & tFactorBatch & ";" & Replace(tResInfo, ";", "") & ";" & tInvCcy & ";" & tBuyer & ";" & tDocDate & ";" & tInvDueDate & ";" & CStr(tInvAmount) & ";" & tInvCurrRate & ";" & tInvAmtEText & ";" & tResPaidDate & ";" & tInvPaidAmt & ";" & CStr(tResCalcAmount) & ";" & CStr(tLessPmt) & ";" & tCreditNote & ";" & CStr(tFactComm) & ";" & CStr(tFactCommVAT) & ";" & CStr(tResInterest) & ";" & CStr(tResPaidAmount) & vbNewLine
                                 Else
                                     ' Same annotation as for forwarded lines. Appended elements
                                     ' come after any the file already has, which is why the
@@ -974,19 +974,19 @@ Public Class SwedResImp
                         ' line without those elements reads 0.
                         tResCalcAmount = 0
                         tFactorBatch = ""
-                        tVDBankCur = ""
+                        tInvCcy = ""
                         tFactComm = 0
                         tFactCommVAT = 0
-                        tExchAmount = 0
+                        tInvAmount = 0
                         tResPaidAmount = 0
                         tDocDate = ""
                         tInvNr = ""
-                        tFwdInvDueDate = ""
+                        tInvDueDate = ""
                         tCreditNote = ""
-                        tSourceDocCur = ""
+                        tInvAmtEText = ""
                         tInvPaidAmt = ""
                         tInvCurrRate = ""
-                        tResInvAmtE = 0
+                        tResInterest = 0
                         tResPaidDate = ""
                         tLessPmt = 0
                         tResInfo = ""
@@ -995,7 +995,7 @@ Public Class SwedResImp
                         tResFXFeeVAT = 0
                         tResIncFXFee = 0
                         tResIncFXFeeVAT = 0
-                        tDocAmount = 0
+                        tInvAmountE = 0
                     Next
                 End If
                 xNodeList = xNodeList.NextSibling
@@ -1117,11 +1117,11 @@ Public Class SwedResImp
                                             tVDBankRes.Field("PartnerName") = tScheduleNode.InnerText
                                             tScheduleNode = xNode.SelectSingleNode("PartnerAddr")
                                             tVDBankRes.Field("PartnerAddr") = tScheduleNode.InnerText
-                                            tVDBankRes.Field("IDGRCurrency") = tCurrencyCode
+                                            tVDBankRes.Field("IDGRCurrency") = tPmtCurrencyID
                                             tVDBankRes.Field("DocDate") = CDate(tVouDate)
                                             tVDBankRes.Field("DealDate") = CDate(tVouDate)
                                             tVDBankRes.Field("IsOutGo") = False
-                                            tVDBankRes.Field("SourceDocNo") = tBankInvNr
+                                            tVDBankRes.Field("SourceDocNo") = tPmtNr
                                             tVDBankRes.Field("IDEREmployee") = GetEmployeeID(mSAFConnect)
                                             tVDBankRes.Field("IDSAFUser") = mSAFConnect.UserID
                                             tVDBankRes.Field("IDGRDocType") = mVDocTypeID
@@ -1178,7 +1178,7 @@ Public Class SwedResImp
                                             tScheduleNode = xNode.SelectSingleNode("ExchangeRate")
                                             tExchRate = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                             tScheduleNode = xNode.SelectSingleNode("InvCurrRate")
-                                            tFwdInvExchrate = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                                            tInvExchRate = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                             tScheduleNode = xNode.SelectSingleNode("SourceDocCur")
                                             tSourceCurrency = tScheduleNode.InnerText
                                             tScheduleNode = xNode.SelectSingleNode("InvCcy")
@@ -1216,7 +1216,7 @@ Public Class SwedResImp
                                             ' BalanceDifference is folded into DocAmount and the
                                             ' rate-difference columns are zeroed.
                                             If tCurrency <> tSourceCurrency Then
-                                                tExchPaidAmount = Math.Round(tFwdInvExchrate * tExchPaidAmount / tExchRate, 2)
+                                                tExchPaidAmount = Math.Round(tInvExchRate * tExchPaidAmount / tExchRate, 2)
                                                 If tCurrency <> BaseCurrencyCode(mSAFConnect, #12/30/1899#) Then
                                                     tExchPaidAmount += tBalanceDiff
                                                     tRateDiffLoss = 0
@@ -1227,7 +1227,7 @@ Public Class SwedResImp
                                             If tRowsFromSourceDoc Then
                                                 GoTo CloseFunctionOK
                                             Else
-                                                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, DocAmount, Amount, RateDiffLoss, RateDiffProfit , IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & " , D.ID, " & SQLDouble(tExchPaidAmount) & "," & SQLDouble(tFactPaidAmount) & "," & SQLDouble(tRateDiffLoss) & "," & SQLDouble(tRateDiffProfit) & ", " & If(CDbl(tCurrencyCode) = 0, "NULL", tCurrencyCode) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)
+                                                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, DocAmount, Amount, RateDiffLoss, RateDiffProfit , IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & " , D.ID, " & SQLDouble(tExchPaidAmount) & "," & SQLDouble(tFactPaidAmount) & "," & SQLDouble(tRateDiffLoss) & "," & SQLDouble(tRateDiffProfit) & ", " & If(CDbl(tPmtCurrencyID) = 0, "NULL", tPmtCurrencyID) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)
                                             End If
                                         End If
                                     End If
@@ -1254,7 +1254,7 @@ NextFwdBuyer:
                 tInvNr = ""
                 tDocDate = ""
                 tFactPaidAmount = 0
-                tResInvAmtE = 0
+                tResInterest = 0
                 tResCalcAmount = 0
                 tLessPmt = 0
                 tResInfo = ""
@@ -1294,12 +1294,12 @@ NextFwdBuyer:
                                                     tScheduleNode = xNode.SelectSingleNode("PartnerAddr")
                                                     tVDBankRes.Field("PartnerAddr") = tScheduleNode.InnerText
                                                 End If
-                                                tVDBankRes.Field("IDGRCurrency") = tCurrencyCode
+                                                tVDBankRes.Field("IDGRCurrency") = tPmtCurrencyID
                                                 tVDBankRes.Field("DocDate") = CDate(tVouDate)
                                                 tVDBankRes.Field("DealDate") = CDate(tVouDate)
                                                 tVDBankRes.Field("IsOutGo") = False
                                                 If Not tNetFormat Then
-                                                    tVDBankRes.Field("SourceDocNo") = tBankInvNr
+                                                    tVDBankRes.Field("SourceDocNo") = tPmtNr
                                                 End If
                                                 tVDBankRes.Field("IDEREmployee") = GetEmployeeID(mSAFConnect)
                                                 tVDBankRes.Field("IDSAFUser") = mSAFConnect.UserID
@@ -1399,21 +1399,21 @@ NextFwdBuyer:
                                             If Len(tResInfo) > 0 And Not Left(tResInfo, 3) = "CN:" Then
                                                 tScheduleNode = xNode.SelectSingleNode("InvLessPmt")
                                                 tLessPmt = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
-                                                tResInvAmtE = tResCalcAmount - tResPaidAmount - tLessPmt - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT
+                                                tResInterest = tResCalcAmount - tResPaidAmount - tLessPmt - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT
                                                 tResPaidAmount = tLessPmt + tResPaidAmount
                                             Else
-                                                tResInvAmtE = tResCalcAmount - tResPaidAmount - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT
+                                                tResInterest = tResCalcAmount - tResPaidAmount - tResFXFee - tResFXFeeVAT - tResIncFXFee - tResIncFXFeeVAT
                                             End If
 
                                             tScheduleNode = xNode.SelectSingleNode("TotalAmount")
                                             tInvTotalAmount = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                             tScheduleNode = xNode.SelectSingleNode("TotalAmountBase")
                                             tInvTotalAmountBase = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
-                                            tExchPaidAmount = tResPaidAmount + tResInvAmtE
+                                            tExchPaidAmount = tResPaidAmount + tResInterest
                                             tScheduleNode = xNode.SelectSingleNode("ExchangeRate")
                                             tExchRate = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                             tScheduleNode = xNode.SelectSingleNode("InvCurrRate")
-                                            tFwdInvExchrate = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                                            tInvExchRate = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                                             tScheduleNode = xNode.SelectSingleNode("InvLastPaidDate")
                                             tResPaidDate = tScheduleNode.InnerText
                                             tScheduleNode = xNode.SelectSingleNode("InvNo")
@@ -1457,7 +1457,7 @@ NextFwdBuyer:
                                             ' comparisons are case-insensitive under Option
                                             ' Compare Text.
                                             If tCurrency <> tSourceCurrency Then
-                                                tExchPaidAmount = Math.Round(tFwdInvExchrate * tExchPaidAmount / tExchRate, 2)
+                                                tExchPaidAmount = Math.Round(tInvExchRate * tExchPaidAmount / tExchRate, 2)
                                                 If tCurrency = mBaseCurrency And tSourceCurrency = mRefCurrency Then
                                                     tRefCurrencyPayment = True
                                                     tRateDiffLoss = 0
@@ -1473,13 +1473,13 @@ NextFwdBuyer:
                                                 ' Invoice and file currency agree but the payment
                                                 ' currency differs, so the voucher's own rate is
                                                 ' used. Example: 10.00 × 990 ÷ 11.00 = 900.00.
-                                                tExchPaidAmount = CDbl(Round(tVDBankRate * (tResPaidAmount + tResInvAmtE) / tExchRate, 2))
+                                                tExchPaidAmount = CDbl(Round(tVDBankRate * (tResPaidAmount + tResInterest) / tExchRate, 2))
                                             End If
 
                                             If tRowsFromSourceDoc Then
                                                 GoTo CloseFunctionOK
                                             Else
-                                                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, DocAmount, Amount, ApproxDifference, RateDiffLoss, RateDiffProfit , IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & ", D.ID, " & SQLDouble(tExchPaidAmount) & "," & SQLDouble(tResPaidAmount) & ", " & SQLDouble(tResInvAmtE) & "," & SQLDouble(tRateDiffLoss) & "," & SQLDouble(tRateDiffProfit) & ", " & If(CDbl(tCurrencyCode) = 0, "NULL", tCurrencyCode) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)
+                                                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, DocAmount, Amount, ApproxDifference, RateDiffLoss, RateDiffProfit , IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & ", D.ID, " & SQLDouble(tExchPaidAmount) & "," & SQLDouble(tResPaidAmount) & ", " & SQLDouble(tResInterest) & "," & SQLDouble(tRateDiffLoss) & "," & SQLDouble(tRateDiffProfit) & ", " & If(CDbl(tPmtCurrencyID) = 0, "NULL", tPmtCurrencyID) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)
                                                 ' Presence of any FX fee element adds a second row
                                                 ' for the same invoice. That row has Amount 0, the
                                                 ' fee total in ApproxDifference, and a DocAmount
@@ -1488,7 +1488,7 @@ NextFwdBuyer:
                                                 ' flag is cleared for each invoice.
                                                 If tHasFXFee Then
                                                     If tCurrency <> tSourceCurrency Then
-                                                        tExchPaidAmount = CDbl(Round(tFwdInvExchrate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2))
+                                                        tExchPaidAmount = CDbl(Round(tInvExchRate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2))
                                                     ElseIf tPmtCcy <> tSourceCurrency Then
                                                         tExchPaidAmount = CDbl(Round(tVDBankRate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2))
                                                     Else
@@ -1497,7 +1497,7 @@ NextFwdBuyer:
                                                         tExchPaidAmount = Math.Round(tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT, 2)
                                                     End If
                                                     If tExchPaidAmount <> 0 Then
-                                                        mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, DocAmount, Amount, ApproxDifference , IDGRCurrency, IDGRCompany, IDGRArticle, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & ", D.ID, " & SQLDouble(tExchPaidAmount) & "," & SQLDouble(0) & ", " & SQLDouble(tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) & ", " & If(CDbl(tCurrencyCode) = 0, "NULL", tCurrencyCode) & ", D.IDPartner, " & If(tFXFeeArticleID = 0, "NULL", CStr(tFXFeeArticleID)) & ",  D.IDBRAccount " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)
+                                                        mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, DocAmount, Amount, ApproxDifference , IDGRCurrency, IDGRCompany, IDGRArticle, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & ", D.ID, " & SQLDouble(tExchPaidAmount) & "," & SQLDouble(0) & ", " & SQLDouble(tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) & ", " & If(CDbl(tPmtCurrencyID) = 0, "NULL", tPmtCurrencyID) & ", D.IDPartner, " & If(tFXFeeArticleID = 0, "NULL", CStr(tFXFeeArticleID)) & ",  D.IDBRAccount " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)
                                                         ' Fees paid in a currency that is neither the file
                                                         ' currency nor the base currency trigger the
                                                         ' rate-difference UPDATE after all buyers are
@@ -1556,7 +1556,7 @@ NextBuyer:
                 tInvNr = ""
                 tDocDate = ""
                 tResPaidAmount = 0
-                tResInvAmtE = 0
+                tResInterest = 0
                 tResCalcAmount = 0
                 tLessPmt = 0
                 tResInfo = ""
@@ -1615,7 +1615,7 @@ NextBuyer:
                     Else
                         ' Negated because a set-off reduces the receipt; invoice bases are
                         ' compared against the negative value.
-                        tExchAmount = -CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                        tInvAmount = -CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
                         tScheduleNode = Nothing
                     End If
 
@@ -1624,7 +1624,7 @@ NextBuyer:
                         ' relative user option. Example: SetOffInvAmt 250.00 becomes −250, matches
                         ' a base strictly between −250.16 and −249.84, and a base of −250.10 gives
                         ' BalanceDifference −0.10.
-                        tQuery = "Select ID,IDPartner,PartnerName,PartnerAddr,TotalAmountBase from SDINVOICE where DocState<>'F' and TotalAmountBase<" & SQLDouble(tExchAmount + BalanceAllowedError) & " and TotalAmountBase>" & SQLDouble(tExchAmount - BalanceAllowedError) & " and Sourcedocno='" & Replace(tDocNumber, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
+                        tQuery = "Select ID,IDPartner,PartnerName,PartnerAddr,TotalAmountBase from SDINVOICE where DocState<>'F' and TotalAmountBase<" & SQLDouble(tInvAmount + BalanceAllowedError) & " and TotalAmountBase>" & SQLDouble(tInvAmount - BalanceAllowedError) & " and Sourcedocno='" & Replace(tDocNumber, "'", "''") & "' and docdate=" & SQLDate(CDate(tDocDate), False, True)
                         tSDOpenInvoices = mSAFConnect.Parent.InitObject(tQuery, "", "", "", SAFRecordSetType.saMaxCrit)
                         If tSDOpenInvoices.EOF Then
                             tScheduleNode = xmlDoc.CreateNode(XmlNodeType.Element, "Error", "")
@@ -1638,9 +1638,9 @@ NextBuyer:
                                     Case "InvNo"
                                         tInvNr = tScheduleNode.InnerText
                                     Case "InvCcy"
-                                        tVDBankCur = tScheduleNode.InnerText
+                                        tInvCcy = tScheduleNode.InnerText
                                     Case "InvDueDate"
-                                        tFwdInvDueDate = tScheduleNode.InnerText
+                                        tInvDueDate = tScheduleNode.InnerText
                                     Case "InvBuyerName"
                                         tBuyer = tScheduleNode.InnerText
                                     Case "SetOffReason"
@@ -1648,7 +1648,7 @@ NextBuyer:
                                     Case "InvDate"
                                         tInvDate = tScheduleNode.InnerText
                                     Case "InvAmt"
-                                        tCurrInvNr = tScheduleNode.InnerText
+                                        tInvAmtText = tScheduleNode.InnerText
                                     Case Else
                                 End Select
                                 tScheduleNode = tScheduleNode.NextSibling
@@ -1657,13 +1657,13 @@ NextBuyer:
                             If tOffInvoicesNotFound = "" Then
                                 tOffInvoicesNotFound = SStr(safStrings.str_ODontExist) & vbNewLine
                             End If
-                            tOffInvoicesNotFound = tOffInvoicesNotFound & tPmtCcy & ";" & tBankInvNr & ";" & tVouDate & ";" & tPmtAmount & ";" & tFactorBatch & ";" & tInvNr & ";" & tBuyer & ";" & tVDBankCur & ";" & tDocNumber & ";" & tSetOffReason & ";" & tInvDate & ";" & tCurrInvNr & ";" & tFwdInvDueDate & ";" & tDocDate & ";" & CStr(tExchAmount) & vbNewLine
+                            tOffInvoicesNotFound = tOffInvoicesNotFound & tPmtCcy & ";" & tPmtNr & ";" & tVouDate & ";" & tPmtAmount & ";" & tFactorBatch & ";" & tInvNr & ";" & tBuyer & ";" & tInvCcy & ";" & tDocNumber & ";" & tSetOffReason & ";" & tInvDate & ";" & tInvAmtText & ";" & tInvDueDate & ";" & tDocDate & ";" & CStr(tInvAmount) & vbNewLine
                         Else
                             tScheduleNode = xmlDoc.CreateNode(XmlNodeType.Element, "Error", "")
                             tScheduleNode.InnerText = "No"
                             xNodeList.AppendChild(tScheduleNode)
                             tSDOpenInvoices.FirstRec()
-                            tBalanceDiff = CDbl(tSDOpenInvoices.Field("TotalAmountBase")) - tExchAmount
+                            tBalanceDiff = CDbl(tSDOpenInvoices.Field("TotalAmountBase")) - tInvAmount
                             tScheduleNode = xmlDoc.CreateNode(XmlNodeType.Element, "BalanceDifference", "")
                             tScheduleNode.InnerText = CStr(tBalanceDiff)
                             xNodeList.AppendChild(tScheduleNode)
@@ -1700,14 +1700,14 @@ NextBuyer:
 
                 tFactorBatch = ""
                 tBuyer = ""
-                tVDBankCur = ""
-                tExchAmount = 0
+                tInvCcy = ""
+                tInvAmount = 0
                 tDocDate = ""
                 tInvNr = ""
-                tFwdInvDueDate = ""
+                tInvDueDate = ""
                 tDocNumber = ""
                 tSetOffReason = ""
-                tCurrInvNr = ""
+                tInvAmtText = ""
                 tInvDate = ""
                 tBalanceDiff = 0
             Loop Until xNodeList Is Nothing
@@ -1747,12 +1747,12 @@ NextBuyer:
                                     tScheduleNode = xNodeList.SelectSingleNode("PartnerAddr")
                                     tVDBankRes.Field("PartnerAddr") = tScheduleNode.InnerText
                                 End If
-                                tVDBankRes.Field("IDGRCurrency") = tCurrencyCode
+                                tVDBankRes.Field("IDGRCurrency") = tPmtCurrencyID
                                 tVDBankRes.Field("DocDate") = CDate(tVouDate)
                                 tVDBankRes.Field("DealDate") = CDate(tVouDate)
                                 tVDBankRes.Field("IsOutGo") = False
                                 If Not tNetFormat Then
-                                    tVDBankRes.Field("SourceDocNo") = tBankInvNr
+                                    tVDBankRes.Field("SourceDocNo") = tPmtNr
                                 End If
                                 tVDBankRes.Field("IDEREmployee") = GetEmployeeID(mSAFConnect)
                                 tVDBankRes.Field("IDSAFUser") = mSAFConnect.UserID
@@ -1793,7 +1793,7 @@ NextBuyer:
                             tDocDate = tScheduleNode.InnerText
 
                             tScheduleNode = xNodeList.SelectSingleNode("SetOffInvAmt")
-                            tExchAmount = -CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
+                            tInvAmount = -CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
 
                             tScheduleNode = xNodeList.SelectSingleNode("BalanceDifference")
                             tBalanceDiff = CDbl(Replace(tScheduleNode.InnerText, ".", Vb6Format(0, "#."), , , CompareMethod.Text))
@@ -1814,7 +1814,7 @@ NextBuyer:
                                 ' Set-off rows carry the negated file amount in Amount and the
                                 ' base mismatch in ApproxDifference; DocAmount and the
                                 ' rate-difference columns are not set.
-                                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & ", D.ID, " & SQLDouble(tExchAmount) & ", " & SQLDouble(tBalanceDiff) & ", " & If(CDbl(tCurrencyCode) = 0, "NULL", tCurrencyCode) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)
+                                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & CStr(tVDBankID) & ", " & tInvNr & ", " & tSourceDocInfo & ", D.ID, " & SQLDouble(tInvAmount) & ", " & SQLDouble(tBalanceDiff) & ", " & If(CDbl(tPmtCurrencyID) = 0, "NULL", tPmtCurrencyID) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & tInvNr, SQLExecuteEnum.saRecordSet)
                             End If
                         End If
                     End If
@@ -1832,7 +1832,7 @@ NextOff:
             End If
             tInvNr = ""
             tDocDate = ""
-            tExchAmount = 0
+            tInvAmount = 0
             tBalanceDiff = 0
         Next
 
