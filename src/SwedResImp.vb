@@ -125,11 +125,11 @@ Public Class SwedResImp
         Dim tInvAmountE As Double
         Dim tBalanceDiff As Double
         Dim tVDBankIn As ISAFObject
-        Dim tExchVoucherRow As ISAFObject
+        Dim tVoucherRows As ISAFObject
         Dim tCurrency As String
         Dim tPmtCcy As String
         Dim tPmtCurrencyID As String
-        Dim tExchVoucher As ISAFObject
+        Dim tGRCurrency As ISAFObject
         Dim tExchRate As Double
         Dim tInvExchRate As Double
         Dim tDocDate As String
@@ -141,8 +141,8 @@ Public Class SwedResImp
         Dim tPmtNr As String
         Dim tErrDescr As String
         Dim tFactPaidAmount As Double
-        Dim tFactPartnerLoggedIn As String
-        Dim tIDFactPartnerNet As String
+        Dim tFactAccountName As String
+        Dim tFactPartnerCode As String
         Dim tInvAmtText As String
         Dim tInvAmtEText As String
         Dim tInvPaidAmt As String
@@ -156,7 +156,7 @@ Public Class SwedResImp
         Dim tResInfo As String
         Dim tResInterest As Double
         Dim tResPaidDate As String
-        Dim tResultPaymentDate As String
+        Dim tLastPaidDateField As String
         Dim tInvNr As String
         Dim tResCalcAmount As Double
         Dim xNode As XmlNode
@@ -174,10 +174,10 @@ Public Class SwedResImp
         Dim tInvTotalAmount As Double
         Dim tInvTotalAmountBase As Double
         Dim tBankOwnerID As String
-        Dim tBankAccountNR As ISAFObject
+        Dim tGRBankAccount As ISAFObject
         Dim tFactPartnerNet As ISAFObject
         Dim tStep As Double
-        Dim tTotal As Double
+        Dim tProgress As Double
         Dim tFile As StreamWriter
         Dim tBankAccCount As Integer
         Dim tBankAccounts As String()
@@ -193,7 +193,7 @@ Public Class SwedResImp
         Dim tOffPartnerID As Integer
 
         tVDBankIn = Nothing
-        tExchVoucherRow = Nothing
+        tVoucherRows = Nothing
         tInvNr = ""
         tBankAccounts = New String() {}
         tPmtAmount = ""
@@ -235,8 +235,8 @@ Public Class SwedResImp
 
         ' noui suppresses only the unmatched-lines dialog; the error file is still written.
         tNoUI = CBool(ParamsValue(mProperties, "General", "noui"))
-        tFactPartnerLoggedIn = CStr(ParamsValue(mProperties, "General", "FactAccount"))
-        tIDFactPartnerNet = CStr(ParamsValue(mProperties, "General", "FactPartner"))
+        tFactAccountName = CStr(ParamsValue(mProperties, "General", "FactAccount"))
+        tFactPartnerCode = CStr(ParamsValue(mProperties, "General", "FactPartner"))
 
         tInvoicePartners = New HashSet(Of Integer)
         tOffPartners = New HashSet(Of Integer)
@@ -249,13 +249,13 @@ Public Class SwedResImp
         ' Names an SDInvoice column that receives InvLastPaidDate for residual lines. It is
         ' cleared when FieldExists reports no such column, so the UPDATE after each residual row
         ' is skipped.
-        tResultPaymentDate = CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "LastPaidDateField", "", False))
-        If tResultPaymentDate <> "" Then
+        tLastPaidDateField = CStr(mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "LastPaidDateField", "", False))
+        If tLastPaidDateField <> "" Then
             tListParams = mSAFConnect.Parent.newISAFParams()
             ParamsValue(tListParams, "TableName") = "SDInvoice"
-            ParamsValue(tListParams, "FieldName") = tResultPaymentDate
+            ParamsValue(tListParams, "FieldName") = tLastPaidDateField
             If Not CBool(mSAFConnect.Execute("FieldExists", tListParams)) Then
-                tResultPaymentDate = ""
+                tLastPaidDateField = ""
             End If
             tListParams = Nothing
         End If
@@ -273,15 +273,15 @@ Public Class SwedResImp
         mIDBaseCurrency = CInt(mSAFConnect.GetOption(mSAFConnect.UserID, "GRCurrency", "BaseCurrency", "", False))
 
         If mIDRefCurrency <> 0 Then
-            tExchVoucher = mSAFConnect.Parent.InitObject("Select CODE from GRCurrency where ID=" & CStr(mIDRefCurrency), "", "", "", SAFRecordSetType.saRecordSet)
-            mRefCurrency = CStr(tExchVoucher.Field("CODE"))
-            tExchVoucher = Nothing
+            tGRCurrency = mSAFConnect.Parent.InitObject("Select CODE from GRCurrency where ID=" & CStr(mIDRefCurrency), "", "", "", SAFRecordSetType.saRecordSet)
+            mRefCurrency = CStr(tGRCurrency.Field("CODE"))
+            tGRCurrency = Nothing
         End If
 
         If mIDBaseCurrency <> 0 Then
-            tExchVoucher = mSAFConnect.Parent.InitObject("Select CODE from GRCurrency where ID=" & CStr(mIDBaseCurrency), "", "", "", SAFRecordSetType.saRecordSet)
-            mBaseCurrency = CStr(tExchVoucher.Field("CODE"))
-            tExchVoucher = Nothing
+            tGRCurrency = mSAFConnect.Parent.InitObject("Select CODE from GRCurrency where ID=" & CStr(mIDBaseCurrency), "", "", "", SAFRecordSetType.saRecordSet)
+            mBaseCurrency = CStr(tGRCurrency.Field("CODE"))
+            tGRCurrency = Nothing
         End If
 
         mVDocTypeID = CInt(mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "GRDocType", 0, False))
@@ -369,15 +369,15 @@ Public Class SwedResImp
                 tPmtCcy = tScheduleNode.InnerText
                 tScheduleNode = Nothing
                 tErrMsg = SStr(safStrings.str_ErrOpenGRCurrency)
-                tExchVoucher = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(tPmtCcy, "'", "''") & "'", "", "", "", SAFRecordSetType.saRecordSet)
-                If tExchVoucher Is Nothing Then
+                tGRCurrency = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(tPmtCcy, "'", "''") & "'", "", "", "", SAFRecordSetType.saRecordSet)
+                If tGRCurrency Is Nothing Then
                     mCallback.MsgBox(1, SStr(safStrings.str_ErrOpenGRCurrency), MsgBoxStyle.Exclamation, "", "", 0)
                     GoTo CloseFunctionOK
                 Else
                     ' Kept as the ID in text form. Rows insert NULL for IDGRCurrency when it
                     ' converts to 0.
-                    tPmtCurrencyID = CStr(tExchVoucher.Field("ID"))
-                    tExchVoucher = Nothing
+                    tPmtCurrencyID = CStr(tGRCurrency.Field("ID"))
+                    tGRCurrency = Nothing
                     tErrMsg = SStr(safStrings.str_ErrDataError)
                 End If
             End If
@@ -428,7 +428,7 @@ Public Class SwedResImp
                     ' The range is 2 units per child: one for matching and up to one for writing.
                     ' Example: 10 children give 20 units at 5% each.
                     tStep = CDbl(100) / (tTotalRes * 2)
-                    tTotal = 2
+                    tProgress = 2
                 Else
                     mCallback.MsgBox(0, SStr(safStrings.str_ErrNoCorrectRows), MsgBoxStyle.Exclamation, "", "", 0)
                     GoTo CloseFunctionOK
@@ -608,10 +608,10 @@ Public Class SwedResImp
                                         xNode.AppendChild(tScheduleNode)
 
                                         tScheduleNode = xmlDoc.CreateNode(XmlNodeType.Element, "SourceDocCur", "")
-                                        tExchVoucher = mSAFConnect.Parent.InitObject("Select CODE from GRCurrency where ID=" & CStr(tSDOpenInvoices.Field("IDGRCURRENCY")), "", "", "", SAFRecordSetType.saRecordSet)
-                                        tScheduleNode.InnerText = CStr(tExchVoucher.Field("CODE"))
+                                        tGRCurrency = mSAFConnect.Parent.InitObject("Select CODE from GRCurrency where ID=" & CStr(tSDOpenInvoices.Field("IDGRCURRENCY")), "", "", "", SAFRecordSetType.saRecordSet)
+                                        tScheduleNode.InnerText = CStr(tGRCurrency.Field("CODE"))
                                         xNode.AppendChild(tScheduleNode)
-                                        tExchVoucher = Nothing
+                                        tGRCurrency = Nothing
 
                                         On Error Resume Next
 
@@ -629,8 +629,8 @@ Public Class SwedResImp
                                 If Not xNode.Name = "CS_TOTFWDINVAMTE" And Not xNode.Name = "CS_TOTRESINVAMTE" And Not xNode.Name = "CF_FMTTOTRESINVAMTE" And Not xNode.Name = "CF_FMTTOTFWDINVAMTE" And Not xNode.Name = "CS_TOTEXCHRATEDIFF" And Not xNode.Name = "TotalExchRateDiff" And Not xNode.Name = "InvBuyerName" Then
                                 End If
                             End If
-                            tTotal = tTotal + 1
-                            If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportStructure) & Vb6Format(tStep * (tTotal - 1), "###") & "%", tTotal) Then GoTo CloseFunctionOK
+                            tProgress = tProgress + 1
+                            If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportStructure) & Vb6Format(tStep * (tProgress - 1), "###") & "%", tProgress) Then GoTo CloseFunctionOK
 
                             ' Per-line values are reset so a field missing from the next line does
                             ' not inherit this line's value in its report.
@@ -677,7 +677,7 @@ Public Class SwedResImp
                 ' children and 2 set-offs give 20 units at 5% each. If both are 0, the import
                 ' stops with the no-rows message.
                 tStep = CDbl(100) / (tTotalRes * 2 + tPmtOffNumber * 2)
-                tTotal = 2
+                tProgress = 2
             Else
                 mCallback.MsgBox(0, SStr(safStrings.str_ErrNoCorrectRows), MsgBoxStyle.Exclamation, "", "", 0)
                 GoTo CloseFunctionOK
@@ -946,10 +946,10 @@ Public Class SwedResImp
                                     xNode.AppendChild(tScheduleNode)
 
                                     tScheduleNode = xmlDoc.CreateNode(XmlNodeType.Element, "SourceDocCur", "")
-                                    tExchVoucher = mSAFConnect.Parent.InitObject("Select CODE from GRCurrency where ID=" & CStr(tSDOpenInvoices.Field("IDGRCURRENCY")), "", "", "", SAFRecordSetType.saRecordSet)
-                                    tScheduleNode.InnerText = CStr(tExchVoucher.Field("CODE"))
+                                    tGRCurrency = mSAFConnect.Parent.InitObject("Select CODE from GRCurrency where ID=" & CStr(tSDOpenInvoices.Field("IDGRCURRENCY")), "", "", "", SAFRecordSetType.saRecordSet)
+                                    tScheduleNode.InnerText = CStr(tGRCurrency.Field("CODE"))
                                     xNode.AppendChild(tScheduleNode)
-                                    tExchVoucher = Nothing
+                                    tGRCurrency = Nothing
 
                                     On Error Resume Next
 
@@ -967,8 +967,8 @@ Public Class SwedResImp
                             If Not xNode.Name = "CS_TOTRESINVAMTE" And Not xNode.Name = "CF_FMTTOTRESINVAMTE" And Not xNode.Name = "CS_TOTEXCHRATEDIFF" And Not xNode.Name = "TotalExchRateDiff" And Not xNode.Name = "InvBuyerName" Then
                             End If
                         End If
-                        tTotal = tTotal + 1
-                        If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportStructure) & Vb6Format(tStep * (tTotal - 1), "###") & "%", tTotal) Then GoTo CloseFunctionOK
+                        tProgress = tProgress + 1
+                        If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportStructure) & Vb6Format(tStep * (tProgress - 1), "###") & "%", tProgress) Then GoTo CloseFunctionOK
 
                         ' Per-line values, including the optional FX fees, are reset so a later
                         ' line without those elements reads 0.
@@ -1007,18 +1007,18 @@ Public Class SwedResImp
         ' default, and the chosen name is later looked up with saFindFirst, so duplicate names
         ' resolve to the first record found.
         tBankOwnerID = CStr(mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False))
-        tBankAccountNR = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & tBankOwnerID, "", "", "", SAFRecordSetType.saRecordSet)
-        If Not tBankAccountNR Is Nothing Then
-            If Not tBankAccountNR.EOF Then
-                tBankAccountNR.FirstRec()
-                Do While Not tBankAccountNR.EOF
-                    If CInt(tBankAccountNR.Field("ID")) = mDocAccountID Then
-                        tDefaultAccount = CStr(tBankAccountNR.Field("NAME"))
+        tGRBankAccount = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & tBankOwnerID, "", "", "", SAFRecordSetType.saRecordSet)
+        If Not tGRBankAccount Is Nothing Then
+            If Not tGRBankAccount.EOF Then
+                tGRBankAccount.FirstRec()
+                Do While Not tGRBankAccount.EOF
+                    If CInt(tGRBankAccount.Field("ID")) = mDocAccountID Then
+                        tDefaultAccount = CStr(tGRBankAccount.Field("NAME"))
                     End If
                     ReDim Preserve tBankAccounts(tBankAccCount)
-                    tBankAccounts(tBankAccCount) = CStr(tBankAccountNR.Field("NAME"))
+                    tBankAccounts(tBankAccCount) = CStr(tGRBankAccount.Field("NAME"))
                     tBankAccCount += 1
-                    tBankAccountNR.NextRec()
+                    tGRBankAccount.NextRec()
                 Loop
             End If
         End If
@@ -1064,16 +1064,16 @@ Public Class SwedResImp
                 On Error Resume Next
                 ' Host-supplied FactAccount and FactPartner take precedence over the user's choice
                 ' and are matched by bank account NAME and company CODE.
-                If tFactPartnerLoggedIn <> "" Then
-                    tBankAccountNR.Find("NAME='" & Replace(tFactPartnerLoggedIn, "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
+                If tFactAccountName <> "" Then
+                    tGRBankAccount.Find("NAME='" & Replace(tFactAccountName, "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
                 Else
-                    tBankAccountNR.Find("NAME='" & Replace(CStr(ParamsValue(tListParams, "grbankaccount")), "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
+                    tGRBankAccount.Find("NAME='" & Replace(CStr(ParamsValue(tListParams, "grbankaccount")), "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
                 End If
-                tOwnerBankAcc = CStr(tBankAccountNR.Field("ID"))
-                tBankAccountNR = Nothing
+                tOwnerBankAcc = CStr(tGRBankAccount.Field("ID"))
+                tGRBankAccount = Nothing
                 If tNetFormat Then
-                    If tIDFactPartnerNet <> "" Then
-                        tFactPartnerNet.Find("CODE='" & Replace(tIDFactPartnerNet, "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
+                    If tFactPartnerCode <> "" Then
+                        tFactPartnerNet.Find("CODE='" & Replace(tFactPartnerCode, "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
                     Else
                         tFactPartnerNet.Find("CODE='" & Replace(CStr(ParamsValue(tListParams, "factpartner")), "'", "''") & "'", SAFFindDirectionEnum.saFindFirst)
                     End If
@@ -1148,12 +1148,12 @@ Public Class SwedResImp
                                             ' Only tested for Nothing afterwards, as a gate; the
                                             ' rows themselves go in through SQL, not through this
                                             ' object.
-                                            tExchVoucherRow = CType(tVDBankIn.Field("VDVoucherRow"), ISAFObject)
+                                            tVoucherRows = CType(tVDBankIn.Field("VDVoucherRow"), ISAFObject)
                                             tVDBankCreated = True
                                             tVDBankRes = Nothing
                                         End If
 
-                                        If Not tExchVoucherRow Is Nothing Then
+                                        If Not tVoucherRows Is Nothing Then
                                             ' The [last()] picks the IDInvoice appended during
                                             ' matching, even if the file line carries an element
                                             ' of the same name.
@@ -1237,8 +1237,8 @@ Public Class SwedResImp
                             ' never more partners than lines, so this pass stays inside its
                             ' tTotalRes units. Example: 3 partners over 9 children add 27 × 0.1 =
                             ' 2.7.
-                            tTotal = tTotal + 1 / (tTotalRes + 1)
-                            If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_Import) & Vb6Format(tStep * (tTotal - 1), "###") & "%", tTotal) Then GoTo CloseFunctionOK
+                            tProgress = tProgress + 1 / (tTotalRes + 1)
+                            If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_Import) & Vb6Format(tStep * (tProgress - 1), "###") & "%", tProgress) Then GoTo CloseFunctionOK
                         Next
                     End If
 NextFwdBuyer:
@@ -1277,7 +1277,7 @@ NextFwdBuyer:
                                         If Not tVDBankCreated Then
                                             ' In net format only the first partner creates a
                                             ' voucher. Later partners keep tVDBankID and
-                                            ' tExchVoucherRow, so their rows land on that same
+                                            ' tVoucherRows, so their rows land on that same
                                             ' voucher.
                                             If Not tNetVoucherCreated Then
                                                 tVDBankIn = mSAFConnect.Parent.InitObject("VDBank", "", "", "", SAFRecordSetType.saRecordSet)
@@ -1322,7 +1322,7 @@ NextFwdBuyer:
                                                     GoTo err_
                                                 End If
                                                 tVDBankRes.Execute("EnableLogging", Nothing, 0)
-                                                tExchVoucherRow = CType(tVDBankIn.Field("VDVoucherRow"), ISAFObject)
+                                                tVoucherRows = CType(tVDBankIn.Field("VDVoucherRow"), ISAFObject)
 
                                                 If tNetFormat Then
                                                     tNetVoucherCreated = True
@@ -1334,7 +1334,7 @@ NextFwdBuyer:
                                             End If
                                         End If
 
-                                        If Not tExchVoucherRow Is Nothing Then
+                                        If Not tVoucherRows Is Nothing Then
                                             tScheduleNode = xNode.SelectSingleNode("IDInvoice[last()]")
                                             ' Cleared first so a failed conversion cannot reuse
                                             ' the previous invoice's ID.
@@ -1512,15 +1512,15 @@ NextFwdBuyer:
 
                                             ' Written per residual row with that row's
                                             ' InvLastPaidDate.
-                                            If tResultPaymentDate <> "" Then
-                                                mSAFConnect.ExecuteSQL("update sdinvoice set " & tResultPaymentDate & "=" & SQLDate(tResPaidDate, False, True) & " where id=" & tInvNr, SQLExecuteEnum.saRecordSet)
+                                            If tLastPaidDateField <> "" Then
+                                                mSAFConnect.ExecuteSQL("update sdinvoice set " & tLastPaidDateField & "=" & SQLDate(tResPaidDate, False, True) & " where id=" & tInvNr, SQLExecuteEnum.saRecordSet)
                                             End If
                                         End If
                                     End If
                                 End If
                             End If
-                            tTotal = tTotal + 1 / (tTotalRes + 1)
-                            If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_Import) & Vb6Format(tStep * (tTotal - 1), "###") & "%", tTotal) Then GoTo CloseFunctionOK
+                            tProgress = tProgress + 1 / (tTotalRes + 1)
+                            If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_Import) & Vb6Format(tStep * (tProgress - 1), "###") & "%", tProgress) Then GoTo CloseFunctionOK
                         Next
                     End If
 NextBuyer:
@@ -1576,9 +1576,9 @@ NextBuyer:
         End If
 
         ' Jumps progress to the end of the residual range before set-off matching starts.
-        tTotal = tTotalRes * 2
+        tProgress = tTotalRes * 2
 
-        If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_Import) & Vb6Format(tStep * (tTotal - 1), "###") & "%", tTotal) Then GoTo CloseFunctionOK
+        If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_Import) & Vb6Format(tStep * (tProgress - 1), "###") & "%", tProgress) Then GoTo CloseFunctionOK
 
         ' Reset so that, in net format, set-offs get a voucher of their own rather than joining
         ' the residual one.
@@ -1695,8 +1695,8 @@ NextBuyer:
                 Else
                 End If
                 xNodeList = xNodeList.NextSibling
-                tTotal = tTotal + 1
-                If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportStructure) & Vb6Format(tStep * (tTotal - 1), "###") & "%", tTotal) Then GoTo CloseFunctionOK
+                tProgress = tProgress + 1
+                If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportStructure) & Vb6Format(tStep * (tProgress - 1), "###") & "%", tProgress) Then GoTo CloseFunctionOK
 
                 tFactorBatch = ""
                 tBuyer = ""
@@ -1771,7 +1771,7 @@ NextBuyer:
                                     GoTo err_
                                 End If
                                 tVDBankRes.Execute("EnableLogging", Nothing, 0)
-                                tExchVoucherRow = CType(tVDBankIn.Field("VDVoucherRow"), ISAFObject)
+                                tVoucherRows = CType(tVDBankIn.Field("VDVoucherRow"), ISAFObject)
 
                                 If tNetFormat Then
                                     tNetVoucherCreated = True
@@ -1783,7 +1783,7 @@ NextBuyer:
                             End If
                         End If
 
-                        If Not tExchVoucherRow Is Nothing Then
+                        If Not tVoucherRows Is Nothing Then
                             tScheduleNode = xNodeList.SelectSingleNode("IDInvoice[last()]")
                             ' Cleared first so a failed conversion cannot reuse the previous
                             ' invoice's ID.
@@ -1822,8 +1822,8 @@ NextBuyer:
 NextOff:
                 xNodeList = xNodeList.NextSibling
                 ' Same fractional step as the residual pass, scaled by the set-off count.
-                tTotal = tTotal + 1 / (tPmtOffNumber + 1)
-                If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_Import) & Vb6Format(tStep * (tTotal - 1), "###") & "%", tTotal) Then GoTo CloseFunctionOK
+                tProgress = tProgress + 1 / (tPmtOffNumber + 1)
+                If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_Import) & Vb6Format(tStep * (tProgress - 1), "###") & "%", tProgress) Then GoTo CloseFunctionOK
             Loop Until xNodeList Is Nothing
             If Not tVDBankIn Is Nothing Then
                 tListParams = mSAFConnect.Parent.newISAFParams()
@@ -1836,13 +1836,13 @@ NextOff:
             tBalanceDiff = 0
         Next
 
-        tTotal = 2 * tTotalRes + 2 * tPmtOffNumber
+        tProgress = 2 * tTotalRes + 2 * tPmtOffNumber
 CloseFunction:
 
         ' Sections are joined as residual, forwarded, set-off; each starts with its header line
         ' only when it has entries.
         tResInvoicesNotFound = tResInvoicesNotFound & vbNewLine & tFwdInvoicesNotFound & vbNewLine & tOffInvoicesNotFound
-        If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tTotal) Then GoTo CloseFunctionOK
+        If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tProgress) Then GoTo CloseFunctionOK
         tLogged = True
         ImportData = True
 
@@ -1914,7 +1914,7 @@ CloseFunctionOK:
         tRoot = Nothing
         xNodeList = Nothing
         tVDBankIn = Nothing
-        tExchVoucherRow = Nothing
+        tVoucherRows = Nothing
         tSDOpenInvoices = Nothing
         tInvoicePartners = Nothing
         tOffPartners = Nothing
