@@ -103,7 +103,6 @@ Public Class SwedResImp
         Dim tHasFXFee As Boolean
         Dim tForwardedFile As Boolean
         Dim tNetVoucherCreated As Boolean
-        Dim tLogged As Boolean
         Dim tRefCurrencyPayment As Boolean
         Dim tUpdateRateDiff As Boolean
         Dim tNoUI As Boolean
@@ -1473,7 +1472,7 @@ NextFwdBuyer:
                                                 ' Invoice and file currency agree but the payment
                                                 ' currency differs, so the voucher's own rate is
                                                 ' used. Example: 10.00 × 990 ÷ 11.00 = 900.00.
-                                                tExchPaidAmount = CDbl(Round(tVDBankRate * (tResPaidAmount + tResInterest) / tExchRate, 2))
+                                                tExchPaidAmount = Round(tVDBankRate * (tResPaidAmount + tResInterest) / tExchRate, 2)
                                             End If
 
                                             If tRowsFromSourceDoc Then
@@ -1488,9 +1487,9 @@ NextFwdBuyer:
                                                 ' flag is cleared for each invoice.
                                                 If tHasFXFee Then
                                                     If tCurrency <> tSourceCurrency Then
-                                                        tExchPaidAmount = CDbl(Round(tInvExchRate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2))
+                                                        tExchPaidAmount = Round(tInvExchRate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2)
                                                     ElseIf tPmtCcy <> tSourceCurrency Then
-                                                        tExchPaidAmount = CDbl(Round(tVDBankRate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2))
+                                                        tExchPaidAmount = Round(tVDBankRate * (tResFXFee + tResFXFeeVAT + tResIncFXFee + tResIncFXFeeVAT) / tExchRate, 2)
                                                     Else
                                                         ' Same currency everywhere, so the fee total is not
                                                         ' converted, like the main row.
@@ -1843,7 +1842,6 @@ CloseFunction:
         ' only when it has entries.
         tResInvoicesNotFound = tResInvoicesNotFound & vbNewLine & tFwdInvoicesNotFound & vbNewLine & tOffInvoicesNotFound
         If Not mCallback.Notify(1, enuSAFNotifies.saCurrentValue, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tProgress) Then GoTo CloseFunctionOK
-        tLogged = True
         ImportData = True
 
         ' Trailing line breaks from empty sections are stripped so an import with no unmatched
