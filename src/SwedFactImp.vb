@@ -66,11 +66,11 @@ End Sub
     Private Function SAFPluginNET_ISAFImportExportNET_ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ImportData
 
         Dim I As Integer
-        Dim NN As Boolean
-        Dim NZ As Boolean
+        Dim VoucherCreated As Boolean
+        Dim AccountChosen As Boolean
         Dim aVdBID As Integer
 
-        Dim x3 As Double, x4 As Double
+        Dim PercentPerStep As Double, ProgressPos As Double
         Dim ExchRate As Double, fRate As Double
 
         Dim Message As String
@@ -109,7 +109,7 @@ End Sub
         Dim oDBank As SAFTypeLibNET.ISAFObject = Nothing
         Dim oDbankR As SAFTypeLibNET.ISAFObject = Nothing
         Dim objExtraLogger As System.IO.StreamWriter
-        Dim ZZeroO As Boolean
+        Dim ImportOk As Boolean
         Dim fIDGRCompany As String
         Dim xCount As Integer
 
@@ -141,7 +141,7 @@ End Sub
         ' Imports are refused while RowsFromSourceDoc is on, before the file is read.
         If tRowsFromSourceDoc = True Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrRowsFromSourceDoc), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-            GoTo 31
+            GoTo Cleanup
         End If
         If tRegistersFromSourceDoc = True Then
             ' These lists are appended to the INSERT column list and the SELECT list of the row
@@ -176,7 +176,7 @@ End Sub
 
         If Err.Number <> 0 Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrLoadingXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-            GoTo 31
+            GoTo Cleanup
         End If
         On Error GoTo fMyEnd
 
@@ -187,13 +187,13 @@ End Sub
 
         If FirstNode Is Nothing Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-            GoTo 31
+            GoTo Cleanup
         Else
             ChildNod = FirstNode.SelectSingleNode("PmtCcy")
 
             If ChildNod Is Nothing Then
                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                GoTo 31
+                GoTo Cleanup
 
             Else
                 fNInvBaseCode = ChildNod.InnerText
@@ -206,7 +206,7 @@ End Sub
 
                 If objTmpSAFObjectC Is Nothing Then
                     mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrOpenGRCurrency), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                    GoTo 31
+                    GoTo Cleanup
                 Else
                     pIDSPK = objTmpSAFObjectC.Field("ID")
                     objTmpSAFObjectC = Nothing
@@ -219,7 +219,7 @@ End Sub
 
             If ChildNod Is Nothing Then
                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                GoTo 31
+                GoTo Cleanup
             Else
                 ' PmtNr becomes SourceDocNo of each voucher, and PmtDate their DocDate and
                 ' DealDate.
@@ -231,7 +231,7 @@ End Sub
 
             If ChildNod Is Nothing Then
                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                GoTo 31
+                GoTo Cleanup
             Else
                 objDueDate = ChildNod.InnerText
                 ChildNod = Nothing
@@ -251,7 +251,7 @@ End Sub
 
         If FirstNode Is Nothing Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-            GoTo 31
+            GoTo Cleanup
         Else
 
             ' loop FirstNode until all occurences have been countered
@@ -260,21 +260,21 @@ End Sub
             Next
 
             If I <> 0 Then
-                x3 = 100 / (I * 2)
-                ' x4 starts at 2 because one gauge step is added just below. The shown percent is
-                ' x3 * (x4 - 1).
-                x4 = 2
+                PercentPerStep = 100 / (I * 2)
+                ' ProgressPos starts at 2 because one gauge step is added just below. The shown percent is
+                ' PercentPerStep * (ProgressPos - 1).
+                ProgressPos = 2
             Else
                 mCallback.MsgBox(0, UIStrings.SStr(UIStrings.safStrings.str_ErrNoCorrectRows), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                GoTo 31
+                GoTo Cleanup
             End If
 
 
             On Error GoTo fMyEnd
-            ' Notify returns False when the user cancels, which exits through 31 without a
+            ' Notify returns False when the user cancels, which exits through Cleanup without a
             ' message.
-            If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safGauge, "", I * 2) Then GoTo 31
-            If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safAdd, "", 1) Then GoTo 31
+            If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safGauge, "", I * 2) Then GoTo Cleanup
+            If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safAdd, "", 1) Then GoTo Cleanup
 
             ' The Do loop needs a first child, which I <> 0 guarantees.
             FirstNode = FirstNode.FirstChild
@@ -287,7 +287,7 @@ End Sub
 
                     If ChildNod Is Nothing Then
                         mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                        GoTo 31
+                        GoTo Cleanup
                     Else
                         objBuyerName = ChildNod.InnerText
                         ChildNod = Nothing
@@ -303,7 +303,7 @@ End Sub
 
                             If ChildNod Is Nothing Then
                                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                                GoTo 31
+                                GoTo Cleanup
                             Else
                                 objAdvNo = ChildNod.InnerText
                                 ChildNod = Nothing
@@ -313,7 +313,7 @@ End Sub
 
                             If ChildNod Is Nothing Then
                                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                                GoTo 31
+                                GoTo Cleanup
                             Else
                                 objInvDate = ChildNod.InnerText
                                 ChildNod = Nothing
@@ -338,7 +338,7 @@ End Sub
 
                             If ChildNod Is Nothing Then
                                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                                GoTo 31
+                                GoTo Cleanup
                             Else
                                 ' The same "." replacement is used for every numeric XML value, so
                                 ' they parse under any decimal separator.
@@ -350,7 +350,7 @@ End Sub
 
                             If ChildNod Is Nothing Then
                                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                                GoTo 31
+                                GoTo Cleanup
                             Else
                                 ' InvAmt_E is compared with TotalAmountBase in the fallback match.
                                 objExchangeRate = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
@@ -465,13 +465,13 @@ End Sub
                                 End If
                             Else
                                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
-                                GoTo 31
+                                GoTo Cleanup
                             End If
                         End If
-                        ' x4 advances once per child of a buyer, Adv or not, so this first pass
+                        ' ProgressPos advances once per child of a buyer, Adv or not, so this first pass
                         ' fills about half the gauge.
-                        x4 = x4 + 1
-                        If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safAdd, UIStrings.SStr(UIStrings.safStrings.str_ImportStructure) & Vb6Format(x3 * (x4 - 1), "###") & "%", Nothing) Then GoTo 31
+                        ProgressPos = ProgressPos + 1
+                        If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safAdd, UIStrings.SStr(UIStrings.safStrings.str_ImportStructure) & Vb6Format(PercentPerStep * (ProgressPos - 1), "###") & "%", Nothing) Then GoTo Cleanup
 
                         ' Reset per Adv, so an optional field missing from one Adv is not reported
                         ' with the previous Adv's value.
@@ -534,17 +534,17 @@ End Sub
                 fIDGRCompany = objRS2.Field("ID")
 
                 objRS2 = Nothing
-                NZ = True
+                AccountChosen = True
             Else
                 ' Cancelling here leaves the database untouched, because vouchers are created only
                 ' after this choice.
-                GoTo 31
+                GoTo Cleanup
             End If
 
-        Loop Until NZ
+        Loop Until AccountChosen
 
         ' Second pass: for each partner, scan all Adv nodes again. The first matching node creates
-        ' the voucher (NN) and every matching node adds rows to it.
+        ' the voucher (VoucherCreated) and every matching node adds rows to it.
         For Each xCount In hshPartner
             FirstNode = RootNode.SelectSingleNode("LIST_ADV_BUYER")
 
@@ -558,7 +558,7 @@ End Sub
                             ChildNod = NodListChild.SelectSingleNode("Error")
 
                             If ChildNod Is Nothing Then
-                                GoTo 26 'goto next loop
+                                GoTo NextChild 'goto next loop
                             Else
 
                                 If ChildNod.InnerText = "No" Then
@@ -567,9 +567,9 @@ End Sub
 
                                     If ChildNod.InnerText = CStr(xCount) Then
 
-                                        ' NN is reset after each partner so the next partner gets
+                                        ' VoucherCreated is reset after each partner so the next partner gets
                                         ' a new voucher.
-                                        If NN = False Then
+                                        If VoucherCreated = False Then
                                             oDBank = mSAFConnect.Parent.InitObject("VDBank", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSQLRecordSet)
 
                                             With oDBank
@@ -623,7 +623,7 @@ End Sub
 
                                                 oDbankR = oDBank.Field("VDVoucherRow")
 
-                                                NN = True
+                                                VoucherCreated = True
                                             End With
                                         End If
 
@@ -710,7 +710,7 @@ End Sub
                                             End If
 
                                             If tRowsFromSourceDoc Then
-                                                GoTo 31
+                                                GoTo Cleanup
                                             Else
                                                 ' INSERT ... SELECT copies the partner, account and
                                                 ' register columns from the matched invoice.
@@ -748,9 +748,9 @@ End Sub
                             End If
 
                         End If
-26:
-                        x4 = x4 + (1 / (hshPartner.Count + 1))
-                        If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safAdd, UIStrings.SStr(UIStrings.safStrings.str_Import) & Vb6Format(x3 * (x4 - 1), "###") & "%", x4) Then GoTo 31
+NextChild:
+                        ProgressPos = ProgressPos + (1 / (hshPartner.Count + 1))
+                        If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safAdd, UIStrings.SStr(UIStrings.safStrings.str_Import) & Vb6Format(PercentPerStep * (ProgressPos - 1), "###") & "%", ProgressPos) Then GoTo Cleanup
                     Next
 
                 End If
@@ -779,12 +779,12 @@ End Sub
             valFXFeeVat = 0
             Pam = Nothing
 
-            NN = False
+            VoucherCreated = False
         Next
 
-        x4 = 2 * I
-        If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safAdd, UIStrings.SStr(UIStrings.safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", x4) Then GoTo 31
-        ZZeroO = True
+        ProgressPos = 2 * I
+        If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.safAdd, UIStrings.SStr(UIStrings.safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", ProgressPos) Then GoTo Cleanup
+        ImportOk = True
         ' The trailing CRLF is stripped so the report does not end in an empty line.
         If Right(strNotFound, 2) = vbCrLf Then strNotFound = Left(strNotFound, Len(strNotFound) - 2)
 
@@ -842,7 +842,7 @@ fMyEnd:
             End If
         End If
 
-31:
+Cleanup:
         ' Cleanup only, with no message. Used for cancellation and for errors already shown by
         ' MsgBox.
         On Error Resume Next
@@ -856,7 +856,7 @@ fMyEnd:
         RS1 = Nothing
         hshPartner = Nothing
         Err.Clear()
-        SAFPluginNET_ISAFImportExportNET_ImportData = ZZeroO
+        SAFPluginNET_ISAFImportExportNET_ImportData = ImportOk
     End Function
 
     Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ExportData
