@@ -77,7 +77,7 @@ End Sub
         Dim strNotFound As String = ""
 
         Dim objBuyerName As String = ""
-        Dim NNN As String = ""
+        Dim objPmtAmt As String = ""
 
         Dim fMyXML As XmlDocument
         Dim RootNode As XmlElement, FirstNode As XmlElement
@@ -94,11 +94,11 @@ End Sub
         Dim paccN(-1) As String
 
         Dim objAdvNo As String, objAdvCurr As String = "", valFXFee As Double
-        Dim objInvDate As String, objDueDate As String, objBatchNo As String = "", objLoyaType As String
+        Dim objInvDate As String, objPmtDate As String, objBatchNo As String = "", objPmtNr As String
         Dim objInvDueDate As String = "", objAdvCalc As String = ""
         Dim objAdvComm As Double, objAdvCommVat As Double, objAdvPaid As Double, objTotalAdv As Double
-        Dim valFXFeeVat As Double, objCurrRate As Double, objAdvCurrRate As String
-        Dim objAmtTotalC As Double, objExchangeRate As Double, fNLoanBaseCode As String, fNInvBaseCode As String
+        Dim valFXFeeVat As Double, objCurrRate As Double, objSourceDocCur As String
+        Dim objAmtTotalC As Double, objInvAmtE As Double, strInvCcy As String, strPmtCcy As String
         Dim objAmtTotalD As Double, objAmtTotalBase As Double
         Dim pIDSPK As String
         Dim valFXFeeLess As Boolean
@@ -196,13 +196,13 @@ End Sub
                 GoTo Cleanup
 
             Else
-                fNInvBaseCode = ChildNod.InnerText
+                strPmtCcy = ChildNod.InnerText
                 ChildNod = Nothing
                 Message = UIStrings.SStr(UIStrings.safStrings.str_ErrOpenGRCurrency)
 
                 ' PmtCcy becomes the currency of every voucher. Quotes are doubled for the SQL
                 ' literal.
-                objTmpSAFObjectC = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(fNInvBaseCode, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSQLRecordSet)
+                objTmpSAFObjectC = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(strPmtCcy, "'", "''") & "'", "", "", "", SAFTypeLibNET.SAFRecordSetType.safSQLRecordSet)
 
                 If objTmpSAFObjectC Is Nothing Then
                     mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrOpenGRCurrency), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
@@ -223,7 +223,7 @@ End Sub
             Else
                 ' PmtNr becomes SourceDocNo of each voucher, and PmtDate their DocDate and
                 ' DealDate.
-                objLoyaType = ChildNod.InnerText
+                objPmtNr = ChildNod.InnerText
                 ChildNod = Nothing
             End If
 
@@ -233,14 +233,14 @@ End Sub
                 mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrXML), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
                 GoTo Cleanup
             Else
-                objDueDate = ChildNod.InnerText
+                objPmtDate = ChildNod.InnerText
                 ChildNod = Nothing
             End If
             ChildNod = FirstNode.SelectSingleNode("PmtAmt")
 
             ' PmtAmt is optional and only appears in the not-found report.
             If Not ChildNod Is Nothing Then
-                NNN = ChildNod.InnerText
+                objPmtAmt = ChildNod.InnerText
             End If
         End If
 
@@ -325,12 +325,12 @@ End Sub
                                 ' A missing InvCcy falls back to the base currency at the invoice
                                 ' date, or at today's date if InvDate is not a date.
                                 If IsDate(objInvDate) Then
-                                    fNLoanBaseCode = SAFServFunctions.BaseCurrencyCode(mSAFConnect, CDate(objInvDate))
+                                    strInvCcy = SAFServFunctions.BaseCurrencyCode(mSAFConnect, CDate(objInvDate))
                                 Else
-                                    fNLoanBaseCode = SAFServFunctions.BaseCurrencyCode(mSAFConnect, Today)
+                                    strInvCcy = SAFServFunctions.BaseCurrencyCode(mSAFConnect, Today)
                                 End If
                             Else
-                                fNLoanBaseCode = ChildNod.InnerText
+                                strInvCcy = ChildNod.InnerText
                                 ChildNod = Nothing
                             End If
 
@@ -353,7 +353,7 @@ End Sub
                                 GoTo Cleanup
                             Else
                                 ' InvAmt_E is compared with TotalAmountBase in the fallback match.
-                                objExchangeRate = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
+                                objInvAmtE = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
                                 ChildNod = Nothing
                             End If
 
@@ -370,7 +370,7 @@ End Sub
                                     ' accept TotalAmountBase strictly between 990 and 1010. With a
                                     ' tolerance of 0 both bounds equal 1000 and the strict
                                     ' comparisons match nothing.
-                                    RS1 = mSAFConnect.Parent.InitObject("Select ID,IDPartner,PartnerName,PartnerAddr,TotalAmount, TotalAmountBase, IDGRCURRENCY, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmountBase<" & SAFServFunctions.SQLDouble((objExchangeRate + (objExchangeRate * mBalanceAllowedError))) & " and TotalAmountBase>" & SAFServFunctions.SQLDouble((objExchangeRate - (objExchangeRate * mBalanceAllowedError))) & " and Sourcedocno='" & Replace(objAdvNo, "'", "''") & "' and docdate=" & SAFServFunctions.SQLDate(CDate(objInvDate), False, True), "", "", "", SAFTypeLibNET.SAFRecordSetType.safSQLReadOnly)
+                                    RS1 = mSAFConnect.Parent.InitObject("Select ID,IDPartner,PartnerName,PartnerAddr,TotalAmount, TotalAmountBase, IDGRCURRENCY, ExchangeRate from SDINVOICE where DocState<>'F' and TotalAmountBase<" & SAFServFunctions.SQLDouble((objInvAmtE + (objInvAmtE * mBalanceAllowedError))) & " and TotalAmountBase>" & SAFServFunctions.SQLDouble((objInvAmtE - (objInvAmtE * mBalanceAllowedError))) & " and Sourcedocno='" & Replace(objAdvNo, "'", "''") & "' and docdate=" & SAFServFunctions.SQLDate(CDate(objInvDate), False, True), "", "", "", SAFTypeLibNET.SAFRecordSetType.safSQLReadOnly)
                                 End If
 
                                 If RS1.EOF Then
@@ -408,7 +408,7 @@ End Sub
                                     ' date and amount, then invoice number, batch, currency,
                                     ' buyer, invoice date, due date, amount, advance calc,
                                     ' commission, commission VAT and paid.
-                                    strNotFound = strNotFound & fNInvBaseCode & ";" & objLoyaType & ";" & objDueDate & ";" & NNN & ";" & objAdvNo & ";" & objBatchNo & ";" & objAdvCurr & ";" & objBuyerName & ";" & objInvDate & ";" & objInvDueDate & ";" & objAmtTotalC & ";" & objAdvCalc & ";" & objAdvComm & ";" & objAdvCommVat & ";" & objAdvPaid & vbCrLf
+                                    strNotFound = strNotFound & strPmtCcy & ";" & objPmtNr & ";" & objPmtDate & ";" & objPmtAmt & ";" & objAdvNo & ";" & objBatchNo & ";" & objAdvCurr & ";" & objBuyerName & ";" & objInvDate & ";" & objInvDueDate & ";" & objAmtTotalC & ";" & objAdvCalc & ";" & objAdvComm & ";" & objAdvCommVat & ";" & objAdvPaid & vbCrLf
 
                                 Else
 
@@ -585,10 +585,10 @@ End Sub
 
                                                 .Field("PartnerAddr") = ChildNod.InnerText
                                                 .Field("IDGRCurrency") = pIDSPK
-                                                .Field("DocDate") = CDate(objDueDate)
-                                                .Field("DealDate") = CDate(objDueDate)
+                                                .Field("DocDate") = CDate(objPmtDate)
+                                                .Field("DealDate") = CDate(objPmtDate)
                                                 .Field("IsOutGo") = False
-                                                .Field("SourceDocNo") = objLoyaType
+                                                .Field("SourceDocNo") = objPmtNr
 
                                                 .Field("IDEREmployee") = SAFServFunctions.GetEmployeeID(mSAFConnect)
                                                 .Field("IDSAFUser") = mSAFConnect.UserID
@@ -668,13 +668,13 @@ End Sub
                                             objCurrRate = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
 
                                             ChildNod = NodListChild.SelectSingleNode("SourceDocCur")
-                                            objAdvCurrRate = ChildNod.InnerText
+                                            objSourceDocCur = ChildNod.InnerText
                                             ChildNod = NodListChild.SelectSingleNode("InvCcy")
                                             ' The same fallback as in the first pass.
                                             If ChildNod Is Nothing Then
-                                                fNLoanBaseCode = SAFServFunctions.BaseCurrencyCode(mSAFConnect, If(IsDate(objInvDate), CDate(objInvDate), Today))
+                                                strInvCcy = SAFServFunctions.BaseCurrencyCode(mSAFConnect, If(IsDate(objInvDate), CDate(objInvDate), Today))
                                             Else
-                                                fNLoanBaseCode = ChildNod.InnerText
+                                                strInvCcy = ChildNod.InnerText
                                             End If
 
                                             ChildNod = NodListChild.SelectSingleNode("InvAdvFXFee")
@@ -701,10 +701,10 @@ End Sub
                                             ' Otherwise, if the payment currency differs from the
                                             ' invoice currency, the voucher rate fRate is used in
                                             ' place of InvCurrRate.
-                                            If fNLoanBaseCode <> objAdvCurrRate Then
+                                            If strInvCcy <> objSourceDocCur Then
                                                 objTotalAdv = Math.Round(objCurrRate * (objTotalAdv) / ExchRate, 2)
                                             Else
-                                                If fNInvBaseCode <> objAdvCurrRate Then
+                                                If strPmtCcy <> objSourceDocCur Then
                                                     objTotalAdv = SAFServFunctions.Round(fRate * (objAdvPaid + objAdvComm + objAdvCommVat) / ExchRate, 2)
                                                 End If
                                             End If
@@ -719,9 +719,9 @@ End Sub
                                                 mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, DocAmount, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & aVdBID & ", D.ID, " & SAFServFunctions.SQLDouble(objTotalAdv) & "," & SAFServFunctions.SQLDouble(objAdvPaid) & ", " & SAFServFunctions.SQLDouble(objAdvComm + objAdvCommVat) & ", " & If(pIDSPK = 0, "NULL", pIDSPK) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & Val(objAdvNo), SAFTypeLibNET.SQLExecuteEnum.safexecDBLog)
 
                                                 If valFXFeeLess Then
-                                                    If fNLoanBaseCode <> objAdvCurrRate Then
+                                                    If strInvCcy <> objSourceDocCur Then
                                                         objTotalAdv = Math.Round(objCurrRate * (valFXFee + valFXFeeVat) / ExchRate, 2)
-                                                    ElseIf fNInvBaseCode <> objAdvCurrRate Then
+                                                    ElseIf strPmtCcy <> objSourceDocCur Then
                                                         objTotalAdv = SAFServFunctions.Round(fRate * (valFXFee + valFXFeeVat) / ExchRate, 2)
                                                     Else
                                                         ' When all three currencies agree, the fee is not
