@@ -91,7 +91,7 @@ End Sub
 
         Dim objGRCompany As String
         Dim objNrRowsB As Integer
-        Dim paccN(-1) As String
+        Dim strBankAccountNames(-1) As String
 
         Dim objAdvNo As String, objAdvCurr As String = "", valFXFee As Double
         Dim objInvDate As String, objPmtDate As String, objBatchNo As String = "", objPmtNr As String
@@ -100,9 +100,9 @@ End Sub
         Dim valFXFeeVat As Double, objCurrRate As Double, objSourceDocCur As String
         Dim objAmtTotalC As Double, objInvAmtE As Double, strInvCcy As String, strPmtCcy As String
         Dim objAmtTotalD As Double, objAmtTotalBase As Double
-        Dim pIDSPK As String
-        Dim valFXFeeLess As Boolean
-        Dim SPKtable As Integer
+        Dim strCurrencyID As String
+        Dim valFXFeeFound As Boolean
+        Dim FeeArticleID As Integer
 
         Dim hshPartner As HashSet(Of Integer)
 
@@ -110,8 +110,8 @@ End Sub
         Dim oDbankR As SAFTypeLibNET.ISAFObject = Nothing
         Dim objExtraLogger As System.IO.StreamWriter
         Dim ImportOk As Boolean
-        Dim fIDGRCompany As String
-        Dim xCount As Integer
+        Dim strBankAccountID As String
+        Dim PartnerID As Integer
 
         Dim fMyErr As String
         On Error GoTo fMyEnd
@@ -208,7 +208,7 @@ End Sub
                     mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ErrOpenGRCurrency), SAFTypeLibNET.SAFMsgBoxStyle.msgCritical, "", "", 0)
                     GoTo Cleanup
                 Else
-                    pIDSPK = objTmpSAFObjectC.Field("ID")
+                    strCurrencyID = objTmpSAFObjectC.Field("ID")
                     objTmpSAFObjectC = Nothing
 
                     Message = UIStrings.SStr(UIStrings.safStrings.str_ErrDataError)
@@ -497,13 +497,13 @@ End Sub
             If Not objRS2.EOF Then
                 objRS2.FirstRec()
                 Do Until objRS2.EOF
-                    ' The configured FactAccount becomes the dialog default. paccN grows by one
+                    ' The configured FactAccount becomes the dialog default. strBankAccountNames grows by one
                     ' name per bank account of the company.
                     If CInt(objRS2.Field("ID")) = mDocAccountID Then
                         strAccountName = objRS2.Field("Name")
                     End If
-                    ReDim Preserve paccN(objNrRowsB)
-                    paccN(objNrRowsB) = objRS2.Field("NAME")
+                    ReDim Preserve strBankAccountNames(objNrRowsB)
+                    strBankAccountNames(objNrRowsB) = objRS2.Field("NAME")
                     objNrRowsB = objNrRowsB + 1
                     objRS2.NextRec()
                 Loop
@@ -515,7 +515,7 @@ End Sub
         Pam = mSAFConnect.Parent.newISAFParams
         Do
             With Pam
-                SAFServFunctions.ParamsValue(Pam, "grbankaccount") = paccN
+                SAFServFunctions.ParamsValue(Pam, "grbankaccount") = strBankAccountNames
 
 
                 If strAccountName <> "" Then SAFServFunctions.ParamsValue(Pam, "grbankaccount", "DefaultValue") = strAccountName
@@ -530,8 +530,8 @@ End Sub
             If mCallback.InputBox(123, Pam, SAFTypeLibNET.SAFMsgBoxStyle.msgOkCancel, "") Then
                 On Error GoTo fMyEnd
                 objRS2.Find("NAME='" & Replace(CStr(SAFServFunctions.ParamsValue(Pam, "grbankaccount")), "'", "''") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
-                ' fIDGRCompany holds the chosen GRBankAccount ID, written to IDOwnerBAcc.
-                fIDGRCompany = objRS2.Field("ID")
+                ' The chosen GRBankAccount ID is written to IDOwnerBAcc.
+                strBankAccountID = objRS2.Field("ID")
 
                 objRS2 = Nothing
                 AccountChosen = True
@@ -545,7 +545,7 @@ End Sub
 
         ' Second pass: for each partner, scan all Adv nodes again. The first matching node creates
         ' the voucher (VoucherCreated) and every matching node adds rows to it.
-        For Each xCount In hshPartner
+        For Each PartnerID In hshPartner
             FirstNode = RootNode.SelectSingleNode("LIST_ADV_BUYER")
 
             FirstNode = FirstNode.FirstChild
@@ -565,7 +565,7 @@ End Sub
 
                                     ChildNod = NodListChild.SelectSingleNode("IDPartner")
 
-                                    If ChildNod.InnerText = CStr(xCount) Then
+                                    If ChildNod.InnerText = CStr(PartnerID) Then
 
                                         ' VoucherCreated is reset after each partner so the next partner gets
                                         ' a new voucher.
@@ -576,7 +576,7 @@ End Sub
                                                 .Execute("DisableLogging", Nothing, 0)
                                                 .AddNew()
 
-                                                .Field("IDPartner") = CStr(xCount)
+                                                .Field("IDPartner") = CStr(PartnerID)
 
                                                 ChildNod = NodListChild.SelectSingleNode("PartnerName")
                                                 .Field("PartnerName") = ChildNod.InnerText
@@ -584,7 +584,7 @@ End Sub
                                                 ChildNod = NodListChild.SelectSingleNode("PartnerAddr")
 
                                                 .Field("PartnerAddr") = ChildNod.InnerText
-                                                .Field("IDGRCurrency") = pIDSPK
+                                                .Field("IDGRCurrency") = strCurrencyID
                                                 .Field("DocDate") = CDate(objPmtDate)
                                                 .Field("DealDate") = CDate(objPmtDate)
                                                 .Field("IsOutGo") = False
@@ -596,7 +596,7 @@ End Sub
                                                 .Field("IDGRDocType") = mDocTypeID
                                                 .Field("IDGRDocSeries") = mDocSeriesID
                                                 .Field("DocName") = "VDBank"
-                                                .Field("IDOwnerBAcc") = fIDGRCompany
+                                                .Field("IDOwnerBAcc") = strBankAccountID
 
                                                 ' ExchangeRate and ID are read after Update so they
                                                 ' hold the values stored with the saved voucher.
@@ -680,19 +680,19 @@ End Sub
                                             ChildNod = NodListChild.SelectSingleNode("InvAdvFXFee")
 
                                             ' The FX fee and its VAT are optional, and
-                                            ' valFXFeeLess records that at least one is present.
+                                            ' valFXFeeFound records that at least one is present.
                                             ' The fee row is skipped when the converted amount is
                                             ' 0.
                                             If ChildNod Is Nothing Then
                                             Else
                                                 valFXFee = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
-                                                valFXFeeLess = True
+                                                valFXFeeFound = True
                                             End If
                                             ChildNod = NodListChild.SelectSingleNode("InvAdvFXFeeVAT")
                                             If ChildNod Is Nothing Then
                                             Else
                                                 valFXFeeVat = Replace(ChildNod.InnerText, ".", Vb6Format(0, "#."))
-                                                valFXFeeLess = True
+                                                valFXFeeFound = True
                                             End If
 
                                             ' Advance currency differs from the invoice currency:
@@ -715,10 +715,10 @@ End Sub
                                                 ' INSERT ... SELECT copies the partner, account and
                                                 ' register columns from the matched invoice.
                                                 ' objAdvNo now holds the IDInvoice value, and a
-                                                ' pIDSPK of 0 is written as NULL.
-                                                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, DocAmount, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & aVdBID & ", D.ID, " & SAFServFunctions.SQLDouble(objTotalAdv) & "," & SAFServFunctions.SQLDouble(objAdvPaid) & ", " & SAFServFunctions.SQLDouble(objAdvComm + objAdvCommVat) & ", " & If(pIDSPK = 0, "NULL", pIDSPK) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & Val(objAdvNo), SAFTypeLibNET.SQLExecuteEnum.safexecDBLog)
+                                                ' strCurrencyID of 0 is written as NULL.
+                                                mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, DocAmount, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDBRAccount" & tINSERTRegisters & ") SELECT " & aVdBID & ", D.ID, " & SAFServFunctions.SQLDouble(objTotalAdv) & "," & SAFServFunctions.SQLDouble(objAdvPaid) & ", " & SAFServFunctions.SQLDouble(objAdvComm + objAdvCommVat) & ", " & If(strCurrencyID = 0, "NULL", strCurrencyID) & ", D.IDPartner, D.IDBRAccount" & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & Val(objAdvNo), SAFTypeLibNET.SQLExecuteEnum.safexecDBLog)
 
-                                                If valFXFeeLess Then
+                                                If valFXFeeFound Then
                                                     If strInvCcy <> objSourceDocCur Then
                                                         objTotalAdv = Math.Round(objCurrRate * (valFXFee + valFXFeeVat) / ExchRate, 2)
                                                     ElseIf strPmtCcy <> objSourceDocCur Then
@@ -733,10 +733,10 @@ End Sub
                                                     ' Fee row: Amount 0 and the unconverted fee plus VAT
                                                     ' as ApproxDifference.
                                                     If objTotalAdv <> 0 Then
-                                                        mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, DocAmount, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDGRArticle, IDBRAccount" & tINSERTRegisters & ") SELECT " & aVdBID & ", D.ID, " & SAFServFunctions.SQLDouble(objTotalAdv) & "," & SAFServFunctions.SQLDouble(0) & ", " & SAFServFunctions.SQLDouble(valFXFee + valFXFeeVat) & ", " & If(pIDSPK = 0, "NULL", pIDSPK) & ", D.IDPartner, " & If(SPKtable = 0, "NULL", CStr(SPKtable)) & ",  D.IDBRAccount " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & Val(objAdvNo), SAFTypeLibNET.SQLExecuteEnum.safexecDBLog)
+                                                        mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDSourceDoc, DocAmount, Amount, ApproxDifference, IDGRCurrency, IDGRCompany, IDGRArticle, IDBRAccount" & tINSERTRegisters & ") SELECT " & aVdBID & ", D.ID, " & SAFServFunctions.SQLDouble(objTotalAdv) & "," & SAFServFunctions.SQLDouble(0) & ", " & SAFServFunctions.SQLDouble(valFXFee + valFXFeeVat) & ", " & If(strCurrencyID = 0, "NULL", strCurrencyID) & ", D.IDPartner, " & If(FeeArticleID = 0, "NULL", CStr(FeeArticleID)) & ",  D.IDBRAccount " & tSELECTRegistersD & " FROM SDInvoice D WHERE D.ID=" & Val(objAdvNo), SAFTypeLibNET.SQLExecuteEnum.safexecDBLog)
                                                     End If
 
-                                                    valFXFeeLess = False
+                                                    valFXFeeFound = False
                                                 End If
                                             End If
 
