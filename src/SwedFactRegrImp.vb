@@ -69,7 +69,7 @@ Public Class SwedFactRegrImp
 
     Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
         Dim ii As Integer
-        Dim bOwn As Boolean
+        Dim bFillApproxDifference As Boolean
         Dim cAmountToPay As Double
         Dim cTotalToPay As Double
         Dim cPartnerExchangeRate As Double
@@ -81,18 +81,18 @@ Public Class SwedFactRegrImp
         Dim cApproxFactoringComm As Double
         Dim cApproxFactoringComm_VAT As Double
         Dim cApproxAdvPaid As Double
-        Dim cApproxDifference As Double
+        Dim cDocAmount As Double
         Dim lCurrency As Integer
-        Dim bUseAdv As Boolean
+        Dim bVoucherCreated As Boolean
         Dim bThereIsData As Boolean
         Dim sTxt As String
         Dim SDesc As String
 
         Dim sDate, sInvoiceNo As String
         Dim sNotCreatedInvoices As String = ""
-        Dim oVDOcument, oVDLines As ISAFObject
-        oVDOcument = Nothing
-        oVDLines = Nothing
+        Dim oVDBankRows, oVDBank As ISAFObject
+        oVDBankRows = Nothing
+        oVDBank = Nothing
         Dim aAccounts(-1) As String
         Dim xDoc As Xml.XmlDocument
         Dim xNode2 As Xml.XmlNode
@@ -108,7 +108,7 @@ Public Class SwedFactRegrImp
         Dim sPmtDate As String
         Dim rsx As ISAFObject
         Dim rs As ISAFObject
-        Dim OwnerAccountID As String
+        Dim OwnerCompanyID As String
         Dim mAccountID As String
         Dim mPartnerID As String
         Dim paraAcc As ISAFParams
@@ -117,17 +117,17 @@ Public Class SwedFactRegrImp
         Dim cEach As Double
         Dim rsBankAC As ISAFObject
         Dim collPartner As HashSet(Of Integer)
-        Dim sOwnerName As String
+        Dim sPartnerName As String
         Dim lAccount, lFactpartner As Integer
         Dim bSkip As Boolean
         Dim VdocID As Integer
         Dim aFactpartner(-1) As String
         Dim sPmtAmount As String = ""
-        Dim sFAL2 As String = ""
-        Dim sFAG2 As String = ""
+        Dim sBatchNo As String = ""
+        Dim sFileInvCcy As String = ""
         Dim sDueDate As String = ""
-        Dim sCur As String = ""
-        Dim sFactPartnerName As String = ""
+        Dim sAdvCalc As String = ""
+        Dim sBuyerName As String = ""
         Dim sDefaultAccountName As String = ""
         Dim sDefaultFactoringCode As String = ""
 
@@ -153,7 +153,7 @@ Public Class SwedFactRegrImp
         mDocLiabilityAccountID = mSAFConnect.GetUserOption(mSAFConnect.UserID, "Default_BRAccount", "FactLiability", 0, False)
         mFactPartnerID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactPartner", 0, False)
         ' Controls whether voucher rows also get ApproxDifference filled.
-        bOwn = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactRegrFillApproxDifference", 0, False)
+        bFillApproxDifference = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactRegrFillApproxDifference", 0, False)
         On Error Resume Next
         ' Formatting zero with "#." leaves only the current culture's decimal separator, so a
         ' dotted option such as "0.02" converts to Double under a comma culture too. Resume
@@ -183,7 +183,7 @@ Public Class SwedFactRegrImp
         ' Default partner name; replaced by the partner chosen in the dialog.
         rsx = mSAFConnect.Parent.InitObject("Select Name From GRCOMPANY where ID=" & mFactPartnerID, "", "", "", SAFRecordSetType.Server)
         If Not rsx Is Nothing Then
-            If Not rsx.EOF Then sOwnerName = rsx.Field("Name")
+            If Not rsx.EOF Then sPartnerName = rsx.Field("Name")
         End If
         rsx = Nothing
 
@@ -195,11 +195,11 @@ Public Class SwedFactRegrImp
         xDoc.XmlResolver = Nothing
         On Error Resume Next
         xDoc.Load(FileName)
-        ' A file that fails to load is reported and skipped through Fel, so nothing is written
+        ' A file that fails to load is reported and skipped through Cleanup, so nothing is written
         ' to the error log and the result stays False.
         If Err.Number <> 0 Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrLoadingXML), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-            GoTo Fel
+            GoTo Cleanup
         End If
         On Error GoTo Err_Import
         xNode = xDoc.DocumentElement
@@ -208,12 +208,12 @@ Public Class SwedFactRegrImp
         If xNode2 Is Nothing Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrXML),
                 (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-            GoTo Fel
+            GoTo Cleanup
         Else
             xNodeL2 = xNode2.SelectSingleNode("PmtCcy")
             If xNodeL2 Is Nothing Then
                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                GoTo Fel
+                GoTo Cleanup
             Else
                 sPmtCcy = xNodeL2.InnerText
                 xNodeL2 = Nothing
@@ -224,7 +224,7 @@ Public Class SwedFactRegrImp
                 rs = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(sPmtCcy, "'", "''") & "'", "", "", "", SAFRecordSetType.ClientFirehose)
                 If rs Is Nothing Then
                     mCallback.MsgBox(1, SStr(safStrings.str_ErrOpenGRCurrency), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                    GoTo Fel
+                    GoTo Cleanup
                 Else
                     sGRCurrencyID = rs.Field("ID")
                     rs = Nothing
@@ -235,7 +235,7 @@ Public Class SwedFactRegrImp
             xNodeL2 = xNode2.SelectSingleNode("PmtNr")
             If xNodeL2 Is Nothing Then
                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                GoTo Fel
+                GoTo Cleanup
             Else
                 sPmtNr = xNodeL2.InnerText
                 xNodeL2 = Nothing
@@ -243,7 +243,7 @@ Public Class SwedFactRegrImp
             xNodeL2 = xNode2.SelectSingleNode("PmtDate")
             If xNodeL2 Is Nothing Then
                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                GoTo Fel
+                GoTo Cleanup
             Else
                 sPmtDate = xNodeL2.InnerText
                 xNodeL2 = Nothing
@@ -258,7 +258,7 @@ Public Class SwedFactRegrImp
         xNode2 = xNode.SelectSingleNode("LIST_ADV_BUYER")
         If xNode2 Is Nothing Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-            GoTo Fel
+            GoTo Cleanup
         Else
             ' ii counts every child of every Adv_Buyer: Adv rows, totals and InvBuyerName.
             ' This matches the per-child progress steps in both passes.
@@ -272,16 +272,16 @@ Public Class SwedFactRegrImp
                 lCounter = 2
             Else
                 mCallback.MsgBox(0, SStr(safStrings.str_ErrNoCorrectRows), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                GoTo Fel
+                GoTo Cleanup
             End If
             On Error GoTo Err_Import
-            ' A False Notify means the user cancelled. Fel then leaves without creating
+            ' A False Notify means the user cancelled. Cleanup then leaves without creating
             ' anything and returns False.
             If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.GotLinesCount, "", ii * 2) Then
-                GoTo Fel
+                GoTo Cleanup
             End If
             If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.ChangeSubCaption, "", 1) Then
-                GoTo Fel
+                GoTo Cleanup
             End If
 
             ' Safe to take FirstChild here because ii<>0 guarantees LIST_ADV_BUYER has
@@ -294,9 +294,9 @@ Public Class SwedFactRegrImp
                     If xNodeL2 Is Nothing Then
                         mCallback.MsgBox(1, SStr(safStrings.str_ErrXML),
                             (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                        GoTo Fel
+                        GoTo Cleanup
                     Else
-                        sFactPartnerName = xNodeL2.InnerText
+                        sBuyerName = xNodeL2.InnerText
                         xNodeL2 = Nothing
                     End If
                     For Each xSub1 In xNode2.ChildNodes
@@ -306,7 +306,7 @@ Public Class SwedFactRegrImp
                             If xNodeL2 Is Nothing Then
                                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML),
                                 (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                                GoTo Fel
+                                GoTo Cleanup
                             Else
                                 sInvoiceNo = xNodeL2.InnerText
                                 xNodeL2 = Nothing
@@ -316,7 +316,7 @@ Public Class SwedFactRegrImp
                             If xNodeL2 Is Nothing Then
                                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML),
                                     (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                                GoTo Fel
+                                GoTo Cleanup
                             Else
                                 sDate = xNodeL2.InnerText
                                 xNodeL2 = Nothing
@@ -341,7 +341,7 @@ Public Class SwedFactRegrImp
                             xNodeL2 = xSub1.SelectSingleNode("InvAmt")
                             If xNodeL2 Is Nothing Then
                                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                                GoTo Fel
+                                GoTo Cleanup
                             Else
                                 ' Same separator swap as the tolerance option, so a dotted
                                 ' amount converts under any culture.
@@ -354,7 +354,7 @@ Public Class SwedFactRegrImp
                             xNodeL2 = xSub1.SelectSingleNode("InvAmt_E")
                             If xNodeL2 Is Nothing Then
                                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                                GoTo Fel
+                                GoTo Cleanup
                             Else
                                 cTotalToPay = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
                                 xNodeL2 = Nothing
@@ -402,13 +402,13 @@ Public Class SwedFactRegrImp
                                     Do ' read all elements of row
                                         Select Case xNodeL2.Name
                                             Case "InvBatchNo"
-                                                sFAL2 = xNodeL2.InnerText
+                                                sBatchNo = xNodeL2.InnerText
                                             Case "InvCcy"
-                                                sFAG2 = xNodeL2.InnerText
+                                                sFileInvCcy = xNodeL2.InnerText
                                             Case "InvDueDate"
                                                 sDueDate = xNodeL2.InnerText
                                             Case "InvAdvCalc"
-                                                sCur = xNodeL2.InnerText
+                                                sAdvCalc = xNodeL2.InnerText
                                             Case "InvComm"
                                                 cApproxFactoringComm = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
                                             Case "InvCommVat"
@@ -416,7 +416,7 @@ Public Class SwedFactRegrImp
                                             Case "InvAdvPaid"
                                                 cApproxAdvPaid = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
                                             Case "InvBuyerName"
-                                                sFactPartnerName = xNodeL2.InnerText
+                                                sBuyerName = xNodeL2.InnerText
                                         End Select
                                         xNodeL2 = xNodeL2.NextSibling
                                     Loop While Not (xNodeL2 Is Nothing)
@@ -434,13 +434,13 @@ Public Class SwedFactRegrImp
                                         & sPmtDate & ";" _
                                         & sPmtAmount & ";" _
                                         & sInvoiceNo & ";" _
-                                        & sFAL2 & ";" _
-                                        & sFAG2 & ";" _
-                                        & sFactPartnerName & ";" _
+                                        & sBatchNo & ";" _
+                                        & sFileInvCcy & ";" _
+                                        & sBuyerName & ";" _
                                         & sDate & ";" _
                                         & sDueDate & ";" _
                                         & cAmountToPay & ";" _
-                                        & sCur & ";" _
+                                        & sAdvCalc & ";" _
                                         & cApproxFactoringComm & ";" _
                                         & cApproxFactoringComm_VAT & ";" _
                                         & cApproxAdvPaid & vbCrLf
@@ -468,7 +468,7 @@ Public Class SwedFactRegrImp
                                     xNodeL2.InnerText = rsVa.Field("PartnerAddr")
                                     xSub1.AppendChild(xNodeL2)
                                     xNodeL2 = xDoc.CreateNode(Xml.XmlNodeType.Element, "InvBuyerName", "")
-                                    xNodeL2.InnerText = sFactPartnerName
+                                    xNodeL2.InnerText = sBuyerName
                                     xSub1.AppendChild(xNodeL2)
                                     xNodeL2 = xDoc.CreateNode(Xml.XmlNodeType.Element, "TotalAmount", "")
                                     xNodeL2.InnerText = rsVa.Field("TotalAmount")
@@ -504,7 +504,7 @@ Public Class SwedFactRegrImp
                                 ' before any voucher exists.
                                 mCallback.MsgBox(1, SStr(safStrings.str_ErrXML), _
                                     (SAFTypeLibNET.SAFMsgBoxStyle.OkOnly + SAFTypeLibNET.SAFMsgBoxStyle.Exclamation + SAFTypeLibNET.SAFMsgBoxStyle.DefaultButton1), "", "", 0)
-                                GoTo Fel
+                                GoTo Cleanup
                             End If
                         ElseIf xSub1.Name = "CS_TOTADVINVRESCALC" Or xSub1.Name = "CS_TOTADVINVAMTE" Or xSub1.Name = "CF_FMTTOTADVINVRESCALC" Or xSub1.Name = "CF_FMTTOTADVINVAMTE" Or xSub1.Name = "InvBuyerName" Then
                         Else
@@ -514,13 +514,13 @@ Public Class SwedFactRegrImp
                         lCounter = lCounter + 1
                         If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.ChangeSubCaption, _
                             SStr(safStrings.str_ImportStructure) & Vb6Format(cEach * (lCounter - 1), "###") & "%", Nothing) Then
-                            GoTo Fel
+                            GoTo Cleanup
                         End If
                         ' Per-row values are cleared so an unmatched row's report line never
                         ' carries data from the previous row.
-                        sCur = ""
-                        sFAL2 = ""
-                        sFAG2 = ""
+                        sAdvCalc = ""
+                        sBatchNo = ""
+                        sFileInvCcy = ""
                         cApproxFactoringComm = 0
                         cApproxFactoringComm_VAT = 0
                         cAmountToPay = 0
@@ -532,13 +532,13 @@ Public Class SwedFactRegrImp
                 End If
                 xNode2 = xNode2.NextSibling
                 ' The buyer name is per Adv_Buyer and is read again for the next one.
-                sFactPartnerName = ""
+                sBuyerName = ""
             Loop While Not (xNode2 Is Nothing)
         End If
 
         ' Only the owner company's bank accounts are offered.
-        OwnerAccountID = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False)
-        rsBankAC = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & OwnerAccountID, "", "", "", SAFRecordSetType.ClientFirehose)
+        OwnerCompanyID = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False)
+        rsBankAC = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & OwnerCompanyID, "", "", "", SAFRecordSetType.ClientFirehose)
         If Not rsBankAC Is Nothing Then
             If Not rsBankAC.EOF Then
                 rsBankAC.FirstRec()
@@ -591,7 +591,7 @@ Public Class SwedFactRegrImp
                 ParamsValue(paraAcc, "NoIco") = True
             End With
 
-            ' Cancel leaves through Fel after parsing, with nothing created; OK sets bAcc and
+            ' Cancel leaves through Cleanup after parsing, with nothing created; OK sets bAcc and
             ' ends the loop.
             If mCallback.InputBox(123, paraAcc, SAFTypeLibNET.SAFMsgBoxStyle.OkCancel, "") Then
                 On Error GoTo Err_Import
@@ -615,15 +615,15 @@ Public Class SwedFactRegrImp
 
                 mPartnerID = rsx.Field("ID")
                 ' The chosen partner's name is written to the voucher's PartnerName.
-                sOwnerName = rsx.Field("Name")
+                sPartnerName = rsx.Field("Name")
                 rsx = Nothing
                 bAcc = True
             Else
-                GoTo Fel
+                GoTo Cleanup
             End If
         Loop Until bAcc
 
-        ' bUseAdv is set once and never cleared, so the voucher header is created only for the
+        ' bVoucherCreated is set once and never cleared, so the voucher header is created only for the
         ' first partner. Rows for later partners go into that same voucher (VdocID), grouped
         ' by partner in collPartner order.
         For Each lFactpartner In collPartner
@@ -648,12 +648,12 @@ Public Class SwedFactRegrImp
                                     ' is cleared at the end of each pass.
                                     If Not bSkip Then
                                         lCurrency = lFactpartner
-                                        If Not bUseAdv Then
+                                        If Not bVoucherCreated Then
 
                                             '   Lägger till doc.
-                                            oVDLines = mSAFConnect.Parent.InitObject("VDBank", "", "", "", SAFRecordSetType.ClientFirehose)
+                                            oVDBank = mSAFConnect.Parent.InitObject("VDBank", "", "", "", SAFRecordSetType.ClientFirehose)
 
-                                            With oVDLines
+                                            With oVDBank
                                                 ' Logging stays off for the header insert and is
                                                 ' switched back on after the validity check.
                                                 .Execute("DisableLogging", Nothing, 0)
@@ -662,7 +662,7 @@ Public Class SwedFactRegrImp
 
                                                 '   Ej obligatoriska
                                                 .Field("IDPartner") = mPartnerID
-                                                .Field("PartnerName") = sOwnerName
+                                                .Field("PartnerName") = sPartnerName
                                                 .Field("IDGRCurrency") = sGRCurrencyID
                                                 ' CDate parses PmtDate with the current culture's
                                                 ' date settings.
@@ -695,17 +695,17 @@ Public Class SwedFactRegrImp
                                                     GoTo Err_Import
                                                 End If
                                                 .Execute("EnableLogging", Nothing, 0)
-                                                ' oVDOcument serves only as the guard that a header
+                                                ' oVDBankRows serves only as the guard that a header
                                                 ' exists; the rows themselves are inserted with SQL
                                                 ' against VdocID.
-                                                oVDOcument = oVDLines.Field("VDVoucherRow")
-                                                bUseAdv = True
+                                                oVDBankRows = oVDBank.Field("VDVoucherRow")
+                                                bVoucherCreated = True
                                                 bSkip = True
                                             End With
                                         End If
                                     End If
                                     '   Lägger till rad
-                                    If Not (oVDOcument Is Nothing) Then
+                                    If Not (oVDBankRows Is Nothing) Then
                                         ' sInvoiceNo is reused here for the matched SDInvoice
                                         ' ID, not the invoice number. It goes into the SQL
                                         ' unquoted as a number.
@@ -736,7 +736,7 @@ Public Class SwedFactRegrImp
                                         xNodeL2 = xSub1.SelectSingleNode("TotalAmountBase")
                                         cAmountToPay = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
 
-                                        cApproxDifference = cApproxAdvPaid + cApproxFactoringComm + cApproxFactoringComm_VAT
+                                        cDocAmount = cApproxAdvPaid + cApproxFactoringComm + cApproxFactoringComm_VAT
                                         xNodeL2 = xSub1.SelectSingleNode("ExchangeRate")
                                         cPartnerExchangeRate = Replace(xNodeL2.InnerText, ".", Vb6Format(0, "#."))
                                         xNodeL2 = xSub1.SelectSingleNode("InvCurrRate")
@@ -752,29 +752,29 @@ Public Class SwedFactRegrImp
                                             sInvCcy = xNodeL2.InnerText
                                         End If
 
-                                        ' Converts the difference only when the file's InvCcy
+                                        ' Converts the amount only when the file's InvCcy
                                         ' differs from the matched invoice's currency code.
-                                        ' For example, InvCurrRate 10.5, difference 1000 and
+                                        ' For example, InvCurrRate 10.5, amount 1000 and
                                         ' ExchangeRate 10 give 1050.00.
                                         If sInvCcy <> sSourceDocCur Then
-                                            cApproxDifference = Math.Round(cInvoceCurrRate * cApproxDifference / cPartnerExchangeRate, 2)
+                                            cDocAmount = Math.Round(cInvoceCurrRate * cDocAmount / cPartnerExchangeRate, 2)
                                         End If
 
-                                        ' bOwn (FactRegrFillApproxDifference) decides whether
+                                        ' bFillApproxDifference (FactRegrFillApproxDifference) decides whether
                                         ' ApproxDifference is also filled, with commission
                                         ' plus VAT.
-                                        If Not bOwn Then
+                                        If Not bFillApproxDifference Then
                                             ' INSERT ... SELECT takes IDGRCompany from the
                                             ' invoice's partner. If no SDInvoice row has that
                                             ' ID, no voucher row is inserted. DocAmount carries
-                                            ' the converted difference and Amount carries the
+                                            ' the converted amount and Amount carries the
                                             ' advance paid.
                                             mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, DocAmount, Amount, IDBRACCOUNT, IDGRCurrency, IDGRCompany" _
                                                 & tINSERTRegisters _
                                                 & ") SELECT " & VdocID _
                                                 & ", " & sInvoiceNo _
                                                 & ", " & sTxt _
-                                                & ", " & SQLDouble(cApproxDifference) _
+                                                & ", " & SQLDouble(cDocAmount) _
                                                 & "," & SQLDouble(cApproxAdvPaid) _
                                                 & ", " & mDocLiabilityAccountID _
                                                 & ", " & If(sGRCurrencyID = 0, "NULL", sGRCurrencyID) _
@@ -786,7 +786,7 @@ Public Class SwedFactRegrImp
                                                 & ") SELECT " & VdocID _
                                                 & ", " & sInvoiceNo _
                                                 & ", " & sTxt _
-                                                & ", " & SQLDouble(cApproxDifference) _
+                                                & ", " & SQLDouble(cDocAmount) _
                                                 & "," & SQLDouble(cApproxAdvPaid) _
                                                 & ", " & SQLDouble(cApproxFactoringComm + cApproxFactoringComm_VAT) _
                                                 & ", " & mDocLiabilityAccountID _
@@ -806,7 +806,7 @@ skipnext:
                         If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.ChangeSubCaption, _
                             SStr(safStrings.str_Import) & Vb6Format(cEach * (lCounter - 1), "###") & "%", _
                             lCounter) Then
-                            GoTo Fel
+                            GoTo Cleanup
                         End If
                     Next xSub1
                 End If
@@ -816,8 +816,8 @@ skipnext:
             paraAcc = mSAFConnect.Parent.newISAFParams()
 
             ' Runs AfterUpdate on the voucher after each partner's rows have been inserted.
-            ParamsValue(paraAcc, "ID", "1") = oVDLines.Field("ID")
-            oVDLines.Execute("AfterUpdate", paraAcc, 0)
+            ParamsValue(paraAcc, "ID", "1") = oVDBank.Field("ID")
+            oVDBank.Execute("AfterUpdate", paraAcc, 0)
 
             sInvoiceNo = ""
             sDate = ""
@@ -834,7 +834,7 @@ skipnext:
         If Not mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.ChangeSubCaption, _
             SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", _
             lCounter) Then
-            GoTo Fel
+            GoTo Cleanup
         End If
 
         bThereIsData = True
@@ -894,14 +894,14 @@ Log_Error:
         End If
 ' Reached on cancel, XML problems and after logging. It releases objects and clears Err, so the
 ' caller sees only the return value.
-Fel:
+Cleanup:
         On Error Resume Next
         paraAcc = Nothing
         xDoc = Nothing
         xNode = Nothing
         xNode2 = Nothing
-        oVDLines = Nothing
-        oVDOcument = Nothing
+        oVDBank = Nothing
+        oVDBankRows = Nothing
         rsVa = Nothing
         collPartner = Nothing
 
