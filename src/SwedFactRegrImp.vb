@@ -164,19 +164,19 @@ Public Class SwedFactRegrImp
         ' Only the first missing setting is reported. Each goes to Err_Import, which appends
         ' it to the .errlog file.
         If mDocTypeID = 0 Then
-            SError = mSAFConnect.Parent.Translate(mDocName, CType(2, SAFTypeLibNET.SAFLanguageEnum), CType(1, SAFTypeLibNET.SAFLanguageEnum)) & " - " & SStr(safStrings.str_ErrDocTypeMissing)
+            SError = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.safFormName, SAFTypeLibNET.SAFLanguageEnum.safCurrentLanguage) & " - " & SStr(safStrings.str_ErrDocTypeMissing)
             GoTo Err_Import
         ElseIf mDocSeriesID = 0 Then
-            SError = mSAFConnect.Parent.Translate(mDocName, CType(2, SAFTypeLibNET.SAFLanguageEnum), CType(1, SAFTypeLibNET.SAFLanguageEnum)) & " - " & SStr(safStrings.str_ErrDocSeriesMissing)
+            SError = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.safFormName, SAFTypeLibNET.SAFLanguageEnum.safCurrentLanguage) & " - " & SStr(safStrings.str_ErrDocSeriesMissing)
             GoTo Err_Import
         ElseIf mDocLiabilityAccountID = 0 Then
-            SError = mSAFConnect.Parent.Translate("Default_BRACCOUNT", CType(2, SAFTypeLibNET.SAFLanguageEnum), CType(1, SAFTypeLibNET.SAFLanguageEnum)) & " - " & SStr(safStrings.str_ErrDocLiabilityAccountMissing)
+            SError = mSAFConnect.Parent.Translate("Default_BRACCOUNT", SAFTypeLibNET.SAFLanguageEnum.safFormName, SAFTypeLibNET.SAFLanguageEnum.safCurrentLanguage) & " - " & SStr(safStrings.str_ErrDocLiabilityAccountMissing)
             GoTo Err_Import
         ElseIf mFactPartnerID = 0 Then
-            SError = mSAFConnect.Parent.Translate(mDocName, CType(2, SAFTypeLibNET.SAFLanguageEnum), CType(1, SAFTypeLibNET.SAFLanguageEnum)) & " - " & SStr(safStrings.str_ErrFactPartnerMissing)
+            SError = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.safFormName, SAFTypeLibNET.SAFLanguageEnum.safCurrentLanguage) & " - " & SStr(safStrings.str_ErrFactPartnerMissing)
             GoTo Err_Import
         ElseIf mDocAccountID = 0 Then
-            SError = mSAFConnect.Parent.Translate(mDocName, CType(2, SAFTypeLibNET.SAFLanguageEnum), CType(1, SAFTypeLibNET.SAFLanguageEnum)) & " - " & SStr(safStrings.str_ErrDocAccountMissing)
+            SError = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.safFormName, SAFTypeLibNET.SAFLanguageEnum.safCurrentLanguage) & " - " & SStr(safStrings.str_ErrDocAccountMissing)
             GoTo Err_Import
         End If
 
@@ -599,18 +599,18 @@ Public Class SwedFactRegrImp
                 ' Accounts are looked up by name, so the name must match a GRBankAccount row
                 ' of the owner company.
                 If sFactAccountName <> "" Then
-                    rsBankAC.Find("NAME='" & Replace(sFactAccountName, "'", "''") & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
+                    rsBankAC.Find("NAME='" & Replace(sFactAccountName, "'", "''") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
                 Else
-                    rsBankAC.Find("NAME='" & Replace(CStr(ParamsValue(paraAcc, "grbankaccount")), "'", "''") & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
+                    rsBankAC.Find("NAME='" & Replace(CStr(ParamsValue(paraAcc, "grbankaccount")), "'", "''") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
                 End If
 
                 mAccountID = rsBankAC.Field("ID")
                 rsBankAC = Nothing
 
                 If sFactoringCode <> "" Then
-                    rsx.Find("CODE='" & Replace(sFactoringCode, "'", "''") & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
+                    rsx.Find("CODE='" & Replace(sFactoringCode, "'", "''") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
                 Else
-                    rsx.Find("CODE='" & Replace(CStr(ParamsValue(paraAcc, "factpartner")), "'", "''") & "'", CType(0, SAFTypeLibNET.SAFFindDirectionEnum))
+                    rsx.Find("CODE='" & Replace(CStr(ParamsValue(paraAcc, "factpartner")), "'", "''") & "'", SAFTypeLibNET.SAFFindDirectionEnum.safFindFirst)
                 End If
 
                 mPartnerID = rsx.Field("ID")
@@ -691,7 +691,7 @@ Public Class SwedFactRegrImp
                                                     ' An invalid header takes its message from the
                                                     ' object and goes to the error log; rows are never
                                                     ' inserted for it.
-                                                    SError = .Attributes(CType(37, ISAFObjectAttributeEnum))
+                                                    SError = .Attributes(ISAFObjectAttributeEnum.saHint)
                                                     GoTo Err_Import
                                                 End If
                                                 .Execute("EnableLogging", Nothing, 0)
@@ -862,7 +862,7 @@ skipnext:
             mFile.Close()
             If Not mCallback Is Nothing Then
                 If Not bNoUI Then
-                    mCallback.Notify(124, CType(0, SAFTypeLibNET.enuSAFNotifies), "", Nothing)
+                    mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.safCloseGauge, "", Nothing)
                     Dim frmMsg As New SAFCompNET.frmImpMessagesBase
                     frmMsg.Messages = sNotCreatedInvoices
                     frmMsg.Text = SStr(safStrings.str_MesFormCaption)
