@@ -82,9 +82,7 @@ Public Class SwedFactRegrImp
         Dim cApproxFactoringComm_VAT As Double
         Dim cApproxAdvPaid As Double
         Dim cDocAmount As Double
-        Dim lCurrency As Integer
         Dim bVoucherCreated As Boolean
-        Dim bThereIsData As Boolean
         Dim sTxt As String
         Dim SDesc As String
 
@@ -647,7 +645,6 @@ Public Class SwedFactRegrImp
                                     ' bSkip keeps the header step to once per partner pass and
                                     ' is cleared at the end of each pass.
                                     If Not bSkip Then
-                                        lCurrency = lFactpartner
                                         If Not bVoucherCreated Then
 
                                             '   Lägger till doc.
@@ -836,8 +833,6 @@ skipnext:
             lCounter) Then
             GoTo Cleanup
         End If
-
-        bThereIsData = True
 
         ISAFImportExportNET_ImportData = True
 
