@@ -490,9 +490,7 @@ Public Class SwedFactRegrImp
 
                                     On Error Resume Next
                                     ' HashSet keeps each partner ID once, so collPartner
-                                    ' drives one pass per distinct invoice partner. This line
-                                    ' also restores GoTo Err_Import, which is otherwise off
-                                    ' from the progress setup onward.
+                                    ' drives one pass per distinct invoice partner.
                                     collPartner.Add(rsVa.Field("IDPartner"))
                                     On Error GoTo Err_Import
                                     rsVa = Nothing
