@@ -57,9 +57,9 @@ Public Class SampoFactRegrImp
         Dim ErrDesc As String
         Dim vrAdditionalText As String = ""
         Dim vDBankIn As Mellaria.SAF.SAFTypeLibNET.ISAFObject
-        Dim obFkDok As Mellaria.SAF.SAFTypeLibNET.ISAFObject
+        Dim obVoucherRows As Mellaria.SAF.SAFTypeLibNET.ISAFObject
         vDBankIn = Nothing
-        obFkDok = Nothing
+        obVoucherRows = Nothing
         Dim arrKontoName(-1) As String
         Dim acc_short_name As String, idPartnerKood As String
         acc_short_name = ""
@@ -67,18 +67,18 @@ Public Class SampoFactRegrImp
 
         Dim ErrText As String
         Dim dbrGrCompany As Mellaria.SAF.SAFTypeLibNET.ISAFObject
-        Dim AvansBankInV3 As Mellaria.SAF.SAFTypeLibNET.ISAFObject
+        Dim dbrBankAccount As Mellaria.SAF.SAFTypeLibNET.ISAFObject
 
-        Dim factBankAcc As String
+        Dim ownerCompanyID As String
         Dim faktFileOpened As Boolean
         Dim adv() As String
         Dim n_rows As Integer
         Dim summa As Double
         Dim bokh_saatja As String, kuupaev As String, stiil As String, admaks As String
         Dim rcurrency As String
-        Dim ibankAcc As Mellaria.SAF.SAFTypeLibNET.ISAFObject
+        Dim dbrCurrency As Mellaria.SAF.SAFTypeLibNET.ISAFObject
         Dim idOp As Integer, oName As String
-        Dim phaser As Mellaria.SAF.SAFTypeLibNET.ISAFObject
+        Dim dbrInvoice As Mellaria.SAF.SAFTypeLibNET.ISAFObject
         Dim idBankAcc As String
         Dim idPartner As Integer
         Dim addedVD As Boolean
@@ -216,23 +216,23 @@ Public Class SampoFactRegrImp
         ' From here until the dialog, errors are skipped, so a failed lookup leaves the variable
         ' empty rather than stopping the import.
         On Error Resume Next
-        factBankAcc = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "")
+        ownerCompanyID = mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "")
 
 
         ' Only accounts of the owner company are offered. The one whose ID equals the FactAccount
         ' option becomes the default.
-        AvansBankInV3 = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & factBankAcc, , , , SAFTypeLibNET.SAFRecordSetType.SAFRSXML)
-        If Not AvansBankInV3 Is Nothing Then
-            If Not AvansBankInV3.EOF Then
-                AvansBankInV3.FirstRec()
-                While AvansBankInV3.EOF = False
-                    If CInt(AvansBankInV3.Field("ID")) = mDocAccountID Then
-                        acc_short_name = AvansBankInV3.Field("Name")
+        dbrBankAccount = mSAFConnect.Parent.InitObject("SELECT ID, BANKACCNO,NAME from GRBankAccount WHERE IDGRCOMPANY=" & ownerCompanyID, , , , SAFTypeLibNET.SAFRecordSetType.SAFRSXML)
+        If Not dbrBankAccount Is Nothing Then
+            If Not dbrBankAccount.EOF Then
+                dbrBankAccount.FirstRec()
+                While dbrBankAccount.EOF = False
+                    If CInt(dbrBankAccount.Field("ID")) = mDocAccountID Then
+                        acc_short_name = dbrBankAccount.Field("Name")
                     End If
                     ReDim Preserve arrKontoName(ir)
-                    arrKontoName(ir) = AvansBankInV3.Field("NAME")
+                    arrKontoName(ir) = dbrBankAccount.Field("NAME")
                     ir = ir + 1
-                    AvansBankInV3.NextRec()
+                    dbrBankAccount.NextRec()
                 End While
             End If
         End If
@@ -276,9 +276,9 @@ Public Class SampoFactRegrImp
 
         On Error GoTo ex
         ' The chosen name is mapped back to its ID.
-        AvansBankInV3.Find("NAME='" & Replace(CStr(ParamsValue(rParamC, "grbankaccount")), "'", "''") & "'")
-        idBankAcc = AvansBankInV3.Field("ID")
-        AvansBankInV3 = Nothing
+        dbrBankAccount.Find("NAME='" & Replace(CStr(ParamsValue(rParamC, "grbankaccount")), "'", "''") & "'")
+        idBankAcc = dbrBankAccount.Field("ID")
+        dbrBankAccount = Nothing
 
         dbrGrCompany.Find("CODE='" & Replace(CStr(ParamsValue(rParamC, "factpartner")), "'", "''") & "'")
         idPartnerNr = dbrGrCompany.Field("ID")
@@ -314,15 +314,15 @@ Public Class SampoFactRegrImp
             amount = Replace(Trim(adv(9)), ".", Vb6Format(0, "#."))
 
             ErrDesc = SStr(str_ErrOpenGRCurrency)
-            ibankAcc = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(bokh_saatja, "'", "''") & "'", , , , SAFTypeLibNET.SAFRecordSetType.SAFRSXML)
+            dbrCurrency = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(bokh_saatja, "'", "''") & "'", , , , SAFTypeLibNET.SAFRecordSetType.SAFRSXML)
             ' A missing currency recordset ends the import. Rows already inserted stay on the
             ' voucher.
-            If ibankAcc Is Nothing Then
+            If dbrCurrency Is Nothing Then
                 mCallback.MsgBox(1, SStr(str_ErrOpenGRCurrency), 48, "", "", 0)
                 GoTo ext_f
             Else
-                rcurrency = ibankAcc.Field("ID")
-                ibankAcc = Nothing
+                rcurrency = dbrCurrency.Field("ID")
+                dbrCurrency = Nothing
                 ErrDesc = SStr(str_ErrDataError)
             End If
             
@@ -332,9 +332,9 @@ Public Class SampoFactRegrImp
                 ' several invoices match, only the first is booked.
                 invoiceSQL = "Select ID,IDPartner,PartnerName, PartnerAddr from SDINVOICE where DocState<>'F' and " & _
                     "TotalAmount=" & SQLDouble(summa) & " and Sourcedocno='" & Replace(adv_iban, "'", "''") & "' and DocDate=" & SQLDate(CDate(kpv))
-                phaser = mSAFConnect.Parent.InitObject(invoiceSQL, , , , SAFTypeLibNET.SAFRecordSetType.SAFIDNameCodeRS)
+                dbrInvoice = mSAFConnect.Parent.InitObject(invoiceSQL, , , , SAFTypeLibNET.SAFRecordSetType.SAFIDNameCodeRS)
                 
-                If phaser.EOF Then
+                If dbrInvoice.EOF Then
                     ' The "not found" heading is added once; each unmatched row is then listed
                     ' below it.
                     If InStr(vrAdditionalText, SStr(str_SampoDontExist), CompareMethod.Text) = 0 Then
@@ -344,11 +344,11 @@ Public Class SampoFactRegrImp
                     End If
                     vrAdditionalText = vrAdditionalText & adv_iban & ";" & kpv & ";" & summa & ";" & stiil & vbCrLf
                 Else
-                    phaser.FirstRec()
-                    idOp = CStr(phaser.Field("ID"))
-                    idPartner = CInt(phaser.Field("IDPartner"))
-                    oName = phaser.Field("PartnerName")
-                    kuupaev = phaser.Field("PartnerAddr")
+                    dbrInvoice.FirstRec()
+                    idOp = CStr(dbrInvoice.Field("ID"))
+                    idPartner = CInt(dbrInvoice.Field("IDPartner"))
+                    oName = dbrInvoice.Field("PartnerName")
+                    kuupaev = dbrInvoice.Field("PartnerAddr")
 
                     ' addedVD is reset after every row, so bankInDocExists is what limits the
                     ' import to one voucher. That voucher takes its currency from the first
@@ -388,16 +388,16 @@ Public Class SampoFactRegrImp
                                     GoTo ex
                                 End If
                                 .Execute("EnableLogging", Nothing)
-                                ' obFkDok only serves as a check that the header exists; rows are
+                                ' obVoucherRows only serves as a check that the header exists; rows are
                                 ' written with SQL.
-                                obFkDok = vDBankIn.Field("VDVoucherRow")
+                                obVoucherRows = vDBankIn.Field("VDVoucherRow")
                                 bankInDocExists = True
                                 addedVD = True
                             End With
                         End If
                     End If
                     'add new vd'row
-                    If Not obFkDok Is Nothing Then
+                    If Not obVoucherRows Is Nothing Then
                         selExplanation = adv_iban & ", " & kpv & ", " & summa & ", " & stiil
                         ' Quotes are doubled so the text can be embedded as an SQL literal.
                         selExplanation = "'" & Replace(selExplanation, "'", "''") & "'"
@@ -423,7 +423,7 @@ Public Class SampoFactRegrImp
                 End If
                 addedVD = False
                 On Error GoTo ex
-                phaser = Nothing
+                dbrInvoice = Nothing
             Else
                 mCallback.MsgBox(1, SStr(str_ErrInvalidFile), 48, "", "", 0)
                 GoTo ext_f
@@ -520,8 +520,8 @@ ext_f:
         On Error Resume Next
         rParamC = Nothing
         vDBankIn = Nothing
-        obFkDok = Nothing
-        phaser = Nothing
+        obVoucherRows = Nothing
+        dbrInvoice = Nothing
         Err.Clear()
         ImportData = faktFileOpened
     End Function
