@@ -74,10 +74,10 @@ Public Class SampoFactRegrImp
         Dim adv() As String
         Dim n_rows As Integer
         Dim summa As Double
-        Dim bokh_saatja As String, kuupaev As String, stiil As String, admaks As String
+        Dim currencyCode As String, invPartnerAddr As String, buyerName As String, voucherDate As String
         Dim rcurrency As String
         Dim dbrCurrency As Mellaria.SAF.SAFTypeLibNET.ISAFObject
-        Dim idOp As Integer, oName As String
+        Dim invoiceID As Integer, invPartnerName As String
         Dim dbrInvoice As Mellaria.SAF.SAFTypeLibNET.ISAFObject
         Dim idBankAcc As String
         Dim idPartner As Integer
@@ -87,12 +87,12 @@ Public Class SampoFactRegrImp
         Dim invoiceSQL As String
         Dim apProgess As Double
 
-        Dim Lines() As String, adv_iban As String, kpv As String
-        Dim amount As Double
+        Dim Lines() As String, invoiceNo As String, kpv As String
+        Dim approxDiff As Double
 
         Dim rParamC As Mellaria.SAF.SAFParamsTypeLib.ISAFParams
 
-        Dim approx_diff As Boolean
+        Dim fillApproxDiff As Boolean
         
         Dim idPartnerNr As String
         Dim namePartner As String
@@ -100,7 +100,7 @@ Public Class SampoFactRegrImp
         Dim selExplanation As String
         Dim paymAmount As Double
         
-        Dim arrPartnerName(-1) As String
+        Dim arrPartnerCode(-1) As String
         Dim ir As Integer
         Dim iKp As Integer
         Dim procDone As Double
@@ -121,7 +121,7 @@ Public Class SampoFactRegrImp
         mDocLiabilityAccountID = mSAFConnect.GetUserOption(mSAFConnect.UserID, "Default_BRAccount", "FactLiability", 0)
         mFactPartnerID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactPartner", 0)
 
-        approx_diff = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactRegrFillApproxDifference", 0)
+        fillApproxDiff = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactRegrFillApproxDifference", 0)
 
         On Error Resume Next
         ' FactBalanceDiff is turned into a Double by swapping "." for the local decimal separator
@@ -245,8 +245,8 @@ Public Class SampoFactRegrImp
                     If CInt(dbrGrCompany.Field("ID")) = mFactPartnerID Then
                         idPartnerKood = dbrGrCompany.Field("Code")
                     End If
-                    ReDim Preserve arrPartnerName(iKp)
-                    arrPartnerName(iKp) = dbrGrCompany.Field("Code")
+                    ReDim Preserve arrPartnerCode(iKp)
+                    arrPartnerCode(iKp) = dbrGrCompany.Field("Code")
                     iKp = iKp + 1
                     dbrGrCompany.NextRec()
                 End While
@@ -263,7 +263,7 @@ Public Class SampoFactRegrImp
             ParamsValue(rParamC, "grbankaccount", "mustexist") = True
             ParamsValue(rParamC, "grbankaccount", "selectonly") = True
 
-            ParamsValue(rParamC, "factpartner") = arrPartnerName
+            ParamsValue(rParamC, "factpartner") = arrPartnerCode
             If idPartnerKood <> "" Then
                 ParamsValue(rParamC, "factpartner", "DefaultValue") = idPartnerKood
             End If
@@ -291,30 +291,30 @@ Public Class SampoFactRegrImp
             ' date, 6 the paid amount and 9 the approximate difference.
             adv = Split(Lines(i), ";")
             ' The voucher is dated on the day of import, not on the dates in the file.
-            admaks = Today
-            stiil = Trim(adv(0))
-            adv_iban = Trim(adv(1))
+            voucherDate = Today
+            buyerName = Trim(adv(0))
+            invoiceNo = Trim(adv(1))
             kpv = Trim(adv(4))
 
             ' Rows without an invoice number or date are skipped without being reported, and they
             ' do not advance the progress bar.
-            If adv_iban = "" Or kpv = "" Then Continue For
+            If invoiceNo = "" Or kpv = "" Then Continue For
             ' Commas are dropped as thousands separators, then "." becomes the local decimal
             ' separator. For example, "1,234.50" becomes "1234.50", then 1234.5. The file must
             ' therefore use "." for decimals.
             adv(2) = Replace(adv(2), ",", "")
             summa = Replace(Trim(adv(2)), ".", Vb6Format(0, "#."))
             
-            bokh_saatja = Trim(adv(3))
+            currencyCode = Trim(adv(3))
 
             adv(6) = Replace(adv(6), ",", "")
             paymAmount = Replace(Trim(adv(6)), ".", Vb6Format(0, "#."))
             
             adv(9) = Replace(adv(9), ",", "")
-            amount = Replace(Trim(adv(9)), ".", Vb6Format(0, "#."))
+            approxDiff = Replace(Trim(adv(9)), ".", Vb6Format(0, "#."))
 
             ErrDesc = SStr(str_ErrOpenGRCurrency)
-            dbrCurrency = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(bokh_saatja, "'", "''") & "'", , , , SAFTypeLibNET.SAFRecordSetType.SAFRSXML)
+            dbrCurrency = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(currencyCode, "'", "''") & "'", , , , SAFTypeLibNET.SAFRecordSetType.SAFRSXML)
             ' A missing currency recordset ends the import. Rows already inserted stay on the
             ' voucher.
             If dbrCurrency Is Nothing Then
@@ -326,12 +326,12 @@ Public Class SampoFactRegrImp
                 ErrDesc = SStr(str_ErrDataError)
             End If
             
-            If kpv <> "" And adv_iban <> "" Then
+            If kpv <> "" And invoiceNo <> "" Then
                 ' A row matches an invoice only when the state is not 'F', TotalAmount equals
                 ' column 2 exactly, Sourcedocno equals column 1 and DocDate equals column 4. If
                 ' several invoices match, only the first is booked.
                 invoiceSQL = "Select ID,IDPartner,PartnerName, PartnerAddr from SDINVOICE where DocState<>'F' and " & _
-                    "TotalAmount=" & SQLDouble(summa) & " and Sourcedocno='" & Replace(adv_iban, "'", "''") & "' and DocDate=" & SQLDate(CDate(kpv))
+                    "TotalAmount=" & SQLDouble(summa) & " and Sourcedocno='" & Replace(invoiceNo, "'", "''") & "' and DocDate=" & SQLDate(CDate(kpv))
                 dbrInvoice = mSAFConnect.Parent.InitObject(invoiceSQL, , , , SAFTypeLibNET.SAFRecordSetType.SAFIDNameCodeRS)
                 
                 If dbrInvoice.EOF Then
@@ -342,13 +342,13 @@ Public Class SampoFactRegrImp
                         vrAdditionalText = vrAdditionalText & vbCrLf & SStr(str_SampoDontExist) & vbCrLf
                         
                     End If
-                    vrAdditionalText = vrAdditionalText & adv_iban & ";" & kpv & ";" & summa & ";" & stiil & vbCrLf
+                    vrAdditionalText = vrAdditionalText & invoiceNo & ";" & kpv & ";" & summa & ";" & buyerName & vbCrLf
                 Else
                     dbrInvoice.FirstRec()
-                    idOp = CStr(dbrInvoice.Field("ID"))
+                    invoiceID = CStr(dbrInvoice.Field("ID"))
                     idPartner = CInt(dbrInvoice.Field("IDPartner"))
-                    oName = dbrInvoice.Field("PartnerName")
-                    kuupaev = dbrInvoice.Field("PartnerAddr")
+                    invPartnerName = dbrInvoice.Field("PartnerName")
+                    invPartnerAddr = dbrInvoice.Field("PartnerAddr")
 
                     ' addedVD is reset after every row, so bankInDocExists is what limits the
                     ' import to one voucher. That voucher takes its currency from the first
@@ -367,8 +367,8 @@ Public Class SampoFactRegrImp
                                 .Field("IDPartner") = idPartnerNr
                                 .Field("PartnerName") = namePartner
                                 .Field("IDGRCurrency") = rcurrency
-                                .Field("DocDate") = CDate(admaks)
-                                .Field("DealDate") = CDate(admaks)
+                                .Field("DocDate") = CDate(voucherDate)
+                                .Field("DealDate") = CDate(voucherDate)
                                 .Field("IsOutGo") = False
                                 .Field("IDEREmployee") = GetEmployeeID(mSAFConnect)
                                 .Field("IDSAFUser") = mSAFConnect.UserID
@@ -398,26 +398,26 @@ Public Class SampoFactRegrImp
                     End If
                     'add new vd'row
                     If Not obVoucherRows Is Nothing Then
-                        selExplanation = adv_iban & ", " & kpv & ", " & summa & ", " & stiil
+                        selExplanation = invoiceNo & ", " & kpv & ", " & summa & ", " & buyerName
                         ' Quotes are doubled so the text can be embedded as an SQL literal.
                         selExplanation = "'" & Replace(selExplanation, "'", "''") & "'"
-                        If approx_diff = False Then
+                        If fillApproxDiff = False Then
                             ' The row amount is column 6, not the invoice total in column 2. It is
                             ' posted to the liability account, with the company taken from the
                             ' invoice partner. A currency ID of 0 is stored as NULL.
                             mSAFConnect.ExecuteSQL( _
                             "INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount,  IDBRAccount , IDGRCurrency, " & _
-                            "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & idOp & ", " & selExplanation & ", " & SQLDouble(CDbl(paymAmount)) & ", " & _
+                            "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & invoiceID & ", " & selExplanation & ", " & SQLDouble(CDbl(paymAmount)) & ", " & _
                             mDocLiabilityAccountID & ", " & If(CDbl(rcurrency) = 0, "NULL", rcurrency) & ", D.IDPartner " & tSELECTRegistersD & _
-                            " FROM SDInvoice D WHERE D.ID=" & idOp, 4)
+                            " FROM SDInvoice D WHERE D.ID=" & invoiceID, 4)
                         Else
                             ' Same as the insert above, except that column 9 is also stored as
                             ' ApproxDifference.
                             mSAFConnect.ExecuteSQL( _
                             "INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount, ApproxDifference, IDBRAccount , IDGRCurrency, " & _
-                            "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & idOp & ", " & selExplanation & ", " & SQLDouble(CDbl(paymAmount)) & ", " & SQLDouble(CDbl(amount)) & ", " & _
+                            "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & invoiceID & ", " & selExplanation & ", " & SQLDouble(CDbl(paymAmount)) & ", " & SQLDouble(CDbl(approxDiff)) & ", " & _
                             mDocLiabilityAccountID & ", " & If(CDbl(rcurrency) = 0, "NULL", rcurrency) & ", D.IDPartner " & tSELECTRegistersD & _
-                            " FROM SDInvoice D WHERE D.ID=" & idOp, 4)
+                            " FROM SDInvoice D WHERE D.ID=" & invoiceID, 4)
                         End If
                     End If
                 End If
@@ -432,11 +432,11 @@ Public Class SampoFactRegrImp
             ' Reset so that no value carries over into the next row.
             summa = 0
             kpv = ""
-            adv_iban = ""
-            stiil = ""
+            invoiceNo = ""
+            buyerName = ""
             paymAmount = 0
-            amount = 0
-            idOp = 0
+            approxDiff = 0
+            invoiceID = 0
             
             ' Progress percent is apProgess * (procDone - 1). With 4 rows, apProgess is 100 and
             ' each row adds 0.2, so the first row shows 20% and the step after the loop 100%.
