@@ -54,7 +54,7 @@ Public Class SampoFactRegrImp
         mProperties = Nothing
     End Sub
     Private Function ImportData(ByVal SAFConnect As Mellaria.SAF.SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ImportData
-        Dim ErrDesc As String
+        Dim ErrMsg As String
         Dim vrAdditionalText As String = ""
         Dim vDBankIn As Mellaria.SAF.SAFTypeLibNET.ISAFObject
         Dim obVoucherRows As Mellaria.SAF.SAFTypeLibNET.ISAFObject
@@ -70,7 +70,7 @@ Public Class SampoFactRegrImp
         Dim dbrBankAccount As Mellaria.SAF.SAFTypeLibNET.ISAFObject
 
         Dim ownerCompanyID As String
-        Dim faktFileOpened As Boolean
+        Dim importSucceeded As Boolean
         Dim adv() As String
         Dim n_rows As Integer
         Dim summa As Double
@@ -85,7 +85,7 @@ Public Class SampoFactRegrImp
         Dim bankInDocExists As Boolean
         Dim ihead_id As Integer
         Dim invoiceSQL As String
-        Dim apProgess As Double
+        Dim progressScale As Double
 
         Dim Lines() As String, invoiceNo As String, kpv As String
         Dim approxDiff As Double
@@ -157,20 +157,20 @@ Public Class SampoFactRegrImp
         
         ' Settings are checked in this order, and only the first missing one is reported.
         If mDocTypeID = 0 Then
-            ErrDesc = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrDocTypeMissing)
+            ErrMsg = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrDocTypeMissing)
             GoTo ex
         ElseIf mDocSeriesID = 0 Then
-            ErrDesc = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrDocSeriesMissing)
+            ErrMsg = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrDocSeriesMissing)
             GoTo ex
         ElseIf mDocLiabilityAccountID = 0 Then
-            ErrDesc = mSAFConnect.Parent.Translate("Default_BRACCOUNT", SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrDocLiabilityAccountMissing)
+            ErrMsg = mSAFConnect.Parent.Translate("Default_BRACCOUNT", SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrDocLiabilityAccountMissing)
             GoTo ex
         ElseIf mFactPartnerID = 0 Then
-            ErrDesc = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrFactPartnerMissing)
+            ErrMsg = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrFactPartnerMissing)
             GoTo ex
 
         ElseIf mDocAccountID = 0 Then
-            ErrDesc = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrDocAccountMissing)
+            ErrMsg = mSAFConnect.Parent.Translate(mDocName, SAFTypeLibNET.SAFLanguageEnum.SAFIDLanguage, SAFTypeLibNET.SAFLanguageEnum.SAFLocalLanguage) & " - " & SStr(str_ErrDocAccountMissing)
             GoTo ex
         End If
         
@@ -183,7 +183,7 @@ Public Class SampoFactRegrImp
         End If
         dbrGrCompany = Nothing
 
-        ErrDesc = SStr(str_ErrOpenFile)
+        ErrMsg = SStr(str_ErrOpenFile)
         ' The encoding is taken from a byte order mark if there is one. Lines are split on CR LF
         ' only.
         Dim fReader As New System.IO.StreamReader(FileName, True)
@@ -207,7 +207,7 @@ Public Class SampoFactRegrImp
             End If
         Next
         If n_rows <> 0 Then
-            apProgess = 100
+            progressScale = 100
             procDone = 1
         Else
             mCallback.MsgBox(0, SStr(str_ErrNoCorrectRows), 48, "", "", 0)
@@ -313,7 +313,7 @@ Public Class SampoFactRegrImp
             adv(9) = Replace(adv(9), ",", "")
             approxDiff = Replace(Trim(adv(9)), ".", Vb6Format(0, "#."))
 
-            ErrDesc = SStr(str_ErrOpenGRCurrency)
+            ErrMsg = SStr(str_ErrOpenGRCurrency)
             dbrCurrency = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(currencyCode, "'", "''") & "'", , , , SAFTypeLibNET.SAFRecordSetType.SAFRSXML)
             ' A missing currency recordset ends the import. Rows already inserted stay on the
             ' voucher.
@@ -323,7 +323,7 @@ Public Class SampoFactRegrImp
             Else
                 rcurrency = dbrCurrency.Field("ID")
                 dbrCurrency = Nothing
-                ErrDesc = SStr(str_ErrDataError)
+                ErrMsg = SStr(str_ErrDataError)
             End If
             
             If kpv <> "" And invoiceNo <> "" Then
@@ -384,7 +384,7 @@ Public Class SampoFactRegrImp
                                         mSAFConnect.WriteLog(1, "VDBank", ihead_id, "VDBank Added ID:" & ihead_id & vbCrLf & "From: Factoring")
                                     End If
                                 Else
-                                    ErrDesc = .Attributes(37)
+                                    ErrMsg = .Attributes(37)
                                     GoTo ex
                                 End If
                                 .Execute("EnableLogging", Nothing)
@@ -438,12 +438,12 @@ Public Class SampoFactRegrImp
             approxDiff = 0
             invoiceID = 0
             
-            ' Progress percent is apProgess * (procDone - 1). With 4 rows, apProgess is 100 and
+            ' Progress percent is progressScale * (procDone - 1). With 4 rows, progressScale is 100 and
             ' each row adds 0.2, so the first row shows 20% and the step after the loop 100%.
             procDone = procDone + (1 / (n_rows + 1))
 
             If mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.SAF_NT_SHOW_VALUE, _
-                        SStr(str_Import) & Vb6Format(apProgess * (procDone - 1), "###") & "%", procDone) = False Then
+                        SStr(str_Import) & Vb6Format(progressScale * (procDone - 1), "###") & "%", procDone) = False Then
                 GoTo ext_f
             End If
         Next
@@ -461,7 +461,7 @@ Public Class SampoFactRegrImp
         procDone = procDone + (1 / (n_rows + 1))
 
         If mCallback.Notify(1, SAFTypeLibNET.enuSAFNotifies.SAF_NT_SHOW_VALUE, _
-                            SStr(str_Import) & Vb6Format(apProgess * (procDone - 1), "###") & "%", procDone - 1) = False Then
+                            SStr(str_Import) & Vb6Format(progressScale * (procDone - 1), "###") & "%", procDone - 1) = False Then
             GoTo ext_f
         End If
 
@@ -470,11 +470,11 @@ Public Class SampoFactRegrImp
             GoTo ext_f
         End If
 
-        faktFileOpened = True
+        importSucceeded = True
         ' Drops the final CR LF so the message does not end with a blank line.
         If Right(vrAdditionalText, 2) = vbCrLf Then vrAdditionalText = Left(vrAdditionalText, Len(vrAdditionalText) - 2)
 
-        ErrDesc = vrAdditionalText
+        ErrMsg = vrAdditionalText
         If Trim(vrAdditionalText) = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.SAF_NT_REPLACE_VALUE, " ")
@@ -484,7 +484,7 @@ Public Class SampoFactRegrImp
             ' The unmatched-row report replaces the last three characters of the file name and
             ' overwrites any earlier report. For example, "reg.csv" becomes "reg.adv.err".
             stmWriter = New System.IO.StreamWriter(Left(FileName, Len(FileName) - 3) & "adv.err")
-            stmWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & ErrDesc)
+            stmWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & ErrMsg)
             stmWriter.Close()
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.SAF_NT_SHOW, "")
@@ -498,22 +498,22 @@ Public Class SampoFactRegrImp
         End If
 
         ' Cleared so that falling through into ex writes no error log after a successful run.
-        ErrDesc = ""
+        ErrMsg = ""
         '-----------------------------------
 ex:
         ' Empty when ex is reached by GoTo after a settings or validation check.
         ErrText = Err.Description
 
         On Error Resume Next
-        If ErrDesc <> "" Then
+        If ErrMsg <> "" Then
             ' The error log is appended, not overwritten. For example, "reg.csv" becomes
             ' "reg.errlog".
             stmWriter = New System.IO.StreamWriter(Left(FileName, Len(FileName) - 3) & "errlog", True)
-            stmWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & ErrDesc & vbCrLf & ErrText)
+            stmWriter.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbCrLf & ErrMsg & vbCrLf & ErrText)
             stmWriter.Close()
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.SAF_NT_REPLACE_VALUE, " ")
-                mCallback.MsgBox(124, ErrDesc & vbCrLf & ErrText, 48, "", "", 0)
+                mCallback.MsgBox(124, ErrMsg & vbCrLf & ErrText, 48, "", "", 0)
             End If
         End If
 ext_f:
@@ -523,7 +523,7 @@ ext_f:
         obVoucherRows = Nothing
         dbrInvoice = Nothing
         Err.Clear()
-        ImportData = faktFileOpened
+        ImportData = importSucceeded
     End Function
     Public Function ExportData(ByVal SAFObject As Mellaria.SAF.SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ExportData
 
