@@ -137,7 +137,7 @@ Public Class SampoFactRegrImp
         tRowsFromSourceDoc = mSAFConnect.GetUserOption(mSAFConnect.UserID, "VDVoucher", "RowsFromSourceDoc", 0)
         ' While RowsFromSourceDoc is on, the import is refused entirely.
         If tRowsFromSourceDoc Then
-            mCallback.MsgBox(1, SStr(str_ErrRowsFromSourceDoc), 48, "", "", 0)
+            mCallback.MsgBox(1, SStr(str_ErrRowsFromSourceDoc), SAFTypeLibNET.SAFMsgBoxStyle.msbExclamation, "", "", 0)
             GoTo ext_f
         End If
         
@@ -193,7 +193,7 @@ Public Class SampoFactRegrImp
         fReader.Close()
         ' The header must contain these columns. The comparison is case-insensitive.
         If InStr(Lines(0), "ostja;arve nr.;summa;valuuta", CompareMethod.Text) = 0 Then
-            mCallback.MsgBox(1, SStr(str_ErrInvalidFile), 48, "", "", 0)
+            mCallback.MsgBox(1, SStr(str_ErrInvalidFile), SAFTypeLibNET.SAFMsgBoxStyle.msbExclamation, "", "", 0)
             GoTo ext_f
         End If
 
@@ -210,7 +210,7 @@ Public Class SampoFactRegrImp
             progressScale = 100
             procDone = 1
         Else
-            mCallback.MsgBox(0, SStr(str_ErrNoCorrectRows), 48, "", "", 0)
+            mCallback.MsgBox(0, SStr(str_ErrNoCorrectRows), SAFTypeLibNET.SAFMsgBoxStyle.msbExclamation, "", "", 0)
             GoTo ext_f
         End If
         ' From here until the dialog, errors are skipped, so a failed lookup leaves the variable
@@ -272,7 +272,7 @@ Public Class SampoFactRegrImp
             ParamsValue(rParamC, "NoIco") = True
         End With
         ' Cancelling the dialog ends the import before anything is written.
-        If Not mCallback.InputBox(123, rParamC, 1, "") Then GoTo ext_f
+        If Not mCallback.InputBox(123, rParamC, SAFTypeLibNET.SAFMsgBoxStyle.OkCancel, "") Then GoTo ext_f
 
         On Error GoTo ex
         ' The chosen name is mapped back to its ID.
@@ -318,7 +318,7 @@ Public Class SampoFactRegrImp
             ' A missing currency recordset ends the import. Rows already inserted stay on the
             ' voucher.
             If dbrCurrency Is Nothing Then
-                mCallback.MsgBox(1, SStr(str_ErrOpenGRCurrency), 48, "", "", 0)
+                mCallback.MsgBox(1, SStr(str_ErrOpenGRCurrency), SAFTypeLibNET.SAFMsgBoxStyle.msbExclamation, "", "", 0)
                 GoTo ext_f
             Else
                 rcurrency = dbrCurrency.Field("ID")
@@ -381,10 +381,10 @@ Public Class SampoFactRegrImp
                                 ihead_id = .Field("ID")
                                 If .IsValid = True Then
                                     If mSAFConnect.GetAudit(0, "Document", "VDBank", 0, 8) = 8 Then
-                                        mSAFConnect.WriteLog(1, "VDBank", ihead_id, "VDBank Added ID:" & ihead_id & vbCrLf & "From: Factoring")
+                                        mSAFConnect.WriteLog(SAFTypeLibNET.LogActionEnum.safLogInsert, "VDBank", ihead_id, "VDBank Added ID:" & ihead_id & vbCrLf & "From: Factoring")
                                     End If
                                 Else
-                                    ErrMsg = .Attributes(37)
+                                    ErrMsg = .Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.saErrorText)
                                     GoTo ex
                                 End If
                                 .Execute("EnableLogging", Nothing)
@@ -409,7 +409,7 @@ Public Class SampoFactRegrImp
                             "INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount,  IDBRAccount , IDGRCurrency, " & _
                             "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & invoiceID & ", " & selExplanation & ", " & SQLDouble(CDbl(paymAmount)) & ", " & _
                             mDocLiabilityAccountID & ", " & If(CDbl(rcurrency) = 0, "NULL", rcurrency) & ", D.IDPartner " & tSELECTRegistersD & _
-                            " FROM SDInvoice D WHERE D.ID=" & invoiceID, 4)
+                            " FROM SDInvoice D WHERE D.ID=" & invoiceID, SAFTypeLibNET.SQLExecuteEnum.safSQLExecuteNoLog)
                         Else
                             ' Same as the insert above, except that column 9 is also stored as
                             ' ApproxDifference.
@@ -417,7 +417,7 @@ Public Class SampoFactRegrImp
                             "INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount, ApproxDifference, IDBRAccount , IDGRCurrency, " & _
                             "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & invoiceID & ", " & selExplanation & ", " & SQLDouble(CDbl(paymAmount)) & ", " & SQLDouble(CDbl(approxDiff)) & ", " & _
                             mDocLiabilityAccountID & ", " & If(CDbl(rcurrency) = 0, "NULL", rcurrency) & ", D.IDPartner " & tSELECTRegistersD & _
-                            " FROM SDInvoice D WHERE D.ID=" & invoiceID, 4)
+                            " FROM SDInvoice D WHERE D.ID=" & invoiceID, SAFTypeLibNET.SQLExecuteEnum.safSQLExecuteNoLog)
                         End If
                     End If
                 End If
@@ -425,7 +425,7 @@ Public Class SampoFactRegrImp
                 On Error GoTo ex
                 dbrInvoice = Nothing
             Else
-                mCallback.MsgBox(1, SStr(str_ErrInvalidFile), 48, "", "", 0)
+                mCallback.MsgBox(1, SStr(str_ErrInvalidFile), SAFTypeLibNET.SAFMsgBoxStyle.msbExclamation, "", "", 0)
                 GoTo ext_f
             End If
 
@@ -478,7 +478,7 @@ Public Class SampoFactRegrImp
         If Trim(vrAdditionalText) = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.SAF_NT_REPLACE_VALUE, " ")
-                mCallback.MsgBox(124, SStr(str_ImportOk), 0, "", "", 0)
+                mCallback.MsgBox(124, SStr(str_ImportOk), SAFTypeLibNET.SAFMsgBoxStyle.msbOKOnly, "", "", 0)
             End If
         Else
             ' The unmatched-row report replaces the last three characters of the file name and
@@ -513,7 +513,7 @@ ex:
             stmWriter.Close()
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.SAF_NT_REPLACE_VALUE, " ")
-                mCallback.MsgBox(124, ErrMsg & vbCrLf & ErrText, 48, "", "", 0)
+                mCallback.MsgBox(124, ErrMsg & vbCrLf & ErrText, SAFTypeLibNET.SAFMsgBoxStyle.msbExclamation, "", "", 0)
             End If
         End If
 ext_f:
