@@ -112,8 +112,7 @@ Public Class SampoFactRegrImp
         mSAFConnect = SAFConnect
         If mSAFConnect Is Nothing Then Exit Function
 
-        Const MODU As String = "VDBankIn"
-        mDocName = MODU
+        mDocName = "VDBankIn"
         mDocTypeID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactAdvDocType", 0)
         mDocSeriesID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactAdvDocSeries", 0)
         mDocAccountID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactAccount", 0)
@@ -407,7 +406,7 @@ Public Class SampoFactRegrImp
                             ' invoice partner. A currency ID of 0 is stored as NULL.
                             mSAFConnect.ExecuteSQL( _
                             "INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount,  IDBRAccount , IDGRCurrency, " & _
-                            "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & invoiceID & ", " & selExplanation & ", " & SQLDouble(CDbl(paymAmount)) & ", " & _
+                            "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & invoiceID & ", " & selExplanation & ", " & SQLDouble(paymAmount) & ", " & _
                             mDocLiabilityAccountID & ", " & If(CDbl(rcurrency) = 0, "NULL", rcurrency) & ", D.IDPartner " & tSELECTRegistersD & _
                             " FROM SDInvoice D WHERE D.ID=" & invoiceID, SAFTypeLibNET.SQLExecuteEnum.safSQLExecuteNoLog)
                         Else
@@ -415,7 +414,7 @@ Public Class SampoFactRegrImp
                             ' ApproxDifference.
                             mSAFConnect.ExecuteSQL( _
                             "INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, Amount, ApproxDifference, IDBRAccount , IDGRCurrency, " & _
-                            "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & invoiceID & ", " & selExplanation & ", " & SQLDouble(CDbl(paymAmount)) & ", " & SQLDouble(CDbl(approxDiff)) & ", " & _
+                            "IDGRCompany " & tINSERTRegisters & ") SELECT " & ihead_id & ", " & invoiceID & ", " & selExplanation & ", " & SQLDouble(paymAmount) & ", " & SQLDouble(approxDiff) & ", " & _
                             mDocLiabilityAccountID & ", " & If(CDbl(rcurrency) = 0, "NULL", rcurrency) & ", D.IDPartner " & tSELECTRegistersD & _
                             " FROM SDInvoice D WHERE D.ID=" & invoiceID, SAFTypeLibNET.SQLExecuteEnum.safSQLExecuteNoLog)
                         End If
