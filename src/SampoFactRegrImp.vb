@@ -498,7 +498,6 @@ Public Class SampoFactRegrImp
 
         ' Cleared so that falling through into ex writes no error log after a successful run.
         ErrMsg = ""
-        '-----------------------------------
 ex:
         ' Empty when ex is reached by GoTo after a settings or validation check.
         ErrText = Err.Description
