@@ -74,11 +74,11 @@ Public Class SampoResImp
         Dim tRS As ISAFObject
         Dim tRS1 As ISAFObject
         Dim tRS2 As ISAFObject
-        Dim tSampoNo As String
+        Dim tBuyerName As String
         Dim tPartnerName As String
         Dim tPartnerAddr As String
-        Dim tSampoID As Integer
-        Dim tTotalAmount As Double
+        Dim tInvoiceID As Integer
+        Dim tRowAmount As Double
         Dim tInvAmount As Double
         Dim tExplanation As String
         Dim tCurrSign As String
@@ -87,7 +87,7 @@ Public Class SampoResImp
         Dim tSourceDocNo As String
         Dim tIDPartner As Integer
         Dim tAmount As Double
-        Dim tQuest As String
+        Dim tInvDate As String
         Dim tProgStep As Double
         Dim tProgDelta As Double
         Dim tRSCurrency As ISAFObject
@@ -307,12 +307,12 @@ Public Class SampoResImp
             tArr = Split(tText(tRowNum), ";")
             ' Vouchers are dated on the import day, not on any date taken from the file.
             tCurrDate = Today
-            tSampoNo = Trim(tArr(0))
+            tBuyerName = Trim(tArr(0))
             tSourceDocNo = Trim(tArr(1))
-            tQuest = Trim(tArr(4))
+            tInvDate = Trim(tArr(4))
             ' Lines without an invoice number or date are skipped silently and are not added to
             ' the error text.
-            If tSourceDocNo = "" Or tQuest = "" Then GoTo L_Next
+            If tSourceDocNo = "" Or tInvDate = "" Then GoTo L_Next
 
             tArr(2) = Replace(tArr(2), ",", "")
 
@@ -322,7 +322,7 @@ Public Class SampoResImp
             tAmount = CDbl(Replace(Trim(tArr(2)), ".", Vb6Format(0, "#.")))
             tCurrSign = Trim(tArr(3))
             tArr(9) = Replace(tArr(9), ",", "")
-            tTotalAmount = CDbl(Replace(Trim(tArr(9)), ".", Vb6Format(0, "#.")))
+            tRowAmount = CDbl(Replace(Trim(tArr(9)), ".", Vb6Format(0, "#.")))
 
             tProgDelta = tProgDelta + 1
 
@@ -342,7 +342,7 @@ Public Class SampoResImp
                 tMigError = SStr(safStrings.str_ErrDataError)
             End If
 
-            If tQuest <> "" And tSourceDocNo <> "" Then
+            If tInvDate <> "" And tSourceDocNo <> "" Then
                 ' An invoice matches only if it is not in state 'F', its TotalAmount equals the
                 ' file amount, and both its SourceDocNo and DocDate equal the file's invoice
                 ' number and date column. If several rows match, only the first is used.
@@ -351,20 +351,20 @@ Public Class SampoResImp
                        "where DocState<>'F' " &
                        "and TotalAmount=" & SQLDouble(tAmount) &
                        " and Sourcedocno='" & Replace(tSourceDocNo, "'", "''") &
-                       "' and DocDate=" & SQLDate(CDate(tQuest), False, True)
+                       "' and DocDate=" & SQLDate(CDate(tInvDate), False, True)
                 tRS1 = mSAFConnect.Parent.InitObject(tSQL, "", "", "", SAFRecordSetType.saReadOnly)
                 If tRS1.EOF Then
                     ' The heading is added only once, and each unmatched line follows it as
-                    ' "docno;date;amount;sampono".
+                    ' "docno;date;amount;buyer".
                     If InStr(tErrText, SStr(safStrings.str_SampoDontExist)) = 0 Then
                         tErrText = tErrText & vbCrLf & SStr(safStrings.str_SampoDontExist) & vbCrLf
                     End If
 
-                    tErrText = tErrText & tSourceDocNo & ";" & tQuest & ";" & CStr(tAmount) & ";" & tSampoNo & vbCrLf
+                    tErrText = tErrText & tSourceDocNo & ";" & tInvDate & ";" & CStr(tAmount) & ";" & tBuyerName & vbCrLf
                 Else
                     tRS1.FirstRec()
 
-                    tSampoID = CInt(CStr(tRS1.Field("ID")))
+                    tInvoiceID = CInt(CStr(tRS1.Field("ID")))
 
                     tIDPartner = tRS1.Field("IDPartner")
 
@@ -429,9 +429,9 @@ Public Class SampoResImp
                     End If
                     If Not tRC Is Nothing Then
                         tExplanation = tSourceDocNo & ", " &
-                                    tQuest & ", " &
+                                    tInvDate & ", " &
                                     tAmount & ", " &
-                                    tSampoNo
+                                    tBuyerName
 
                         ' The explanation becomes a quoted SQL literal, with apostrophes doubled.
                         tExplanation = "'" & Replace(tExplanation, "'", "''") & "'"
@@ -446,15 +446,15 @@ Public Class SampoResImp
                             mSAFConnect.ExecuteSQL("INSERT INTO VDVoucherRow (IDVDVoucher, IDFactInvoice, Explanation, IDSourceDoc, Amount, IDGRCurrency, IDGRCompany, IDBRAccount" &
                                 tINSERTRegisters & ") SELECT " &
                                 CStr(tID) & ", " &
-                                CStr(tSampoID) & ", " &
+                                CStr(tInvoiceID) & ", " &
                                 tExplanation & ", " &
                                 "D.ID, " &
-                                SQLDouble(tTotalAmount) & ", " &
+                                SQLDouble(tRowAmount) & ", " &
                                 If(tCurrencyID = 0, "NULL", tCurrencyID) & ", " &
                                 "D.IDPartner, D.IDBRAccount" &
                                 tSELECTRegistersD &
                                 " FROM SDInvoice D" &
-                                " WHERE D.ID=" & CStr(tSampoID), SQLExecuteEnum.saSQLExecDelInsert)
+                                " WHERE D.ID=" & CStr(tInvoiceID), SQLExecuteEnum.saSQLExecDelInsert)
 
                         End If
                     End If
@@ -472,13 +472,13 @@ Public Class SampoResImp
             tPartnerName = ""
             tInvAmount = 0
             tAmount = 0
-            tQuest = ""
+            tInvDate = ""
             tSourceDocNo = ""
-            tSampoNo = ""
+            tBuyerName = ""
             tSourceDocNo = ""
-            tSampoNo = ""
-            tTotalAmount = 0
-            tSampoID = 0
+            tBuyerName = ""
+            tRowAmount = 0
+            tInvoiceID = 0
 
             ' Without a factoring partner, AfterUpdate runs on the most recently created voucher
             ' after every row. With a partner, it runs once after the loop.
