@@ -65,8 +65,8 @@ Public Class SampoResImp
     Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
 
         Dim tSQL As String
-        Dim tResByUs As Boolean
-        Dim tResByPartner As Boolean
+        Dim tPartnerVoucherExists As Boolean
+        Dim tVoucherAdded As Boolean
         Dim tFound As Boolean
         Dim tRowNum As Integer
         Dim tRowCount As Integer
@@ -89,7 +89,7 @@ Public Class SampoResImp
         Dim tAmount As Double
         Dim tInvDate As String
         Dim tProgStep As Double
-        Dim tProgDelta As Double
+        Dim tProgPos As Double
         Dim tRSCurrency As ISAFObject
         Dim tDocAccN() As String
         Dim tOwnerCompanyID As String
@@ -216,7 +216,7 @@ Public Class SampoResImp
         If tRowCount Then
             ' Progress per row in percent; for example, 4 rows give 25.
             tProgStep = 100 / tRowCount
-            tProgDelta = 1
+            tProgPos = 1
         Else
             mCallback.MsgBox(0, SStr(safStrings.str_ErrNoCorrectRows), mbecCritical, "", "", 0)
             GoTo L_9
@@ -324,10 +324,10 @@ Public Class SampoResImp
             tArr(9) = Replace(tArr(9), ",", "")
             tRowAmount = CDbl(Replace(Trim(tArr(9)), ".", Vb6Format(0, "#.")))
 
-            tProgDelta = tProgDelta + 1
+            tProgPos = tProgPos + 1
 
             ' If Notify returns False, the rest of this row is skipped.
-            If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, SStr(safStrings.str_Import) & Vb6Format(tProgStep * (tProgDelta - 1), "###") & "%", Nothing) Then GoTo L_Next
+            If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, SStr(safStrings.str_Import) & Vb6Format(tProgStep * (tProgPos - 1), "###") & "%", Nothing) Then GoTo L_Next
 
 
             tMigError = SStr(safStrings.str_ErrOpenGRCurrency)
@@ -370,8 +370,8 @@ Public Class SampoResImp
 
                     tPartnerName = tRS1.Field("PartnerName")
                     tPartnerAddr = tRS1.Field("PartnerAddr")
-                    If Not tResByPartner Then
-                        If Not tResByUs Then
+                    If Not tVoucherAdded Then
+                        If Not tPartnerVoucherExists Then
 
                             ' The "1=0" filter opens an empty updateable set used only to add the
                             ' new voucher.
@@ -421,9 +421,9 @@ Public Class SampoResImp
 
                                 tRC = tRS.Field("VDVoucherRow")
                                 If tUseFactPartner Then
-                                    tResByUs = True
+                                    tPartnerVoucherExists = True
                                 End If
-                                tResByPartner = True
+                                tVoucherAdded = True
                             End With
                         End If
                     End If
@@ -460,9 +460,9 @@ Public Class SampoResImp
                     End If
                 End If
                 ' The flag is cleared after every row, so without a factoring partner each matched
-                ' line gets its own bank voucher. With a partner, tResByUs stays True after the
+                ' line gets its own bank voucher. With a partner, tPartnerVoucherExists stays True after the
                 ' first voucher, so all matched lines go into that one voucher.
-                tResByPartner = False
+                tVoucherAdded = False
                 On Error GoTo M_Err
                 tRS1 = Nothing
             Else
@@ -504,8 +504,8 @@ L_Next:
 
             End If
         End If
-        tProgDelta = tRowCount
-        If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tProgDelta) Then GoTo L_9
+        tProgPos = tRowCount
+        If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tProgPos) Then GoTo L_9
 
         tFound = True
 
