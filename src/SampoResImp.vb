@@ -60,7 +60,7 @@ Public Class SampoResImp
     ''' <summary>
     ''' Reads the settlement file, matches each line to an open sales invoice and adds bank voucher
     ''' rows. Unmatched lines are shown to the user and written to an error file. All exits pass
-    ''' through L_9.
+    ''' through L_Exit.
     ''' </summary>
     Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
 
@@ -118,7 +118,7 @@ Public Class SampoResImp
         tDocAccount = ""
         tRSFP = Nothing
         tFPCode = ""
-        Dim tMigError As String
+        Dim tErrMsg As String
         Dim tOpenForm As frmImpMessagesBase
         Dim tMsg As String
         Dim tFPArr1() As String = New String() {}
@@ -145,7 +145,7 @@ Public Class SampoResImp
         ' Importing is refused when voucher rows are set to come from source documents.
         If tRowsFromSourceDoc Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrRowsFromSourceDoc), mbecOk + mbecCritical, "", "", 0)
-            GoTo L_9
+            GoTo L_Exit
         End If
 
         If mFactPartnerID <> 0 Then
@@ -170,21 +170,21 @@ Public Class SampoResImp
         ' The document type, series and bank account must all be configured. The first one missing
         ' is reported through M_Err.
         If mDocTypeID = 0 Then
-            tMigError = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.saStruct, SAFLanguageEnum.saNat) & " - " & SStr(safStrings.str_ErrRDocTypeMissing)
+            tErrMsg = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.saStruct, SAFLanguageEnum.saNat) & " - " & SStr(safStrings.str_ErrRDocTypeMissing)
             GoTo M_Err
 
         ElseIf mDocSeriesID = 0 Then
-            tMigError = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.saStruct, SAFLanguageEnum.saNat) & " - " & SStr(safStrings.str_ErrRDocSeriesMissing)
+            tErrMsg = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.saStruct, SAFLanguageEnum.saNat) & " - " & SStr(safStrings.str_ErrRDocSeriesMissing)
             GoTo M_Err
 
         ElseIf mDocAccountID = 0 Then
-            tMigError = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.saStruct, SAFLanguageEnum.saNat) & " - " & SStr(safStrings.str_ErrDocAccountMissing)
+            tErrMsg = mSAFConnect.Parent.Translate(mDocName, SAFLanguageEnum.saStruct, SAFLanguageEnum.saNat) & " - " & SStr(safStrings.str_ErrDocAccountMissing)
             GoTo M_Err
         End If
 
         ' This message is set before opening, so any failure while reading the file reports as a
         ' file-open error.
-        tMigError = SStr(safStrings.str_ErrOpenFile)
+        tErrMsg = SStr(safStrings.str_ErrOpenFile)
         ' The encoding is detected from a byte order mark if one is present.
         tStreamRd = New StreamReader(FileName, True)
         tFileText = tStreamRd.ReadToEnd()
@@ -197,7 +197,7 @@ Public Class SampoResImp
         ' to contain these column names.
         If InStr(tText(0), "ostja;arve nr.;arve summa;valuuta") = 0 Then
             mCallback.MsgBox(1, SStr(safStrings.str_ErrInvalidFile), mbecOk + mbecCritical, "", "", 0)
-            GoTo L_9
+            GoTo L_Exit
         End If
 
         ' The data rows end at the first blank line or at a line starting with "Faktooringarvete".
@@ -219,11 +219,11 @@ Public Class SampoResImp
             tProgPos = 1
         Else
             mCallback.MsgBox(0, SStr(safStrings.str_ErrNoCorrectRows), mbecCritical, "", "", 0)
-            GoTo L_9
+            GoTo L_Exit
         End If
         On Error Resume Next
-        If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgressMax, "", tRowCount) Then GoTo L_9
-        If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, "", 1) Then GoTo L_9
+        If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgressMax, "", tRowCount) Then GoTo L_Exit
+        If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, "", 1) Then GoTo L_Exit
 
 
         tOwnerCompanyID = CStr(mSAFConnect.GetOption(mSAFConnect.UserID, "Owner", "GRCompany", "", False))
@@ -300,7 +300,7 @@ Public Class SampoResImp
                 tRSFP = Nothing
             End If
         Else
-            GoTo L_9
+            GoTo L_Exit
         End If
         On Error GoTo M_Err
         For tRowNum = 1 To tRowCount
@@ -330,16 +330,16 @@ Public Class SampoResImp
             If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, SStr(safStrings.str_Import) & Vb6Format(tProgStep * (tProgPos - 1), "###") & "%", Nothing) Then GoTo L_Next
 
 
-            tMigError = SStr(safStrings.str_ErrOpenGRCurrency)
+            tErrMsg = SStr(safStrings.str_ErrOpenGRCurrency)
             ' Apostrophes in the currency code are doubled for the SQL literal.
             tRSCurrency = mSAFConnect.Parent.InitObject("Select ID from GRCurrency where CODE='" & Replace(tCurrSign, "'", "''") & "'", "", "", "", SAFRecordSetType.saReadOnly)
             If tRSCurrency Is Nothing Then
                 mCallback.MsgBox(1, SStr(safStrings.str_ErrOpenGRCurrency), mbecOk + mbecCritical, "", "", 0)
-                GoTo L_9
+                GoTo L_Exit
             Else
                 tCurrencyID = tRSCurrency.Field("ID")
                 tRSCurrency = Nothing
-                tMigError = SStr(safStrings.str_ErrDataError)
+                tErrMsg = SStr(safStrings.str_ErrDataError)
             End If
 
             If tInvDate <> "" And tSourceDocNo <> "" Then
@@ -414,7 +414,7 @@ Public Class SampoResImp
                                         mSAFConnect.WriteLog(LogActionEnum.saAdd1, "VDBank", tID, "VDBank Added ID:" & CStr(tID) & vbCrLf & "From: " & "Factoring", "", 0)
                                     End If
                                 Else
-                                    tMigError = CStr(.Attributes(ISAFObjectAttributeEnum.saErrorText))
+                                    tErrMsg = CStr(.Attributes(ISAFObjectAttributeEnum.saErrorText))
                                     GoTo M_Err
                                 End If
                                 .Execute("EnableLogging", Nothing, 0)
@@ -437,7 +437,7 @@ Public Class SampoResImp
                         tExplanation = "'" & Replace(tExplanation, "'", "''") & "'"
 
                         If tRowsFromSourceDoc Then
-                            GoTo L_9
+                            GoTo L_Exit
                         Else
                             ' The row amount comes from column 9, while the invoice was matched on
                             ' column 2. The invoice's ID fills both IDFactInvoice and IDSourceDoc,
@@ -467,7 +467,7 @@ Public Class SampoResImp
                 tRS1 = Nothing
             Else
                 mCallback.MsgBox(1, SStr(safStrings.str_ErrInvalidFile), mbecOk + mbecCritical, "", "", 0)
-                GoTo L_9
+                GoTo L_Exit
             End If
             tPartnerName = ""
             tInvAmount = 0
@@ -505,7 +505,7 @@ L_Next:
             End If
         End If
         tProgPos = tRowCount
-        If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tProgPos) Then GoTo L_9
+        If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tProgPos) Then GoTo L_Exit
 
         tFound = True
 
@@ -513,7 +513,7 @@ L_Next:
         If Right(tErrText, 2) = vbCrLf Then
             tErrText = Left(tErrText, Len(tErrText) - 2)
         End If
-        tMigError = tErrText
+        tErrMsg = tErrText
         If Trim(tErrText) = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.saNotifyHTML, " ", Nothing)
@@ -523,7 +523,7 @@ L_Next:
             ' The last three characters of the file name are replaced, so "settle.csv" gives
             ' "settle.res.err". This file is overwritten on each run.
             tStreamWr = New StreamWriter(Left(FileName, Len(FileName) - 3) & "res.err")
-            tStreamWr.WriteLine("****** " & "Errors" & " " & Today & " " & TimeOfDay & " ******" & vbCrLf & tMigError)
+            tStreamWr.WriteLine("****** " & "Errors" & " " & Today & " " & TimeOfDay & " ******" & vbCrLf & tErrMsg)
             tStreamWr.Close()
 
             If Not mCallback Is Nothing Then
@@ -539,26 +539,26 @@ L_Next:
 
         ' Clearing the message lets a normal finish fall through M_Err without logging or showing
         ' an error.
-        tMigError = ""
+        tErrMsg = ""
 ' This is also reached by GoTo without a runtime error, in which case tMsg is empty and only
-' tMigError is reported.
+' tErrMsg is reported.
 M_Err:
         tMsg = Err.Description
 
         On Error Resume Next
-        If tMigError <> "" Then
+        If tErrMsg <> "" Then
             ' This gives "settle.errlog" from "settle.csv". Entries are appended, not overwritten.
             tStreamWr = New StreamWriter(Left(FileName, Len(FileName) - 3) & "errlog", True)
-            tStreamWr.WriteLine("****** " & "Errors" & " " & Today & " " & TimeOfDay & " ******" & vbCrLf & tMigError & vbCrLf & tMsg)
+            tStreamWr.WriteLine("****** " & "Errors" & " " & Today & " " & TimeOfDay & " ******" & vbCrLf & tErrMsg & vbCrLf & tMsg)
             tStreamWr.Close()
 
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.saNotifyHTML, " ", Nothing)
-                mCallback.MsgBox(124, tMigError & vbCrLf & tMsg, mbecOk + mbecCritical, "", "", 0)
+                mCallback.MsgBox(124, tErrMsg & vbCrLf & tMsg, mbecOk + mbecCritical, "", "", 0)
             End If
         End If
 ' Common cleanup for every exit path.
-L_9:
+L_Exit:
         On Error Resume Next
         tParam = Nothing
         tRS = Nothing
