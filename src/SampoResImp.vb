@@ -79,7 +79,6 @@ Public Class SampoResImp
         Dim tPartnerAddr As String
         Dim tInvoiceID As Integer
         Dim tRowAmount As Double
-        Dim tInvAmount As Double
         Dim tExplanation As String
         Dim tCurrSign As String
         Dim tCurrencyID As String
@@ -127,8 +126,6 @@ Public Class SampoResImp
 
         mSAFConnect = SAFConnect
         If mSAFConnect Is Nothing Then Exit Function
-
-        Dim tIDs As HashSet(Of Integer) = New HashSet(Of Integer)
 
         mDocName = "VDBankIn"
         mDocTypeID = mSAFConnect.GetUserOption(mSAFConnect.UserID, mDocName, "FactResDocType", 0, False)
@@ -470,7 +467,6 @@ Public Class SampoResImp
                 GoTo L_Exit
             End If
             tPartnerName = ""
-            tInvAmount = 0
             tAmount = 0
             tInvDate = ""
             tSourceDocNo = ""
@@ -564,7 +560,6 @@ L_Exit:
         tRS = Nothing
         tRC = Nothing
         tRS1 = Nothing
-        tIDs = Nothing
         Err.Clear()
         ISAFImportExportNET_ImportData = tFound
     End Function
