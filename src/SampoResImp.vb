@@ -67,7 +67,7 @@ Public Class SampoResImp
         Dim tSQL As String
         Dim tPartnerVoucherExists As Boolean
         Dim tVoucherAdded As Boolean
-        Dim tFound As Boolean
+        Dim tImportSucceeded As Boolean
         Dim tRowNum As Integer
         Dim tRowCount As Integer
         Dim tRC As ISAFObject
@@ -503,7 +503,7 @@ L_Next:
         tProgPos = tRowCount
         If Not mCallback.Notify(1, enuSAFNotifies.saNotifyProgress, SStr(safStrings.str_ImportOk) & Vb6Format(100, " ###") & "%", tProgPos) Then GoTo L_Exit
 
-        tFound = True
+        tImportSucceeded = True
 
         ' The trailing CRLF is removed so the error text does not end with an empty line.
         If Right(tErrText, 2) = vbCrLf Then
@@ -561,7 +561,7 @@ L_Exit:
         tRC = Nothing
         tRS1 = Nothing
         Err.Clear()
-        ISAFImportExportNET_ImportData = tFound
+        ISAFImportExportNET_ImportData = tImportSucceeded
     End Function
 
     Public Function ExportData(ByVal SAFObject As ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
