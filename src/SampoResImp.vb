@@ -471,8 +471,6 @@ Public Class SampoResImp
             tInvDate = ""
             tSourceDocNo = ""
             tBuyerName = ""
-            tSourceDocNo = ""
-            tBuyerName = ""
             tRowAmount = 0
             tInvoiceID = 0
 
